@@ -1,8 +1,7 @@
-Imports DalrenixDataBaseModule
+Imports Dalrenix.DMWeb
 Imports System.Data.SqlClient
 Imports System.Globalization
 Imports Newtonsoft.Json
-Imports System.Xml
 ''' <summary>
 ''' Shared wrappers that turn lookup results into indented JSON strings. Most methods return the
 ''' error as JSON in the same string, so callers must inspect the content to tell data from a

@@ -431,13 +431,13 @@ SELECT Prc.SucPrc, MonLprc, NomLprc, Prc.Lprc, Prc.StmVig, Prc.Prd, Prc.UmPrc, d
 
         ' An invalid OrdBy returns an empty table with Ierr set, not Nothing, and the query never
         ' runs.
-        If Not OrdBy_Vld(OrdBy) Then
+        If Not OrdByOrdn_Vld(OrdBy) Then
             Ierr = New ArgumentException("OrdBy", "OrdBy")
             Return dt
         End If
 
         Dim SelectCommand As String = X
-        ' OrdBy is appended only after OrdBy_Vld accepted it. The grouping columns come first, so
+        ' OrdBy is appended only after OrdByOrdn_Vld accepted it. The grouping columns come first, so
         ' the caller's order only breaks ties within a branch, day and category.
         SelectCommand += " ORDER BY NomSuc, HstPrd.FchDoc, NomItmDom, " & OrdBy
 
@@ -491,7 +491,7 @@ SELECT Prc.SucPrc, MonLprc, NomLprc, Prc.Lprc, Prc.StmVig, Prc.Prd, Prc.UmPrc, d
                  GROUP BY HstPrd.Suc, NomSuc, HstPrd.FchDoc, HstPrd.Prd, HstPrd.UmPsn, DscPrd
             </SQL>
 
-        If Not OrdBy_Vld(OrdBy) Then
+        If Not OrdByOrdn_Vld(OrdBy) Then
             Ierr = New ArgumentException("OrdBy", "OrdBy")
             Return dt
         End If
@@ -524,7 +524,7 @@ SELECT Prc.SucPrc, MonLprc, NomLprc, Prc.Lprc, Prc.StmVig, Prc.Prd, Prc.UmPrc, d
     ''' followed by ASC or DESC. Each name part is bare or bracketed. "Suc.DscPrd DESC, 2" passes,
     ''' while "DscPrd;", "A,,B" and a trailing comma fail.
     ''' </summary>
-    Private Shared Function OrdBy_Vld(OrdBy As String) As Boolean
+    Private Shared Function OrdByOrdn_Vld(OrdBy As String) As Boolean
         If String.IsNullOrWhiteSpace(OrdBy) Then Return False
         For Each Trm As String In OrdBy.Split(","c)
             Dim Ptes = Trm.Split(New Char() {" "c, ControlChars.Tab, ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)

@@ -2843,7 +2843,7 @@ Module GenHTML
             context.Response.OutputStream.Close()
         End Try
     End Sub
-    Public Sub RspHTTP_Escr2GZip(ByRef context As HttpListenerContext, Txt As String, ByVal ContentType As String, Optional StHttp As HttpStatusCode = HttpStatusCode.OK, Optional CrrStrm As Boolean = True)
+    Public Sub RspHTTP_Escr2GZip(ByRef context As HttpListenerContext, Txt As String, Optional ByVal ContentType As String = "text/html", Optional StHttp As HttpStatusCode = HttpStatusCode.OK, Optional CrrStrm As Boolean = True)
         Dim buffer As Byte()
         ' Get a response stream and write the response to it.
         buffer = System.Text.Encoding.Default.GetBytes(Txt)

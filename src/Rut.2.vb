@@ -1,7 +1,7 @@
 Imports System.Net
 Imports System.Text
 Imports System.Xml
-Imports Dalrenix.JSON
+Imports Dalrenix.DMXML
 Imports Dalrenix.DMJSON
 Imports Dalrenix.DMWeb
 Partial Public Class Rut

@@ -8,7 +8,7 @@ Partial Public Class Rut
     ''' Builds the executive summary page for the date in Fch, or for the current moment when none
     ''' is posted. Every path writes exactly one response through RspHTTP_Escr2GZip and then ends.
     ''' </summary>
-    Public Sub CslRsmGrcl(Ctx As System.Net.HttpListenerContext, r As Rut.RutArg)
+    Public Sub CslRsmGrcl(Ctx As System.Net.HttpListenerContext, r As RutArg)
         Dim sErr As String = ""
 
         Dim exBD As Exception = Nothing
@@ -72,7 +72,7 @@ Partial Public Class Rut
     ''' Payables summary. Unlike the other summaries it takes no date or document parameters from
     ''' the request.
     ''' </summary>
-    Public Sub CslRsmGrclCxP(Ctx As System.Net.HttpListenerContext, r As Rut.RutArg)
+    Public Sub CslRsmGrclCxP(Ctx As System.Net.HttpListenerContext, r As RutArg)
         Dim sErr As String = ""
 
         Dim exBD As Exception = Nothing
@@ -110,7 +110,7 @@ Partial Public Class Rut
     ''' <summary>
     ''' Purchases summary for Fch, with the same session check and error handling as CslRsmGrcl.
     ''' </summary>
-    Public Sub CslRsmGrclCmp(Ctx As System.Net.HttpListenerContext, r As Rut.RutArg)
+    Public Sub CslRsmGrclCmp(Ctx As System.Net.HttpListenerContext, r As RutArg)
         Dim sErr As String = ""
 
         Dim exBD As Exception = Nothing
@@ -160,7 +160,7 @@ Partial Public Class Rut
     ''' <summary>
     ''' Sales summary for Fch, with the same session check and error handling as CslRsmGrcl.
     ''' </summary>
-    Public Sub CslRsmGrclVta(Ctx As System.Net.HttpListenerContext, r As Rut.RutArg)
+    Public Sub CslRsmGrclVta(Ctx As System.Net.HttpListenerContext, r As RutArg)
         Dim sErr As String = ""
 
         Dim exBD As Exception = Nothing
@@ -213,7 +213,7 @@ Partial Public Class Rut
     ''' built by CslVtaCiaPmt. Each default here mirrors that form's initial value: 4 periods,
     ''' selection "3" (quantity and amount), amounts not in thousands.
     ''' </summary>
-    Public Sub CslVtaCia(Ctx As System.Net.HttpListenerContext, r As Rut.RutArg)
+    Public Sub CslVtaCia(Ctx As System.Net.HttpListenerContext, r As RutArg)
         Dim sErr As String = ""
         Dim ci As CultureInfo = CultureInfo.InvariantCulture
 
@@ -304,7 +304,7 @@ Partial Public Class Rut
     ''' reads: OpDoc, CntLap, Cias, SelCntMnt, ExpMntMil. A renamed field is silently ignored and
     ''' the handler's default applies instead.
     ''' </summary>
-    Public Sub CslVtaCiaPmt(Ctx As System.Net.HttpListenerContext, r As Rut.RutArg)
+    Public Sub CslVtaCiaPmt(Ctx As System.Net.HttpListenerContext, r As RutArg)
         Dim exBD As Exception = Nothing
         Dim ssHTTPRoot As String
         Dim lgi As LoginInfo = Nothing
@@ -412,7 +412,7 @@ Partial Public Class Rut
     ''' parameters from the form in CslVtaSucPmt. Defaults again mirror that form: 4 periods,
     ''' selection "3", thousands off.
     ''' </summary>
-    Public Sub CslVtaSuc(Ctx As System.Net.HttpListenerContext, r As Rut.RutArg)
+    Public Sub CslVtaSuc(Ctx As System.Net.HttpListenerContext, r As RutArg)
         Dim sErr As String = ""
         Dim ci As CultureInfo = CultureInfo.InvariantCulture
 
@@ -503,7 +503,7 @@ Partial Public Class Rut
     ''' Parameter form for CslVtaSuc. Field names must match the keys that handler reads: OpDoc,
     ''' CntLap, Sucs, SelCntMnt, ExpMntMil.
     ''' </summary>
-    Public Sub CslVtaSucPmt(Ctx As System.Net.HttpListenerContext, r As Rut.RutArg)
+    Public Sub CslVtaSucPmt(Ctx As System.Net.HttpListenerContext, r As RutArg)
         Dim exBD As Exception = Nothing
         Dim ssHTTPRoot As String
         Dim lgi As LoginInfo = Nothing
@@ -604,7 +604,7 @@ Partial Public Class Rut
     ''' Product catalogue for price list Lprc and branch Suc, each taken from configuration when not
     ''' posted, and for photo option Vfot, which falls back to a fixed value.
     ''' </summary>
-    Public Sub CtgPrd(Ctx As System.Net.HttpListenerContext, r As Rut.RutArg)
+    Public Sub CtgPrd(Ctx As System.Net.HttpListenerContext, r As RutArg)
         Dim dt As DataTable
 
         Dim ssHTTPRoot As String

@@ -98,8 +98,8 @@ Partial Public Class Rut
     End Sub
     Public Sub CslExsSuc(Ctx As HttpListenerContext, ByVal r As RutArg)
         Dim ResHTML As String
-        Dim CI As Globalization.CultureInfo
-        CI = Globalization.CultureInfo.InvariantCulture
+        Dim CI As System.Globalization.CultureInfo
+        CI = System.Globalization.CultureInfo.InvariantCulture
         Dim DS As DataSet
 
         Dim SB As StringBuilder
@@ -418,8 +418,8 @@ Partial Public Class Rut
         RspHTTP_Escr2GZip(context, SB.ToString, "text/html", HttpStatusCode.OK, True)
     End Sub
     Public Sub VtaDiaPrd(Ctx As HttpListenerContext, ByVal r As RutArg)
-        Dim CI As Globalization.CultureInfo
-        CI = Globalization.CultureInfo.InvariantCulture
+        Dim CI As System.Globalization.CultureInfo
+        CI = System.Globalization.CultureInfo.InvariantCulture
 
         Dim Cat As String
         Dim Agpd As String

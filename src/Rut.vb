@@ -6,6 +6,7 @@ Imports System.Data
 Imports Newtonsoft.Json
 Imports System.Reflection
 Imports System.Net
+Imports Dalrenix.DMWeb
 
 Partial Public Class Rut
 

@@ -2,8 +2,16 @@ Public Class RutArg
   Public Property CFG As Cfg
   Public Property FchExp As Date
   Public Property ParamDictionary As Dictionary(Of String, String)
-  Public Property Session As Dictionary(Of String, Object)
-  Public Property SessionId As String
+  Public Property Ssn As Dictionary(Of String, Object)
+  Public Property IDSsn As String
+  Public Property PmtDic As Dictionary(Of String, String)
+    Get
+      Return ParamDictionary
+    End Get
+    Set(value As Dictionary(Of String, String))
+      ParamDictionary = value
+    End Set
+  End Property
 
   Public Sub New()
 
@@ -16,8 +24,8 @@ Public Class RutArg
 
     CFG = pCFG
     ParamDictionary = pPmtDic
-    Session = pSsn
-    SessionId = pIDSsn
+    Ssn = pSsn
+    IDSsn = pIDSsn
   End Sub
 
   Public Sub New(pCFG As Cfg,
@@ -29,8 +37,8 @@ Public Class RutArg
     CFG = pCFG
     FchExp = pFchExp
     ParamDictionary = pPmtDic
-    Session = pSsn
-    SessionId = pIDSsn
+    Ssn = pSsn
+    IDSsn = pIDSsn
   End Sub
 
 End Class

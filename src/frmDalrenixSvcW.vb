@@ -519,7 +519,7 @@ Public Class frmDalrenixSvcW
 
             i += 1
 
-        Loop Until Procesado Or i >= PthArr.Count
+        Loop Until Procesado Or i >= PthArr.Count Or Pth.Equals("/")
 
     End Sub
     Private Sub WinMin()

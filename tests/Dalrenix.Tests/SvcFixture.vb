@@ -1,0 +1,98 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+
+''' <summary>
+''' Arranca DalrenixWS en 127.0.0.1 y despacha cada petición a Rut como Request_Pro (después de la licencia).
+''' </summary>
+Public Class SvcFixture
+    Implements IDisposable
+
+    Public ReadOnly Ssn As New Dictionary(Of String, Object)
+    Public ReadOnly Url As String
+    Public ReadOnly NomArchCFG As String = Path.Combine(Path.GetDirectoryName(GetType(Rut).Assembly.Location), "CFG.xml")
+    Public CFG As Cfg
+    Private ReadOnly WS As DalrenixWS
+
+    Public Sub New()
+        CFG = New Cfg(NomArchCFG) With {.PrtoSvcW = "8081", .BD_NomSrv = "127.0.0.1,1", .BD_NomBD = "DALRENIX", .BD_UsrBD = "sa"}
+        CFG.Sz()
+
+        Url = $"http://127.0.0.1:{PrtoLbr_Obt()}/"
+        WS = New DalrenixWS(Url)
+        AddHandler WS.RequestReceived, AddressOf Pet_Pro
+        WS.Start()
+    End Sub
+
+    Public Shared Function PrtoLbr_Obt() As Integer
+        Dim Lsn As New TcpListener(IPAddress.Loopback, 0)
+        Lsn.Start()
+        PrtoLbr_Obt = CType(Lsn.LocalEndpoint, IPEndPoint).Port
+        Lsn.Stop()
+    End Function
+
+    Private Sub Pet_Pro(sender As Object, Ctx As HttpListenerContext)
+        Dim Req = Ctx.Request
+        Dim Pmt As Dictionary(Of String, String)
+        Dim Pth As String = Pth_Obt(Req.RawUrl)
+
+        If Req.HttpMethod = "POST" Then
+            Using Rdr As New StreamReader(Req.InputStream, Req.ContentEncoding)
+                Pmt = DicPmt_Obt(Rdr.ReadToEnd)
+            End Using
+        Else
+            Pmt = DicPmt_Obt(QryStr_Obt(Req.RawUrl))
+        End If
+
+        Dim r As New RutArg(CFG, Pmt, Ssn, IDSsn_Cookie_Obt(Ctx))
+        Try
+            CallByName(New Rut, If(Pth = "/", "_Home", Pth.Substring(1)), CallType.Method, Ctx, r)
+        Catch ex As Exception
+            RspHTTP_Escr2GZip(Ctx, $"No se encuentra la Ruta {Pth}.", "text/html", HttpStatusCode.NotFound, True)
+        End Try
+    End Sub
+
+    ''' <summary>Petición HTTP real; devuelve el estado y el cuerpo (descomprimido)</summary>
+    Public Function Pet(Pth As String, Optional Cpo As String = Nothing, Optional IDSsn As String = Nothing) As Rsp
+        Dim Req = CType(WebRequest.Create(Url & Pth), HttpWebRequest)
+        Req.AutomaticDecompression = DecompressionMethods.GZip Or DecompressionMethods.Deflate
+        Req.AllowAutoRedirect = False
+        If IDSsn IsNot Nothing Then Req.Headers.Add("Cookie", "IDSsn=" & IDSsn)
+        If Cpo IsNot Nothing Then
+            Req.Method = "POST"
+            Req.ContentType = "application/x-www-form-urlencoded"
+            Dim Buf = Encoding.UTF8.GetBytes(Cpo)
+            Using S = Req.GetRequestStream
+                S.Write(Buf, 0, Buf.Length)
+            End Using
+        End If
+        Dim HttpRsp As HttpWebResponse
+        Try
+            HttpRsp = CType(Req.GetResponse, HttpWebResponse)
+        Catch ex As WebException When ex.Response IsNot Nothing
+            HttpRsp = CType(ex.Response, HttpWebResponse)
+        End Try
+        Using HttpRsp
+            Using Rdr As New StreamReader(HttpRsp.GetResponseStream, Encoding.Default)
+                Return New Rsp With {.St = HttpRsp.StatusCode, .Cpo = Rdr.ReadToEnd, .Hdr = HttpRsp.Headers}
+            End Using
+        End Using
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        WS.Stop()
+    End Sub
+
+End Class
+
+Public Class Rsp
+    Public St As HttpStatusCode
+    Public Cpo As String
+    Public Hdr As WebHeaderCollection
+End Class
+
+<CollectionDefinition("Svc")>
+Public Class SvcCollection
+    Implements ICollectionFixture(Of SvcFixture)
+End Class
