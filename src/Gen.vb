@@ -191,7 +191,8 @@ Module Gen
     Public Sub Cookie_Set(ByVal Ctx As Net.HttpListenerContext, ByVal NomCookie As String, ByVal VlrCookie As String)
         ' No expiry is set, so this is a session cookie.
         Dim Cok As New Net.Cookie(NomCookie, VlrCookie)
-        Ctx.Response.SetCookie(Cok)
+        ' Encabezado propio: con SetCookie, Mono solo envía la última cookie de la respuesta.
+        Ctx.Response.AppendHeader("Set-Cookie", Cok.ToString)
     End Sub
 
     ''' <summary>

@@ -432,6 +432,7 @@ Public Class frmDalrenixSvcW
                                        HTML_AlertWarn("Licencia expirada.", ""))
 
                 RspHTTP_Escr2GZip(context, Html, "text/html", HttpStatusCode.OK, True)
+                Exit Sub
             End If
 
             ' Obtiene la URL del objeto de petición

@@ -6,7 +6,7 @@ cd "$(dirname "$0")/.."
 dotnet build Dalrenix.sln -nologo -v q || exit 1
 runner=$(ls "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 out=$(mktemp)
-MONO_IOMAP=all xvfb-run -a mono "$runner" tests/Dalrenix.Tests/bin/Debug/net48/Dalrenix.Tests.dll "$@" 2>&1 | tee "$out"
+MONO_IOMAP=all xvfb-run -a mono "$runner" tests/Dalrenix.Tests/bin/Debug/net48/Dalrenix.Tests.dll -noshadow "$@" 2>&1 | tee "$out"
 sum=$(grep 'Total:' "$out" | tail -1)
 rm -f "$out"
 total=$(echo "$sum" | sed -n 's/.*Total: \([0-9]*\).*/\1/p')

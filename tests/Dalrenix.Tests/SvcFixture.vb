@@ -4,7 +4,8 @@ Imports System.Net.Sockets
 Imports System.Text
 
 ''' <summary>
-''' Arranca DalrenixWS en 127.0.0.1 y despacha cada petición a Rut como Request_Pro (después de la licencia).
+''' Arranca el sustituto de SQL Server (solo schema.sql) y DalrenixWS en 127.0.0.1, en puertos libres,
+''' y despacha cada petición a Rut como Request_Pro (después de la licencia).
 ''' </summary>
 Public Class SvcFixture
     Implements IDisposable
@@ -14,9 +15,18 @@ Public Class SvcFixture
     Public ReadOnly NomArchCFG As String = Path.Combine(Path.GetDirectoryName(GetType(Rut).Assembly.Location), "CFG.xml")
     Public CFG As Cfg
     Private ReadOnly WS As DalrenixWS
+    Private ReadOnly PrcSql As Process
 
     Public Sub New()
-        CFG = New Cfg(NomArchCFG) With {.PrtoSvcW = "8081", .BD_NomSrv = "127.0.0.1,1", .BD_NomBD = "DALRENIX", .BD_UsrBD = "sa"}
+        Dim Dir = Path.GetDirectoryName(NomArchCFG)
+        While Not File.Exists(Path.Combine(Dir, "Dalrenix.sln"))
+            Dir = Path.GetDirectoryName(Dir)
+        End While
+        Dim PrtoSql = PrtoLbr_Obt()
+        PrcSql = Process.Start(New ProcessStartInfo("dotnet", $"""{Path.Combine(Dir, "stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll")}"" {PrtoSql}") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        PrcSql.StandardOutput.ReadLine()
+
+        CFG = New Cfg(NomArchCFG) With {.PrtoSvcW = "8081", .BD_NomSrv = $"127.0.0.1,{PrtoSql}", .BD_NomBD = "DALRENIX", .BD_UsrBD = "sa"}
         CFG.Sz()
 
         Url = $"http://127.0.0.1:{PrtoLbr_Obt()}/"
@@ -53,7 +63,7 @@ Public Class SvcFixture
         End Try
     End Sub
 
-    ''' <summary>Petición HTTP real; devuelve el estado y el cuerpo (descomprimido)</summary>
+    ''' <summary>Petición HTTP real; devuelve el estado, el cuerpo (descomprimido) y los encabezados</summary>
     Public Function Pet(Pth As String, Optional Cpo As String = Nothing, Optional IDSsn As String = Nothing) As Rsp
         Dim Req = CType(WebRequest.Create(Url & Pth), HttpWebRequest)
         Req.AutomaticDecompression = DecompressionMethods.GZip Or DecompressionMethods.Deflate
@@ -80,8 +90,28 @@ Public Class SvcFixture
         End Using
     End Function
 
+    ''' <summary>Ejecuta SQL en el sustituto con parámetros @p0, @p1, ...</summary>
+    Public Sub Sql(Txt As String, ParamArray Vlrs() As Object)
+        Using Cnx As New SqlClient.SqlConnection(GenSQL.CnxStr_Obt)
+            Dim Cmd As New SqlClient.SqlCommand(Txt, Cnx)
+            For i = 0 To Vlrs.Length - 1
+                Cmd.Parameters.AddWithValue("@p" & i, Vlrs(i))
+            Next
+            Cnx.Open()
+            Cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    ''' <summary>Sesión abierta para un usuario (como la deja Login)</summary>
+    Public Function Ssn_Abr(Usr As String, Cia As String, Suc As String) As String
+        Dim Id = Guid.NewGuid.ToString
+        Ssn(Id) = New LoginInfo(Usr, "Usuario " & Usr, Cia, Suc, True) With {.NomCiaLog = "Cia " & Cia, .NomSucLog = "Suc " & Suc}
+        Return Id
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         WS.Stop()
+        PrcSql.Kill()
     End Sub
 
 End Class

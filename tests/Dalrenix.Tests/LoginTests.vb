@@ -1,0 +1,38 @@
+<Xunit.Collection("Svc")>
+Public Class LoginTests
+
+    Private ReadOnly F As SvcFixture
+
+    Public Sub New(F As SvcFixture)
+        Me.F = F
+        F.Sql("INSERT INTO GE_Cia SELECT @p0, @p1 WHERE NOT EXISTS (SELECT * FROM GE_Cia WHERE Cia = @p0)", "L1", "Compañía Login")
+        F.Sql("INSERT INTO GE_Suc SELECT @p0, @p1, 'MXN', @p0 WHERE NOT EXISTS (SELECT * FROM GE_Suc WHERE Suc = @p0)", "L1", "Sucursal Login")
+        F.Sql("INSERT INTO GE_Usr SELECT @p0, @p1, @p2, 3 WHERE NOT EXISTS (SELECT * FROM GE_Usr WHERE Usr = @p0)", "ana", "Ana Login", "secreta")
+    End Sub
+
+    <Fact>
+    Public Sub Login_AbreSesionYRedirigeAlInicioQueSaluda()
+        Dim R = F.Pet("login", "txtUsr=ANA&txtPsw=secreta&txtSuc=L1&txtCia=L1")
+        Assert.Equal(Net.HttpStatusCode.Redirect, R.St)
+        Assert.EndsWith("/?UsrLog=ana", R.Hdr("Location"))
+        Dim IDSsn = Text.RegularExpressions.Regex.Match(R.Hdr("Set-Cookie"), "IDSsn=([^;,]+)").Groups(1).Value
+        Assert.True(F.Ssn.ContainsKey(IDSsn))
+
+        Dim Ini = F.Pet("", IDSsn:=IDSsn)
+        Assert.Contains("Ana Login", Ini.Cpo)
+        Assert.Contains("Sucursal Login (L1)", Ini.Cpo)
+        Assert.Contains("Compañía Login (L1)", Ini.Cpo)
+    End Sub
+
+    <Fact>
+    Public Sub Login_RechazaContraseñaYCompañiaDesconocida()
+        Dim R = F.Pet("login", "txtUsr=ana&txtPsw=otra&txtSuc=L1&txtCia=L1")
+        Assert.Equal(Net.HttpStatusCode.OK, R.St)
+        Assert.Contains("Usuario o contraseña incorrectos", R.Cpo)
+        Assert.Contains("name='txtPsw'", R.Cpo)
+
+        R = F.Pet("login", "txtUsr=ana&txtPsw=secreta&txtSuc=L1&txtCia=ZZ")
+        Assert.Contains("Compañia 'ZZ' no existe", R.Cpo)
+    End Sub
+
+End Class
