@@ -305,7 +305,7 @@ SELECT * FROM @TblFin Estd  " _
                                       , ByRef Ierr As Exception) As DataTable
 
         Dim ldaDat = New SqlDataAdapter()
-        Dim ldtb = New DataTable()
+        Dim ldtb = New DataTable("GE_Clt")
 
         Dim Clt_BSC = Clt.Trim
         Dim scmCmd = String.Format("SELECT Clt
@@ -358,7 +358,7 @@ WHERE (Clt = @Clt)")
     Public Shared Function DT_Clts_Obt(Ierr As Exception) As DataTable
 
         Dim ldaDat = New SqlDataAdapter()
-        Dim ldtb = New DataTable()
+        Dim ldtb = New DataTable("GE_Clt")
 
         Dim scmCmd = String.Format("SELECT Clt
 , CASE ClsClt
@@ -408,7 +408,7 @@ FROM GE_Clt Clt")
                                       , ByRef Ierr As Exception) As DataTable
 
         Dim ldaDat = New SqlDataAdapter()
-        Dim ldtb = New DataTable()
+        Dim ldtb = New DataTable("GE_Clt")
 
         Dim Nom_BSC = FltNom.Trim
         Dim scmCmd = String.Format("SELECT Clt

@@ -1174,7 +1174,7 @@ Public Class DMXML
                         .Flush()
 
                         ms.Position = 0
-                        Using stream As New StreamReader(ms)
+                        Using stream As New StreamReader(ms, System.Text.Encoding.GetEncoding(Enc))
                             SqlTmp = stream.ReadToEnd
                         End Using
 
@@ -1675,7 +1675,7 @@ Public Class DMXML
 
                     .WriteStartElement("Cmus")
 
-                    For Each dtrChild As Data.DataRow In dtrPrd.GetChildRows(Ds.Relations("False"))
+                    For Each dtrChild As Data.DataRow In dtrPrd.GetChildRows(Ds.Relations("FKPrd_Cmu"))
                         .WriteStartElement("Cmu")
                         .WriteElementString("Cmu", dtrChild("Cmu").ToString)    ' Allow for NULL data.
                         .WriteElementString("NomCmu", dtrChild("NomCmu").ToString)    ' Allow for NULL data.
@@ -1742,7 +1742,7 @@ Public Class DMXML
                 .Flush()
 
                 ms.Position = 0
-                Using stream As New StreamReader(ms)
+                Using stream As New StreamReader(ms, System.Text.Encoding.GetEncoding(Enc))
                     SqlTmp = stream.ReadToEnd
                 End Using
 

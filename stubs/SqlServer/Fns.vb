@@ -88,7 +88,7 @@ Public Module Fns
         Return Esc("SELECT Prc.PrcEln1 FROM GE_Prc Prc
                     INNER JOIN GE_VigPrc Vig ON Vig.Lprc = Prc.Lprc AND Vig.SucPrc = Prc.SucPrc AND Vig.StmVig = Prc.StmVig
                     WHERE Prc.Prd = $1 AND Prc.UmPrc = $2 AND Prc.Lprc = $4 AND Prc.SucPrc = $5
-                      AND Prc.StmVig <= $3 AND (Vig.StmExp IS NULL OR Vig.StmExp >= $3)
+                      AND Prc.StmVig <= $3 AND Vig.StmExp >= $3
                     ORDER BY Prc.StmVig DESC LIMIT 1", Prd, Um, FchSql(F), Lprc, Suc)
     End Function
 

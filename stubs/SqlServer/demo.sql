@@ -84,8 +84,8 @@ INSERT INTO GE_DscEtd VALUES ('CRT', 'P001', 'EN', 'Medium roast ground coffee')
 -- Precios: lista 01 vigente desde hace un año; el café tiene 10% de descuento
 INSERT INTO GE_Lprc VALUES ('01', 'Precio público', 'MXN', 3, 1)
 INSERT INTO GE_Lprc VALUES ('02', 'Mayoreo', 'MXN', 3, 1)
-INSERT INTO GE_VigPrc VALUES ('01', '01', date('now', 'start of year', '-1 year'), NULL)
-INSERT INTO GE_VigPrc VALUES ('02', '01', date('now', 'start of year', '-1 year'), NULL)
+INSERT INTO GE_VigPrc VALUES ('01', '01', date('now', 'start of year', '-1 year'), '2099-12-31')
+INSERT INTO GE_VigPrc VALUES ('02', '01', date('now', 'start of year', '-1 year'), '2099-12-31')
 INSERT INTO GE_Prc VALUES ('01', '01', 'P001', 'UND', '', date('now', 'start of year', '-1 year'), 89.50, 10)
 INSERT INTO GE_Prc VALUES ('01', '01', 'P001', 'CAJ', '', date('now', 'start of year', '-1 year'), 1020.00, 0)
 INSERT INTO GE_Prc VALUES ('01', '01', 'P002', 'UND', '', date('now', 'start of year', '-1 year'), 32.00, 0)
@@ -106,7 +106,7 @@ SELECT date('now', 'start of month', (-n) || ' months'), date('now', 'start of m
   FROM (SELECT -1 n UNION ALL SELECT 0 UNION ALL SELECT 1 UNION ALL SELECT 2 UNION ALL SELECT 3 UNION ALL SELECT 4 UNION ALL SELECT 5
         UNION ALL SELECT 6 UNION ALL SELECT 7 UNION ALL SELECT 8 UNION ALL SELECT 9 UNION ALL SELECT 10 UNION ALL SELECT 11 UNION ALL SELECT 12 UNION ALL SELECT 13) Mes
 
--- Ventas de los últimos 4 meses (días 1, 8 y 15 de cada mes y los últimos 3 días) y compras al inicio de cada mes
+-- Ventas de los últimos 4 meses (días 1, 8 y 15 de cada mes y los últimos 3 días) y compras el día 2 de cada mes
 INSERT INTO GE_HstClt
 SELECT Suc.Cia, Suc.Suc, Prd.Prd, 2, 'FAC', Dia.F, 'MXN', 'UND', (Prd.n + Dia.d) % 7 + 1, ((Prd.n + Dia.d) % 7 + 1) * Prd.Prc, 0, 0, 'C001'
   FROM (SELECT 'P001' Prd, 1 n, 89.5 Prc UNION ALL SELECT 'P002', 2, 32 UNION ALL SELECT 'P003', 3, 45.9 UNION ALL SELECT 'P004', 4, 28.75) Prd,
@@ -117,7 +117,7 @@ SELECT Suc.Cia, Suc.Suc, Prd.Prd, 2, 'FAC', Dia.F, 'MXN', 'UND', (Prd.n + Dia.d)
          UNION ALL SELECT date('now', '-1 days'), 1 UNION ALL SELECT date('now', '-2 days'), 2 UNION ALL SELECT date('now', '-3 days'), 3) Dia
  WHERE Dia.F <= date('now')
 INSERT INTO GE_HstPvd
-SELECT Suc.Cia, Suc.Suc, Prd.Prd, 3, 'FCP', date('now', 'start of month', '-' || m.m || ' months'), 'MXN', 'UND', 20 + Prd.n, (20 + Prd.n) * Prd.Cst, 0, 0, 0, 'V001'
+SELECT Suc.Cia, Suc.Suc, Prd.Prd, 3, 'FCP', date('now', 'start of month', '-' || m.m || ' months', '+1 days'), 'MXN', 'UND', 20 + Prd.n, (20 + Prd.n) * Prd.Cst, 0, 0, 0, 'V001'
   FROM (SELECT 'P001' Prd, 1 n, 60 Cst UNION ALL SELECT 'P002', 2, 20 UNION ALL SELECT 'P003', 3, 30 UNION ALL SELECT 'P004', 4, 18) Prd,
        (SELECT '01' Cia, '01' Suc UNION ALL SELECT '02', '02') Suc,
        (SELECT 0 m UNION ALL SELECT 1 UNION ALL SELECT 2 UNION ALL SELECT 3) m
