@@ -256,6 +256,7 @@ Partial Public Class Rut
                 r.CFG.BD_PswBD = LloSim.EncryptData(r.PmtDic("txtPswBD"))
             Catch ex As Exception
                 RspHTTP_Escr2GZip(Ctx, HTML_EncBody("CfgGrd", HTML_AlertErr(ex, section)), "text/html")
+                Exit Sub
             End Try
 
             'Consulta de precio
@@ -266,6 +267,7 @@ Partial Public Class Rut
                 r.CFG.CslPrc_MosDct = IIf(r.PmtDic.ContainsKey("chkMosDct"), True, False)
             Catch ex As Exception
                 RspHTTP_Escr2GZip(Ctx, HTML_EncBody("CfgGrd", HTML_AlertErr(ex, section)), "text/html")
+                Exit Sub
             End Try
 
             'F4
@@ -277,6 +279,7 @@ Partial Public Class Rut
                 r.CFG.F4_LCiaAut = r.PmtDic("LCiaAut_F4")
             Catch ex As Exception
                 RspHTTP_Escr2GZip(Ctx, HTML_EncBody("CfgGrd", HTML_AlertErr(ex, section)), "text/html")
+                Exit Sub
             End Try
 
             'Ejecutable
@@ -285,6 +288,7 @@ Partial Public Class Rut
                 r.CFG.RutLat = System.Web.HttpUtility.HtmlEncode(r.PmtDic("txtRutLat"))
             Catch ex As Exception
                 RspHTTP_Escr2GZip(Ctx, HTML_EncBody("CfgGrd", HTML_AlertErr(ex, section)), "text/html")
+                Exit Sub
             End Try
 
             'Ventas
@@ -294,6 +298,7 @@ Partial Public Class Rut
                 r.CFG.CslVtas_OpDoc = r.PmtDic("OpDoc_CslVtas")
             Catch ex As Exception
                 RspHTTP_Escr2GZip(Ctx, HTML_EncBody("CfgGrd", HTML_AlertErr(ex, section)), "text/html")
+                Exit Sub
             End Try
 
             'Resumen gerencial
@@ -307,6 +312,7 @@ Partial Public Class Rut
                 r.CFG.RsmGrcl_SmbPsn = r.PmtDic("SmbPsn_RsmGrcl")
             Catch ex As Exception
                 RspHTTP_Escr2GZip(Ctx, HTML_EncBody("CfgGrd", HTML_AlertErr(ex, section)), "text/html")
+                Exit Sub
             End Try
 
             r.CFG.Sz()

@@ -33,7 +33,7 @@ Public Class frmDalrenixSvcW
     ''' <param name="Context">Contexto de la transacción</param>
     ''' <param name="LoginIfo">Datos del usuario que realiza login</param>
     ''' <returns>El valor que indica si existe sesión</returns>
-    Public Function EsSsnVld(Context As HttpListenerContext, ByRef LoginIfo As LoginInfo, r As RutArg) As Boolean
+    Public Shared Function EsSsnVld(Context As HttpListenerContext, ByRef LoginIfo As LoginInfo, r As RutArg) As Boolean
 
         Dim Mtd_Nom As String
         Dim Rsp As System.Net.HttpStatusCode

@@ -35,4 +35,25 @@ Public Class LoginTests
         Assert.Contains("Compañia 'ZZ' no existe", R.Cpo)
     End Sub
 
+    <Fact>
+    Public Sub LoginAuth_DaElIdDeSesionOErrorXML()
+        Dim R = F.Pet("loginauth?Cia=L1&Suc=L1&Usr=ana&Psw=secreta")
+        Dim Id = Text.RegularExpressions.Regex.Match(R.Cpo, "<id>(.+)</id>").Groups(1).Value
+        Assert.Equal("Ana Login", CType(F.Ssn(Id), LoginInfo).NomUsr)
+
+        Assert.Contains("Usuario o contraseña incorrectos", F.Pet("loginauth?Cia=L1&Suc=L1&Usr=ana&Psw=mala").Cpo)
+        Assert.Contains("Parámetros incorrectos o vacios", F.Pet("loginauth?Cia=L1&Suc=L1&Usr=ana").Cpo)
+    End Sub
+
+    <Fact>
+    Public Sub LogOut_TerminaLaSesion_LogOutDlgPregunta()
+        Dim Id = F.Ssn_Abr("luis", "L1", "L1")
+        Assert.Contains("¿Terminar la sesión?", F.Pet("logoutdlg", IDSsn:=Id).Cpo)
+
+        Dim R = F.Pet("logout", "UsrLog=luis", Id)
+        Assert.Contains("Sesión finalizada para <strong>Usuario luis</strong>", R.Cpo)
+        Assert.False(F.Ssn.ContainsKey(Id))
+        Assert.Contains("Sesión finalizada para <strong>Usuario</strong>", F.Pet("logout", IDSsn:=Id).Cpo)
+    End Sub
+
 End Class
