@@ -538,9 +538,9 @@ Module Gen
         rndQR.Draw(bmp, qrRes.Matrix)
         Using m As New IO.MemoryStream()
             rndQR.WriteToStream(qrRes.Matrix, Gma.QrCodeNet.Encoding.Windows.Render.ImageFormatEnum.JPEG, m)
-            Using b As New Bitmap(m)
-                b.Save(m, System.Drawing.Imaging.ImageFormat.Png)
-                Return Convert.ToBase64String(m.ToArray())
+            Using b As New Bitmap(m), p As New IO.MemoryStream()
+                b.Save(p, System.Drawing.Imaging.ImageFormat.Png)
+                Return Convert.ToBase64String(p.ToArray())
             End Using
         End Using
 

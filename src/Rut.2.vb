@@ -593,7 +593,7 @@ Partial Public Class Rut
 
     Public Sub PrcCslObt(ByVal Ctx As HttpListenerContext, r As RutArg)
 
-        Dim ContTyp As String = ""
+        Dim ContTyp As String = "text/html"
         Dim DtPrc As DataTable
         Dim Culture As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
         Dim Tmp As String

@@ -91,6 +91,7 @@ Public Class BdSql
         If String.IsNullOrEmpty(Dcl) Then Return Nothing
         Dim D = Dcl.ToUpperInvariant
         If D = "INTEGER" OrElse D = "REAL" OrElse D = "TEXT" OrElse D = "BLOB" Then Return Nothing
+        If D.Contains("DATE") Then Return GetType(Date)
         If D.Contains("CHAR") OrElse D.Contains("TEXT") OrElse D.Contains("SYSNAME") Then Return GetType(String)
         If D.Contains("BIGINT") Then Return GetType(Long)
         If D.Contains("INT") Then Return GetType(Integer)
@@ -110,7 +111,7 @@ Public Class BdSql
             Case "DECIMAL", "NUMERIC", "MONEY", "SMALLMONEY", "FLOAT", "REAL"
                 Return Bas.ToLowerInvariant & " REAL" & TipTs.Substring(Bas.Length)
             Case "DATETIME", "DATE", "SMALLDATETIME", "DATETIME2"
-                Return "datetime"
+                Return "datetime TEXT"
             Case Else
                 Return TipTs
         End Select
