@@ -542,7 +542,7 @@ Partial Public Class Rut
         If r.Ssn.ContainsKey(ID) Then
             Lcs = XML_EstdObt(Prd, FchDes, FchHas, Suc, Mon, OpDocCmp, OpDocVta, LCia, EsAtr, NoUsarEqu, "iso-8859-1")
         Else
-            XML_Err("Sesión invalida.")
+            Lcs = XML_Err("Sesión invalida.")
         End If
 
 
