@@ -68,7 +68,10 @@ Partial Public Class Rut 'RutApp
         If Not String.IsNullOrEmpty(Prd) Then
             ' Prd is passed both as its trimmed copy and as itself, so any change this call makes
             ' to Prd is the code that DS_F4 and the rest of the page use.
-            DMWeb.PrdxEqu_Bsc(Prd.Trim, Prd, ExcSys) : If ExcSys IsNot Nothing Then HtmlTitu = HtmlTitu & GenHTML.HTML_AlertErr(ExcSys, "Equ")
+            Dim PrdTcl As String = Prd.Trim
+            DMWeb.PrdxEqu_Bsc(PrdTcl, Prd, ExcSys) : If ExcSys IsNot Nothing Then HtmlTitu = HtmlTitu & GenHTML.HTML_AlertErr(ExcSys, "Equ")
+            ' Un código que no existe se consulta tal como se tecleó, para avisar que no se encontró
+            If String.IsNullOrEmpty(Prd) Then Prd = PrdTcl
 
             'PRODUCTO
             DsF4 = DMWeb.DS_F4(Prd, Ssn, Cia, ExcSys) : If ExcSys IsNot Nothing Then HtmlTitu = HtmlTitu & GenHTML.HTML_AlertErr(ExcSys, "F4_DS")
