@@ -263,7 +263,7 @@ Partial Public Class DMWeb
             Ierr = ex
         End Try
 
-        Return Nothing
+        Return TblConDat
     End Function
 
 #End Region

@@ -1060,7 +1060,7 @@ Module GenHTML
                 Dat &= vbCrLf
             Next
             HTML_PrepDat(Context, Dat, NomArchDat)
-            Enc.AppendFormat("<a class='btn btn-default' href={0}>Exportar datos mesuales</a>", rutArd & "dat?a=" & NomArchDat)
+            Enc.AppendFormat("<a class='btn btn-default' href={0}>Exportar datos mesuales</a>", rutArd & "_Dat?a=" & NomArchDat)
             Enc.AppendLine(HTML_CslVtaSuc_Grf_Obt(DTDat, DTMnt, arrLbls, CStr(SelCntMnt), htmPrcFmt, ExpMntMil, CntDec))
 
         Else

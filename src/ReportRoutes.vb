@@ -2,8 +2,8 @@ Imports System.Globalization
 Imports System.Net
 Imports SD = System.Data
 
-Partial Public Class ReportRoutes
-  Public Sub ProductSalesPage(Ctx As HttpListenerContext, r As RutArg)
+Partial Public Class Rut
+  Public Sub VtaPerPrd(Ctx As HttpListenerContext, r As RutArg)
     ''Ventas por período de productos
     Dim Inf As LoginInfo = Nothing
     Dim wFchDes As String
@@ -99,7 +99,7 @@ Partial Public Class ReportRoutes
     RspHTTP_Escr2GZip(Ctx, sbRsp.ToString)
   End Sub
 
-  Public Sub ProductSalesParamsPage(Ctx As HttpListenerContext, r As RutArg)
+  Public Sub VtaPerPrdPmt(Ctx As HttpListenerContext, r As RutArg)
     '' Ventas
     Dim ex As Exception = Nothing
     Dim QSVtas As String
@@ -179,7 +179,7 @@ Partial Public Class ReportRoutes
     End Try
   End Sub
 
-  Public Sub BranchSalesPage(Ctx As HttpListenerContext, r As RutArg)
+  Public Sub VtaPerSuc(Ctx As HttpListenerContext, r As RutArg)
     ''Ventas por período de productos
     Dim Inf As LoginInfo = Nothing
     Dim wFchDes As String
@@ -281,7 +281,7 @@ Partial Public Class ReportRoutes
     RspHTTP_Escr2GZip(Ctx, sbRsp.ToString)
   End Sub
 
-  Public Sub BranchSalesParamsPage(Ctx As HttpListenerContext, r As RutArg)
+  Public Sub VtaPerSucPmt(Ctx As HttpListenerContext, r As RutArg)
     ''Ventas por período de productos
     Dim ex As Exception = Nothing
     Dim wAccion As String

@@ -654,7 +654,7 @@ Partial Public Class Rut
         If Not exBD Is Nothing Then
             sb.AppendLine(GenHTML.HTML_AlertErr(exBD, "CtgPrd"))
         ElseIf dt.Rows.Count > 0 Then
-            GenHTML.HTML_CtgPrd2(Ctx, dt, Vfot, r.IDSsn, 128, 128)
+            sb.AppendLine(GenHTML.HTML_CtgPrd(dt, 128, 128))
         Else
             ' An empty result shows a warning rather than an empty catalogue.
             sb.AppendLine(GenHTML.HTML_AlertWarn("No hay datos"))
