@@ -2116,7 +2116,7 @@ Module GenHTML
                                                       BkClr.R, BkClr.G, BkClr.B,
                                                       FoClr.R, FoClr.G, FoClr.B)
                     Cde.AppendLine(String.Format("<div class='flexitem' style='{0}'>", sty))
-                    Cde.AppendLine(String.Format("<a class='btn btn-default' style='{0}' href='{1}MsaCta?Msa={2}' >{3}</a>", sty, strRutAbsBcd, strMsa, nomMsa))
+                    Cde.AppendLine(String.Format("<a class='btn btn-default' style='{0}' href='{1}VD_MsaCta?Msa={2}' >{3}</a>", sty, strRutAbsBcd, strMsa, nomMsa))
 
                     'Cliente asignado
                     If drw("CntCta") > 0 Then
@@ -2171,7 +2171,7 @@ Module GenHTML
             For Each fila As DataRow In DTCta.Rows
                 MsaAct = CStr(fila("Msa"))
                 IdDocAct = CStr(fila("IdDoc"))
-                Cde.AppendLine(String.Format("<a href='{0}MsaCta?Msa={1}&IdDoc={2}'>{3}</a>&nbsp;", strRutAbsBcd, MsaAct, IdDocAct, i))
+                Cde.AppendLine(String.Format("<a href='{0}VD_MsaCta?Msa={1}&IdDoc={2}'>{3}</a>&nbsp;", strRutAbsBcd, MsaAct, IdDocAct, i))
                 i += 1
             Next
             Cde.AppendLine("</div>")

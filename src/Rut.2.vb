@@ -549,20 +549,15 @@ Partial Public Class Rut
         RspHTTP_Escr2GZip(Ctx, Lcs, "text/xml", HttpStatusCode.OK, True)
     End Sub
 
-    Public Sub Img_Pro(ByRef context As HttpListenerContext, ByVal Pth As String)
+    Public Sub GetImg(ByRef context As HttpListenerContext, ByVal r As RutArg)
 
-        Dim FilNam, Dir, Arch As String
+        Dim Arch As String
 
-
-        FilNam = DerDe(Pth, "/"c)
-
-        Dir = IzqDe(Pth, "/"c)
-
-        Arch = System.IO.Path.Combine(System.IO.Path.Combine(My.Application.Info.DirectoryPath, "Img"), System.Web.HttpUtility.UrlDecode(FilNam))
+        Arch = System.IO.Path.Combine(r.PmtDic("Pth"), r.PmtDic("Img"))
 
         If IO.File.Exists(Arch) Then
 
-            Using bmp As New Bitmap(Arch)
+            Using Fs = IO.File.OpenRead(Arch), bmp As New Bitmap(Fs)
 
                 Using MR As New IO.MemoryStream()
                     bmp.Save(MR, System.Drawing.Imaging.ImageFormat.Png)
@@ -638,6 +633,14 @@ Partial Public Class Rut
     Public Sub Upload_Pro(ByRef Ctx As HttpListenerContext, r As RutArg)
 
         Dim Dst As String = r.PmtDic("Dst")
+
+        'Los archivos recibidos quedaron en la carpeta temporal (Multipart_Pro); se pasan a Dst
+        For Each PmtAct In r.PmtDic
+            If IO.File.Exists(PmtAct.Value) AndAlso IO.Path.GetDirectoryName(PmtAct.Value) = IO.Path.Combine(IO.Path.GetTempPath, "DalrenixUpload") Then
+                IO.File.Copy(PmtAct.Value, IO.Path.Combine(Dst, IO.Path.GetFileName(PmtAct.Value)), True)
+                IO.File.Delete(PmtAct.Value)
+            End If
+        Next
 
     End Sub
 

@@ -308,15 +308,44 @@ Public Class frmDalrenixSvcW
         Return False
 
     End Function
+    ''' <summary>
+    ''' Lee un cuerpo multipart/form-data: los campos van al diccionario y cada archivo se guarda en la carpeta
+    ''' temporal DalrenixUpload, con la ruta guardada bajo el nombre de su campo.
+    ''' </summary>
     Private Function Multipart_Pro(Rdr As IO.StreamReader) As Dictionary(Of String, String)
 
+        Dim dicPmt As New Dictionary(Of String, String)
+        Dim Lat1 As Encoding = Encoding.GetEncoding(28591) 'Un caracter por byte: los índices del texto son los del cuerpo
+        Dim Txt As String
+
         Using Rd As IO.StreamReader = Rdr
-            Do Until Rd.EndOfStream
-                Rd.ReadLine()
-            Loop
+            Using Ms As New MemoryStream
+                Rd.BaseStream.CopyTo(Ms)
+                Txt = Lat1.GetString(Ms.ToArray)
+            End Using
         End Using
 
-        Return Nothing
+        Dim DirTmp As String = Path.Combine(Path.GetTempPath, "DalrenixUpload")
+        Directory.CreateDirectory(DirTmp)
+
+        'La primera línea es el separador de las partes
+        For Each Prt In Txt.Split({IzqDe(Txt, vbCr)}, StringSplitOptions.None)
+            Dim FinEnc = Prt.IndexOf(vbCrLf & vbCrLf)
+            If FinEnc < 0 Then Continue For
+            Dim Enc = Prt.Substring(0, FinEnc)
+            Dim Cnt = Prt.Substring(FinEnc + 4, Math.Max(0, Prt.Length - FinEnc - 6))
+            Dim Nom = RegularExpressions.Regex.Match(Enc, "name=""([^""]*)""").Groups(1).Value
+            Dim NomArch = RegularExpressions.Regex.Match(Enc, "filename=""([^""]*)""")
+            If NomArch.Success Then
+                Dim Arch As String = Path.Combine(DirTmp, Path.GetFileName(NomArch.Groups(1).Value.Replace("\", "/")))
+                File.WriteAllBytes(Arch, Lat1.GetBytes(Cnt))
+                dicPmt(Nom) = Arch
+            Else
+                dicPmt(Nom) = Encoding.UTF8.GetString(Lat1.GetBytes(Cnt))
+            End If
+        Next
+
+        Return dicPmt
 
     End Function
     Private Sub Sal()
@@ -407,7 +436,7 @@ Public Class frmDalrenixSvcW
             'Verifica si existe una sesión en las Cookies, si existe la obtiene
             IDSsn = IDSsn_Cookie_Obt(context)
 
-            If EsArch_Chk(Req.Url.PathAndQuery, NomArch, RspWeb) Then
+            If EsArch_Chk(Req.Url.AbsolutePath, NomArch, RspWeb) Then
                 If RspWeb = HttpStatusCode.OK Then
                     Arch_Pro(context, NomArch)
                     Exit Sub

@@ -43,6 +43,8 @@ Public Class FrmTests
             Assert.False(Frm.mnuIniSvcW.Enabled)
             Assert.True(Frm.ctxDetSvcW.Enabled)
             Assert.Contains("Servidor Web Dalrenix", Get_(Url))
+            Assert.Contains(".TitAzl", Get_(Url & "www/css/Base.css"))
+            Assert.Contains("<h1>Debug</h1>", Get_(Url & "_Dbg?f=a.png"))
 
             'Detrás de la licencia la ruta no corre: la sesión sigue abierta
             Frm.Ssn("s1") = New LoginInfo("u1", "Uno", "01", "01", True)

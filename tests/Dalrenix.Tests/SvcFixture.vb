@@ -14,11 +14,12 @@ Public Class SvcFixture
     Public ReadOnly Url As String
     Public ReadOnly NomArchCFG As String = Path.Combine(Path.GetDirectoryName(GetType(Rut).Assembly.Location), "CFG.xml")
     Public CFG As Cfg
+    Public ReadOnly Dir As String
     Private ReadOnly WS As DalrenixWS
     Private ReadOnly PrcSql As Process
 
     Public Sub New()
-        Dim Dir = Path.GetDirectoryName(NomArchCFG)
+        Dir = Path.GetDirectoryName(NomArchCFG)
         While Not File.Exists(Path.Combine(Dir, "Dalrenix.sln"))
             Dir = Path.GetDirectoryName(Dir)
         End While
@@ -47,7 +48,10 @@ Public Class SvcFixture
         Dim Pmt As Dictionary(Of String, String)
         Dim Pth As String = Pth_Obt(Req.RawUrl)
 
-        If Req.HttpMethod = "POST" Then
+        If Req.HttpMethod = "POST" AndAlso ContentType_Obt(Req.ContentType) = "multipart/form-data" Then
+            Dim Frm = Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(frmDalrenixSvcW))
+            Pmt = GetType(frmDalrenixSvcW).GetMethod("Multipart_Pro", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Frm, {New StreamReader(Req.InputStream)})
+        ElseIf Req.HttpMethod = "POST" Then
             Using Rdr As New StreamReader(Req.InputStream, Req.ContentEncoding)
                 Pmt = DicPmt_Obt(Rdr.ReadToEnd)
             End Using
