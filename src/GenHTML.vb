@@ -8,6 +8,9 @@ Imports System.Text
 
 Module GenHTML
 
+    ' Las respuestas van en el código de página ANSI de Windows (Latin-1); en Mono Encoding.Default es UTF-8 o ASCII
+    Private ReadOnly EncRsp As Encoding = Encoding.GetEncoding(1252)
+
     Public Enum MnuID As Integer
         Ninguno = 0
         Inicio = 1
@@ -2745,7 +2748,7 @@ Module GenHTML
         ' Get a response stream and write the response to it.
         Try
             responseString = Txt
-            buffer = System.Text.Encoding.Default.GetBytes(responseString)
+            buffer = EncRsp.GetBytes(responseString)
             context.Response.OutputStream.Write(buffer, 0, buffer.Length)
             context.Response.StatusCode = HttpStatusCode.NotFound
             ' You must close the output stream.
@@ -2763,7 +2766,7 @@ Module GenHTML
         ' Get a response stream and write the response to it.
         Try
             responseString = CStr(EsOk)
-            buffer = System.Text.Encoding.Default.GetBytes(responseString)
+            buffer = EncRsp.GetBytes(responseString)
             context.Response.OutputStream.Write(buffer, 0, buffer.Length)
             context.Response.StatusCode = HttpStatusCode.OK
             ' You must close the output stream.
@@ -2781,7 +2784,7 @@ Module GenHTML
         ' Get a response stream and write the response to it.
         Try
             responseString = CStr(Rsp)
-            buffer = System.Text.Encoding.Default.GetBytes(responseString)
+            buffer = EncRsp.GetBytes(responseString)
             context.Response.OutputStream.Write(buffer, 0, buffer.Length)
             context.Response.StatusCode = HttpStatusCode.OK
             ' You must close the output stream.
@@ -2798,7 +2801,7 @@ Module GenHTML
         Dim buffer As Byte()
         ' Get a response stream and write the response to it.
         Try
-            buffer = System.Text.Encoding.Default.GetBytes(Txt)
+            buffer = EncRsp.GetBytes(Txt)
             context.Response.OutputStream.Write(buffer, 0, buffer.Length)
             context.Response.StatusCode = HttpStatusCode.OK
             ' You must close the output stream.
@@ -2816,7 +2819,7 @@ Module GenHTML
         Dim buffer As Byte()
         ' Get a response stream and write the response to it.
         Try
-            buffer = System.Text.Encoding.Default.GetBytes(Txt)
+            buffer = EncRsp.GetBytes(Txt)
             context.Response.ContentType = ContentType
             context.Response.OutputStream.Write(buffer, 0, buffer.Length)
             context.Response.StatusCode = HttpStatusCode.OK
@@ -2846,7 +2849,7 @@ Module GenHTML
     Public Sub RspHTTP_Escr2GZip(ByRef context As HttpListenerContext, Txt As String, Optional ByVal ContentType As String = "text/html", Optional StHttp As HttpStatusCode = HttpStatusCode.OK, Optional CrrStrm As Boolean = True)
         Dim buffer As Byte()
         ' Get a response stream and write the response to it.
-        buffer = System.Text.Encoding.Default.GetBytes(Txt)
+        buffer = EncRsp.GetBytes(Txt)
         Try
             If EsSop_GZip(context) Then
                 'Compress data 

@@ -88,7 +88,7 @@ Public Class SvcFixture
             HttpRsp = CType(ex.Response, HttpWebResponse)
         End Try
         Using HttpRsp
-            Using Rdr As New StreamReader(HttpRsp.GetResponseStream, Encoding.Default)
+            Using Rdr As New StreamReader(HttpRsp.GetResponseStream, Encoding.GetEncoding(1252))
                 Return New Rsp With {.St = HttpRsp.StatusCode, .Cpo = Rdr.ReadToEnd, .Hdr = HttpRsp.Headers}
             End Using
         End Using
