@@ -555,8 +555,8 @@ Public Class frmDalrenixSvcW
     Private Sub WinMin()
 
         Tray_Set()
+        ShowInTaskbar = False 'Antes de minimizar: en Mono, cambiarlo en una ventana minimizada la bloquea
         WindowState = FormWindowState.Minimized
-        ShowInTaskbar = False
 
     End Sub
     Private Sub WinRst()

@@ -102,6 +102,15 @@ Public Class FrmTests
             GetType(frmDalrenixSvcW).GetMethod("_Tray_DoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Frm, {Nothing, EventArgs.Empty})
             Assert.Equal(FormWindowState.Normal, Frm.WindowState)
             Assert.True(Frm.Visible)
+
+            'Salir detiene el servidor y cierra la ventana
+            Dim Prto = SvcFixture.PrtoLbr_Obt().ToString
+            Frm.CFG.PrtoSvcW = Prto
+            Frm.ctxIniSvcW.PerformClick()
+            Assert.Contains("Servidor Web Dalrenix", Get_($"http://127.0.0.1:{Prto}/"))
+            Frm.ctxSal.PerformClick()
+            Assert.Throws(Of WebException)(Function() Get_($"http://127.0.0.1:{Prto}/"))
+            Assert.True(Frm.IsDisposed)
         Finally
             Frm.Dispose()
         End Try
