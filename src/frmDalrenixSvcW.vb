@@ -555,8 +555,8 @@ Public Class frmDalrenixSvcW
     Private Sub WinMin()
 
         Tray_Set()
-        ShowInTaskbar = False 'Antes de minimizar: en Mono, cambiarlo en una ventana minimizada la bloquea
         WindowState = FormWindowState.Minimized
+        ShowInTaskbar = False
 
     End Sub
     Private Sub WinRst()
@@ -619,7 +619,7 @@ Public Class frmDalrenixSvcW
 
             If CFG.EsAutoIni Then
                 SvcW_Ini()
-                WinMin()
+                BeginInvoke(New MethodInvoker(AddressOf WinMin)) 'Ya mostrada: en Mono, minimizar dentro de Load bloquea la ventana
             Else
                 WinRst()
             End If
