@@ -62,56 +62,11 @@ Public Module Tkn
                 i = If(f < 0, n, f + 2)
             ElseIf c = "'"c OrElse ((c = "N"c OrElse c = "n"c) AndAlso i + 1 < n AndAlso Sql(i + 1) = "'"c) Then
                 If c <> "'"c Then i += 1
-                Dim Ini = i
-                i += 1
-                Do
-                    If i >= n Then Throw New Exception("Unclosed quotation mark after the character string.")
-                    If Sql(i) = "'"c Then
-                        If i + 1 < n AndAlso Sql(i + 1) = "'"c Then
-                            i += 2
-                        Else
-                            i += 1
-                            Exit Do
-                        End If
-                    Else
-                        i += 1
-                    End If
-                Loop
-                L.Add(New Tok(TipTok.Cad, Sql.Substring(Ini, i - Ini)))
-            ElseIf c = "["c Then
-                Dim Sb As New StringBuilder
-                i += 1
-                Do
-                    If i >= n Then Throw New Exception("Unclosed bracketed identifier.")
-                    If Sql(i) = "]"c Then
-                        If i + 1 < n AndAlso Sql(i + 1) = "]"c Then
-                            Sb.Append("]"c) : i += 2
-                        Else
-                            i += 1
-                            Exit Do
-                        End If
-                    Else
-                        Sb.Append(Sql(i)) : i += 1
-                    End If
-                Loop
-                L.Add(New Tok(TipTok.Idq, """" & Sb.ToString.Replace("""", """""") & """"))
-            ElseIf c = """"c Then
-                Dim Ini = i
-                i += 1
-                Do
-                    If i >= n Then Throw New Exception("Unclosed quoted identifier.")
-                    If Sql(i) = """"c Then
-                        If i + 1 < n AndAlso Sql(i + 1) = """"c Then
-                            i += 2
-                        Else
-                            i += 1
-                            Exit Do
-                        End If
-                    Else
-                        i += 1
-                    End If
-                Loop
-                L.Add(New Tok(TipTok.Idq, Sql.Substring(Ini, i - Ini)))
+                Dim Txt = Entre(Sql, i, "'"c, "'"c)
+                L.Add(New Tok(TipTok.Cad, "'" & Txt.Replace("'", "''") & "'"))
+            ElseIf c = "["c OrElse c = """"c Then
+                Dim Txt = Entre(Sql, i, c, If(c = "["c, "]"c, """"c))
+                L.Add(New Tok(TipTok.Idq, """" & Txt.Replace("""", """""") & """"))
             ElseIf c = "@"c Then
                 Dim Ini = i
                 i += 1
@@ -149,6 +104,25 @@ Public Module Tkn
             End If
         End While
         Return L
+    End Function
+
+    ''' <summary>Texto entre comillas (o corchetes) desde Ini; el cierre doble es literal. Deja i después del cierre</summary>
+    Private Function Entre(Sql As String, ByRef i As Integer, Abr As Char, Cie As Char) As String
+        Dim Sb As New StringBuilder
+        i += 1
+        Do
+            If i >= Sql.Length Then Throw New Exception($"Unclosed {Abr} after the character string.")
+            If Sql(i) = Cie Then
+                If i + 1 < Sql.Length AndAlso Sql(i + 1) = Cie Then
+                    Sb.Append(Cie) : i += 2
+                Else
+                    i += 1
+                    Return Sb.ToString
+                End If
+            Else
+                Sb.Append(Sql(i)) : i += 1
+            End If
+        Loop
     End Function
 
     ''' <summary>Arma el texto de una lista de símbolos</summary>
