@@ -32,7 +32,7 @@ Public Class Lote
     ''' <summary>Borra las tablas temporales de las variables tabla del lote</summary>
     Public Sub Tmps_Brr()
         For Each Tmp In Tmps.Values
-            NoQry($"DROP TABLE IF EXISTS temp.""{Tmp}""", Nothing)
+            NoQry($"DROP TABLE IF EXISTS temp.""{Tmp}""")
         Next
     End Sub
 
@@ -97,7 +97,7 @@ Public Class Lote
             If P(k).Es("TABLE") Then
                 Dim Tmp = Bd.Tmp_Nom(Nom)
                 Dim Defs = P.GetRange(k + 2, Cierre(P, k + 1) - k - 2)
-                NoQry($"CREATE TEMP TABLE ""{Tmp}"" ({ColDefs_Trd(Defs)})", Nothing)
+                NoQry($"CREATE TEMP TABLE ""{Tmp}"" ({ColDefs_Trd(Defs)})")
                 Tmps(Nom) = Tmp
                 Bd.Esq_Act(Tmp)
             Else
@@ -181,7 +181,7 @@ Public Class Lote
         End Using
     End Function
 
-    Private Function NoQry(Sql As String, Pmt As Object) As Integer
+    Private Function NoQry(Sql As String) As Integer
         Using Cmd = Bd.Cnx.CreateCommand
             Cmd.CommandText = Sql
             Return Cmd.ExecuteNonQuery
@@ -193,7 +193,7 @@ Public Class Lote
         If S(1).Es("TABLE") Then
             Dim Nom = S(2).Nom
             Dim iPar = S.FindIndex(Function(t) t.Es("("))
-            NoQry($"CREATE TABLE ""{Nom}"" ({ColDefs_Trd(S.GetRange(iPar + 1, Cierre(S, iPar) - iPar - 1))})", Nothing)
+            NoQry($"CREATE TABLE ""{Nom}"" ({ColDefs_Trd(S.GetRange(iPar + 1, Cierre(S, iPar) - iPar - 1))})")
             Dim ColsFch As New List(Of String)
             Using Cmd = Bd.Cnx.CreateCommand
                 Cmd.CommandText = $"PRAGMA table_info(""{Nom}"")"
@@ -206,7 +206,7 @@ Public Class Lote
             If ColsFch.Count > 0 Then
                 Dim Asg = String.Join(", ", ColsFch.Select(Function(c) $"""{c}"" = DTCANON(""{c}"")"))
                 For Each Evt In {"INSERT", "UPDATE"}
-                    NoQry($"CREATE TRIGGER ""tg{Evt}_{Nom}"" AFTER {Evt} ON ""{Nom}"" BEGIN UPDATE ""{Nom}"" SET {Asg} WHERE rowid = NEW.rowid; END", Nothing)
+                    NoQry($"CREATE TRIGGER ""tg{Evt}_{Nom}"" AFTER {Evt} ON ""{Nom}"" BEGIN UPDATE ""{Nom}"" SET {Asg} WHERE rowid = NEW.rowid; END")
                 Next
             End If
             Bd.Esq_Act(Nom)
