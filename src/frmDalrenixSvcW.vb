@@ -555,8 +555,8 @@ Public Class frmDalrenixSvcW
     Private Sub WinMin()
 
         Tray_Set()
+        ShowInTaskbar = False 'Antes de minimizar: en Mono, recrear la ventana la devuelve al estado normal
         WindowState = FormWindowState.Minimized
-        ShowInTaskbar = False
 
     End Sub
     Private Sub WinRst()
@@ -606,6 +606,7 @@ Public Class frmDalrenixSvcW
     End Sub
     Private Sub FrmRptEvnSvcW_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
+        If RecreatingHandle Then Exit Sub 'Mono vuelve a lanzar Load al recrear la ventana (ShowInTaskbar)
         Try
             LstIP.Items.Clear()
 
@@ -619,7 +620,7 @@ Public Class frmDalrenixSvcW
 
             If CFG.EsAutoIni Then
                 SvcW_Ini()
-                BeginInvoke(New MethodInvoker(AddressOf WinMin)) 'Ya mostrada: en Mono, minimizar dentro de Load bloquea la ventana
+                BeginInvoke(New MethodInvoker(AddressOf WinMin)) 'Ya mostrada: en Mono, minimizar dentro de Load no la oculta
             Else
                 WinRst()
             End If

@@ -56,7 +56,7 @@ Public Class FrmTests
             Assert.True(Frm.toolIniSvcW.Enabled)
             Assert.Throws(Of WebException)(Function() Get_(Url))
 
-            If Not My.User.IsInRole(ApplicationServices.BuiltInRole.Administrator) Then Return
+            Assert.True(My.User.IsInRole(ApplicationServices.BuiltInRole.Administrator), "Guardar parámetros requiere Administrador")
             Frm.chkEsAutoIni.Checked = True
             Frm.toolGrdCfg.PerformClick()
             Dim G = New Cfg(F.NomArchCFG).Dz
@@ -82,6 +82,29 @@ Public Class FrmTests
             Assert.Contains("Servidor Web Dalrenix", Rsp)
         Finally
             Prc.Kill()
+            F.CFG.Sz()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Ventana_AutoInicioVaALaBandeja_RestaurarLaTrae()
+        Dim Prto = SvcFixture.PrtoLbr_Obt().ToString
+        Dim G = New Cfg(F.NomArchCFG).Dz
+        G.PrtoSvcW = Prto
+        G.EsAutoIni = True
+        G.Sz()
+        Dim Frm = Frm_Abr()
+        Try
+            Application.DoEvents()
+            Assert.False(Frm.ShowInTaskbar)
+            Assert.Contains("Servidor Web Dalrenix", Get_($"http://127.0.0.1:{Prto}/"))
+            Frm.ctxRstr.PerformClick()
+            Application.DoEvents()
+            Assert.True(Frm.ShowInTaskbar)
+            Assert.Equal(FormWindowState.Normal, Frm.WindowState)
+            Frm.ctxDetSvcW.PerformClick()
+        Finally
+            Frm.Dispose()
             F.CFG.Sz()
         End Try
     End Sub
