@@ -47,8 +47,7 @@ Partial Public Class Rut
             ' raises an exception here, before any response is written.
             Fch = r.PmtDic("Fch")
         Else
-            ' Without a posted date the current time of day is used, not midnight.
-            Fch = Now()
+            Fch = Date.Now.Date
         End If
 
         ssHTTPRoot &= "CslRsmGrcl"
@@ -139,7 +138,7 @@ Partial Public Class Rut
         If r.PmtDic.ContainsKey("Fch") Then
             Fch = r.PmtDic("Fch")
         Else
-            Fch = Now()
+            Fch = Date.Now.Date
         End If
 
         ssHTTPRoot &= "CslRsmGrclCmp"
@@ -189,7 +188,7 @@ Partial Public Class Rut
         If r.PmtDic.ContainsKey("Fch") Then
             Fch = r.PmtDic("Fch")
         Else
-            Fch = Now()
+            Fch = Date.Now.Date
         End If
 
         ssHTTPRoot &= "CslRsmGrclVta"
