@@ -538,6 +538,7 @@ Module Gen
         rndQR.Draw(bmp, qrRes.Matrix)
         Using m As New IO.MemoryStream()
             rndQR.WriteToStream(qrRes.Matrix, Gma.QrCodeNet.Encoding.Windows.Render.ImageFormatEnum.JPEG, m)
+            m.Position = 0
             Using b As New Bitmap(m), p As New IO.MemoryStream()
                 b.Save(p, System.Drawing.Imaging.ImageFormat.Png)
                 Return Convert.ToBase64String(p.ToArray())

@@ -539,14 +539,24 @@ Partial Public Class Rut
         End If
 
 
+        Dim Fmt As String
+        Dim CTP As String = "text/xml"
+
+        If r.PmtDic.ContainsKey("Fmt") Then Fmt = r.PmtDic("Fmt") Else Fmt = "XML"
+
         If r.Ssn.ContainsKey(ID) Then
-            Lcs = XML_EstdObt(Prd, FchDes, FchHas, Suc, Mon, OpDocCmp, OpDocVta, LCia, EsAtr, NoUsarEqu, "iso-8859-1")
+            If Fmt.ToUpper = "JSON" Then
+                Lcs = JSON_EstdObt(Prd, FchDes, FchHas, Suc, Mon, OpDocCmp, OpDocVta, LCia, EsAtr, NoUsarEqu)
+                CTP = "application/json"
+            Else
+                Lcs = XML_EstdObt(Prd, FchDes, FchHas, Suc, Mon, OpDocCmp, OpDocVta, LCia, EsAtr, NoUsarEqu, "iso-8859-1")
+            End If
         Else
             Lcs = XML_Err("Sesión invalida.")
         End If
 
 
-        RspHTTP_Escr2GZip(Ctx, Lcs, "text/xml", HttpStatusCode.OK, True)
+        RspHTTP_Escr2GZip(Ctx, Lcs, CTP, HttpStatusCode.OK, True)
     End Sub
 
     Public Sub GetImg(ByRef context As HttpListenerContext, ByVal r As RutArg)
@@ -663,15 +673,15 @@ Partial Public Class Rut
                 $(document).ready(function() {
                     $(""#fltPrds"").structFilter({
                 fields:[
-                    {id:DscPrd, type:""text"", label:""Descripción""}
-                    {id:CatIVA, type:""list"", label:""IVA"",
+                    {id:""DscPrd"", type:""text"", label:""Descripción""},
+                    {id:""CatIVA"", type:""list"", label:""IVA"",
                         list:[
                           {id:""E"", label:""Exento""},
                           {id:""B"", label:""Medio (8%)""},
                           {id:""A"", label:""Full (12%)""}
                         ]
                     }
-                ]
+                ]});});
             </script>
         ")
 

@@ -181,8 +181,11 @@ Public Class ApiTests
 
     <Fact>
     Public Sub EstdObt_ComprasYVentasDelPeriodo()
-        Dim X = Xml($"estdobt?Prd=EQ-A1&FchDes={Mes:yyyyMMdd}&FchHas={Mes.AddMonths(1).AddDays(-1):yyyyMMdd}&Suc=AS&Mon=MXN&OpDocCmp=AP&OpDocVta=AV&LCia=AC")
-        Assert.Contains($"<Estd><PerCtb>{Mes:MM}/{Mes:yyyy}</PerCtb><CntCmp>10.0000</CntCmp><PrcCmp>70.0000</PrcCmp><MntCmp>70.0000</MntCmp><CntVta>5.0000</CntVta><PrcVta>50.0000</PrcVta><MntVta>50.0000</MntVta><Um>UND</Um></Estd>", X)
+        Dim Pmt = $"estdobt?Prd=EQ-A1&FchDes={Mes:yyyy-MM-dd}&FchHas={Mes.AddMonths(1).AddDays(-1):yyyy-MM-dd}&Suc=AS&Mon=MXN&OpDocCmp=AP&OpDocVta=AV&LCia=AC"
+        Assert.Contains($"<Estd><PerCtb>{Mes:MM}/{Mes:yyyy}</PerCtb><CntCmp>10.0000</CntCmp><PrcCmp>70.0000</PrcCmp><MntCmp>70.0000</MntCmp><CntVta>5.0000</CntVta><PrcVta>50.0000</PrcVta><MntVta>50.0000</MntVta><Um>UND</Um></Estd>", Xml(Pmt))
+        Dim J = Assert.Single(Json(Pmt))
+        Assert.Equal(70D, CDec(J("MntCmp")))
+        Assert.Equal(50D, CDec(J("MntVta")))
     End Sub
 
     <Fact>

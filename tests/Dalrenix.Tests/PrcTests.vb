@@ -65,8 +65,19 @@ Public Class PrcTests
     End Sub
 
     <Fact>
-    Public Sub QRTestPmt_MuestraSuPagina()
-        Assert.Contains("<div id=""fltPrds"">", F.Pet("qrtestpmt").Cpo)
+    Public Sub QRTestPmt_FiltroConSuScriptYSusArchivos()
+        Dim R = F.Pet("qrtestpmt").Cpo
+        Assert.Contains("<div id=""fltPrds"">", R)
+        Dim Scr = Text.RegularExpressions.Regex.Match(R, "<script type=""text/javascript"">(.*?)</script>", Text.RegularExpressions.RegexOptions.Singleline).Groups(1).Value
+        Assert.Contains("{id:""DscPrd"", type:""text"", label:""Descripción""},", Scr)
+        Assert.Contains("{id:""CatIVA"", type:""list"", ", Scr)
+        For Each Par In {"{}", "()", "[]"}
+            Assert.Equal(Scr.Count(Function(c) c = Par(0)), Scr.Count(Function(c) c = Par(1)))
+        Next
+        'Cada archivo que nombra la página está junto al programa
+        For Each Arch As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(R, "(?:href|src)='(www/[^']+)'")
+            Assert.True(IO.File.Exists(IO.Path.Combine(F.Dir, "src/bin/Debug/net48", Arch.Groups(1).Value)), Arch.Groups(1).Value)
+        Next
     End Sub
 
 End Class
