@@ -1,5 +1,5 @@
 ' Sustituto de SQL Server: una conexión TDS 7.4 (PRELOGIN sin encriptación, LOGIN7, lotes SQL,
-' RPC sp_executesql, ATTENTION), con las formas que acepta el SqlClient de Mono (shared/notes/tds.md).
+' RPC sp_executesql, ATTENTION), con las formas que acepta el SqlClient de Mono.
 Imports System.IO
 Imports System.Net.Sockets
 Imports System.Numerics

@@ -1,5 +1,5 @@
--- Sustituto de SQL Server: tablas y vistas de la base del ERP que lee el Servidor Web Dalrenix
--- (shared/notes/sql.md, sección 1). Tipos T-SQL; el sustituto los traduce a SQLite.
+-- Sustituto de SQL Server: tablas y vistas de la base del ERP que lee el Servidor Web Dalrenix.
+-- Tipos T-SQL; el sustituto los traduce a SQLite.
 
 -- Maestros
 CREATE TABLE GE_Cia (Cia varchar(4) PRIMARY KEY, NomCia varchar(60))

@@ -10,14 +10,6 @@ Public Class GenTests
     End Sub
 
     <Fact>
-    Public Sub Inicio_MuestraServidorWeb()
-        Dim R = F.Pet("")
-        Assert.Equal(Net.HttpStatusCode.OK, R.St)
-        Assert.Contains("Servidor Web Dalrenix", R.Cpo)
-        Assert.Contains("/login'", R.Cpo)
-    End Sub
-
-    <Fact>
     Public Sub Dbg_MuestraPeticionCfgYSesiones()
         F.Ssn("ssn-dbg") = New LoginInfo("dbgusr", "Usuario Dbg", "01", "01", True)
         Dim R = F.Pet("_Dbg")

@@ -5,7 +5,7 @@ Imports System.Text
 
 ''' <summary>
 ''' Arranca el sustituto de SQL Server (solo schema.sql) y DalrenixWS en 127.0.0.1, en puertos libres,
-''' y despacha cada petición a Rut como Request_Pro (después de la licencia).
+''' y pasa cada petición al Request_Pro del formulario, el paso que sigue a la licencia.
 ''' </summary>
 Public Class SvcFixture
     Implements IDisposable
@@ -17,6 +17,7 @@ Public Class SvcFixture
     Public ReadOnly Dir As String
     Private ReadOnly WS As DalrenixWS
     Private ReadOnly PrcSql As Process
+    Private ReadOnly Frm As Object = Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(frmDalrenixSvcW))
 
     Public Sub New()
         Dir = Path.GetDirectoryName(NomArchCFG)
@@ -46,11 +47,9 @@ Public Class SvcFixture
     Private Sub Pet_Pro(sender As Object, Ctx As HttpListenerContext)
         Dim Req = Ctx.Request
         Dim Pmt As Dictionary(Of String, String)
-        Dim Pth As String = Pth_Obt(Req.RawUrl)
 
         If Req.HttpMethod = "POST" AndAlso ContentType_Obt(Req.ContentType) = "multipart/form-data" Then
-            Dim Frm = Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(frmDalrenixSvcW))
-            Pmt = GetType(frmDalrenixSvcW).GetMethod("Multipart_Pro", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Frm, {New StreamReader(Req.InputStream)})
+            Pmt = Frm_Mtd("Multipart_Pro").Invoke(Frm, {New StreamReader(Req.InputStream)})
         ElseIf Req.HttpMethod = "POST" Then
             Using Rdr As New StreamReader(Req.InputStream, Req.ContentEncoding)
                 Pmt = DicPmt_Obt(Rdr.ReadToEnd)
@@ -59,13 +58,12 @@ Public Class SvcFixture
             Pmt = DicPmt_Obt(QryStr_Obt(Req.RawUrl))
         End If
 
-        Dim r As New RutArg(CFG, Pmt, Ssn, IDSsn_Cookie_Obt(Ctx))
-        Try
-            CallByName(New Rut, If(Pth = "/", "_Home", Pth.Substring(1)), CallType.Method, Ctx, r)
-        Catch ex As Exception
-            RspHTTP_Escr2GZip(Ctx, $"No se encuentra la Ruta {Pth}.", "text/html", HttpStatusCode.NotFound, True)
-        End Try
+        Frm_Mtd("Request_Pro").Invoke(Frm, {Ctx, Pth_Obt(Req.RawUrl).ToLower, New RutArg(CFG, Pmt, Ssn, IDSsn_Cookie_Obt(Ctx))})
     End Sub
+
+    Private Shared Function Frm_Mtd(Nom As String) As Reflection.MethodInfo
+        Return GetType(frmDalrenixSvcW).GetMethod(Nom, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+    End Function
 
     ''' <summary>Petición HTTP real; devuelve el estado, el cuerpo (descomprimido) y los encabezados</summary>
     Public Function Pet(Pth As String, Optional Cpo As String = Nothing, Optional IDSsn As String = Nothing) As Rsp
