@@ -20,6 +20,7 @@ Public Class SvcFixture
     Private ReadOnly Frm As Object = Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(frmDalrenixSvcW))
 
     Public Sub New()
+        Windows.Forms.Application.DoEvents() 'Abre la pantalla X antes de arrancar procesos e hilos
         Dir = Path.GetDirectoryName(NomArchCFG)
         While Not File.Exists(Path.Combine(Dir, "Dalrenix.sln"))
             Dir = Path.GetDirectoryName(Dir)
