@@ -83,7 +83,9 @@ Module GenHTML
 
         Dim strBdr As StringBuilder = New StringBuilder
         Dim LstLbls As String = Gen.ArrayTOLstStr(arrLbls, ", ", "'", "")
-        Dim LstVlrs As String = Gen.ArrayTOLstStr(arrVlr, ", ", "'", "###0.00")
+        ' Los montos llegan como texto de FmtMntMil (con separador de miles); el gráfico los necesita como números
+        Dim Vlrs As New ArrayList(arrVlr.ToArray.Select(Function(Vlr) Decimal.Parse(CStr(Vlr), Globalization.CultureInfo.InvariantCulture)).ToArray)
+        Dim LstVlrs As String = Gen.ArrayTOLstStr(Vlrs, ", ", "'", "###0.00")
         Dim LstBkCls As String = Gen.ArrayTOLstStr(arrBkClr, ", ", "'", "")
 
         With strBdr

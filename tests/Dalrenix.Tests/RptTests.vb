@@ -51,8 +51,8 @@ Public Class RptTests
         F.Sql("INSERT INTO GE_HstClt VALUES ('RC1', 'RS1', 'R1', 2, 'RSV', @p0, 'RMN', 'UND', 3, 300, 0, 0, 'RCL'), ('RC2', 'RS2', 'R2', 2, 'RSV', @p0, 'RMN', 'UND', 5, 250, 0, 0, 'RCL'), ('RC1', 'RS1', 'R2', 2, 'RSV', @p0, 'RMN', 'UND', 2, 100, 0, 0, 'RCL'), ('RC1', 'RS1', 'R1', 2, 'RSV', @p1, 'RMN', 'UND', 1, 100, 0, 0, 'RCL')", Dia2, MesAnt)
         F.Sql("INSERT INTO GE_HstPvd VALUES ('RC1', 'RS1', 'R1', 3, 'RSP', @p0, 'RMN', 'UND', 10, 700, 0, 0, 0, 'RPV')", Dia2)
         'Día 1 del mes, en una sucursal que no piden los otros reportes
-        F.Sql("INSERT INTO GE_HstClt VALUES ('RC2', 'RS3', 'R1', 2, 'RSV', @p0, 'RMN', 'UND', 1, 40, 0, 0, 'RCL')", Mes)
-        F.Sql("INSERT INTO GE_HstPvd VALUES ('RC2', 'RS3', 'R1', 3, 'RSP', @p0, 'RMN', 'UND', 1, 30, 0, 0, 0, 'RPV')", Mes)
+        F.Sql("INSERT INTO GE_HstClt VALUES ('RC2', 'RS3', 'R1', 2, 'RSV', @p0, 'RMN', 'UND', 1, 1040, 0, 0, 'RCL')", Mes)
+        F.Sql("INSERT INTO GE_HstPvd VALUES ('RC2', 'RS3', 'R1', 3, 'RSP', @p0, 'RMN', 'UND', 1, 1030, 0, 0, 0, 'RPV')", Mes)
         F.Sql("INSERT INTO GE_Ccmp (Cia, Suc, Prd, TipCcmp, FchCcmp, CnsMdf, Ccmp, MonSuc) VALUES ('RC1', 'RS1', 'R1', '$RG', @p0, 1, 150, 'RMN')", MesAnt)
     End Sub
 
@@ -63,9 +63,9 @@ Public Class RptTests
     <Fact>
     Public Sub CslRsmGrcl_ResumenDelMes()
         Dim R = Pag("CslRsmGrcl")
-        Assert.Contains("<span class='small'>R$</span> 690.00 <span class='small'>[miles]</span>", R)
-        Assert.Contains("<span class='small'>R$</span> 730.00 <span class='small'>[miles]</span>", R)
-        Assert.Contains("<h3>690.00 - 730.00 = -40.00", R)
+        Assert.Contains("<span class='small'>R$</span> 1,690.00 <span class='small'>[miles]</span>", R)
+        Assert.Contains("<span class='small'>R$</span> 1,730.00 <span class='small'>[miles]</span>", R)
+        Assert.Contains("<h3>1,690.00 - 1,730.00 = -40.00", R)
         Assert.Contains("R$</span> 2,500.00", R)
         Assert.Contains("R$</span> 4,200.00", R)
         Assert.Contains("<h1>1,500.00  <span class='small'>[miles]</span>", R)
@@ -75,8 +75,11 @@ Public Class RptTests
     Public Sub CslRsmGrclVta_VentasPorDiaYMes()
         Dim R = Pag("CslRsmGrclVta")
         Assert.Contains($"<td class='text-center'>{Dia2:dd/MM/yyyy}</td><td class='text-right'>650.00</td>", R)
-        Assert.Contains($"<td class='text-center'>{Mes:dd/MM/yyyy}</td><td class='text-right'>40.00</td>", R)
-        Assert.Contains($"<b>{NomMes_Obt(Mes.Month, True)} {Mes.Year}</b></td><td class='text-right'><b>690.00</b>", R)
+        Assert.Contains($"<td class='text-center'>{Mes:dd/MM/yyyy}</td><td class='text-right'>1,040.00</td>", R)
+        Assert.Contains($"<b>{NomMes_Obt(Mes.Month, True)} {Mes.Year}</b></td><td class='text-right'><b>1,690.00</b>", R)
+        'Los gráficos reciben los mismos montos como números
+        Assert.Contains("var arrVlr = ['1040.00', '650.00']", R)
+        Assert.Contains("var arrVlr = ['100.00', '1690.00']", R)
         Assert.Contains($"<b>{NomMes_Obt(MesAnt.Month, True)} {MesAnt.Year}</b></td><td class='text-right'><b>100.00</b>", R)
     End Sub
 
@@ -84,13 +87,17 @@ Public Class RptTests
     Public Sub CslRsmGrclCmp_ComprasPorDia()
         Dim R = Pag("CslRsmGrclCmp")
         Assert.Contains($"<td class='text-center'>{Dia2:dd/MM/yyyy}</td><td class='text-right'>700.00</td>", R)
-        Assert.Contains($"<td class='text-center'>{Mes:dd/MM/yyyy}</td><td class='text-right'>30.00</td>", R)
-        Assert.Contains($"<b>{NomMes_Obt(Mes.Month, True)} {Mes.Year}</b></td><td class='text-right'><b>730.00</b>", R)
+        Assert.Contains($"<td class='text-center'>{Mes:dd/MM/yyyy}</td><td class='text-right'>1,030.00</td>", R)
+        Assert.Contains($"<b>{NomMes_Obt(Mes.Month, True)} {Mes.Year}</b></td><td class='text-right'><b>1,730.00</b>", R)
+        Assert.Contains("var arrVlr = ['1030.00', '700.00']", R)
+        Assert.Contains("var arrVlr = ['1730.00']", R)
     End Sub
 
     <Fact>
     Public Sub CslRsmGrclCxP_PorProveedor()
-        Assert.Contains("<td class='text-left'>Proveedor R (RPV)</td><td class='text-right'>4,200.00</td><td class='text-right'>0.00</td><td class='text-right'>4,200.00</td>", Pag("CslRsmGrclCxp").Replace(vbLf, ""))
+        Dim R = Pag("CslRsmGrclCxp")
+        Assert.Contains("<td class='text-left'>Proveedor R (RPV)</td><td class='text-right'>4,200.00</td><td class='text-right'>0.00</td><td class='text-right'>4,200.00</td>", R.Replace(vbLf, ""))
+        Assert.Contains("var arrVlr = ['4200.00']", R)
     End Sub
 
     <Fact>
