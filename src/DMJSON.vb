@@ -486,7 +486,7 @@ Public Class DMJSON
         Dim Rta As String = ""
 
         Try
-            DT = DT_F2_PrdFlt(Flt, Cia, IErrFlt, "DscPrd")
+            DT = DT_F2_PrdFlt(Flt, Cia, IErrFlt, OrdBy)
             If IErrFlt Is Nothing Then
                 Rta = JsonConvert.SerializeObject(DT, Formatting.Indented)
             Else

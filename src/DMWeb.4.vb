@@ -384,10 +384,11 @@ Partial Public Class DMWeb
             Next
             LTipCcmpX = StrBuilText.ToString
         End If
+        If LTipCcmpX = "" Then LTipCcmpX = "NULL"
 
         Dim Sql As String
-        ' {0} receives the placeholder list. When no type is non-blank it is empty, "IN ()" makes
-        ' SQL Server reject the batch, and the error lands in Ierr. @Prd is varchar(20), so a
+        ' {0} receives the placeholder list, or NULL when no type is non-blank, so that no row
+        ' matches. @Prd is varchar(20), so a
         ' longer base code is cut to 20 characters on SET. The server converts the date texts to
         ' datetime, so how they are read follows the session's date format unless they come in an
         ' unambiguous form such as yyyyMMdd. CnsMdf breaks ties within the same FchCcmp in the

@@ -213,6 +213,7 @@ Partial Public Class DMWeb
             Next
             LLPrcStr = Sb.ToString
         End If
+        If LLPrcStr = "" Then LLPrcStr = "NULL"
 
         Try
             ' Reads the rounding unit for the currency from GE_Mon.RdnVta. Any exception,

@@ -63,6 +63,8 @@ Partial Public Class DMWeb
             Cia = lscCmd.ToString
 
         End If
+        ' With no company in the list no row matches; an empty IN list is an SQL error.
+        If Cia = "" Then Cia = "NULL"
 
         Dim scmBld As String = String.Format("DECLARE @TblEstd TABLE (
   TipReg  Int
@@ -74,8 +76,7 @@ Partial Public Class DMWeb
 , MntDct  Money
 , MntCd   Money
 , Mnt     Money
-, Cstu    Money
- PRIMARY KEY (TipReg, PerCtb))
+, Cstu    Money)
 
 DECLARE @FchDes  datetime
     SET @FchDes='{0:yyyyMMdd}'
@@ -115,7 +116,7 @@ WHERE VwHstPvd.Cia IN ({4})
   AND ItmOpDoc.ClsOpDoc=@ClsOpDoc_Cmp
   AND ItmOpDoc.OpDoc=@OpDoc_Cmp
 GROUP BY PerCtb.PerCtb, VwHstPvd.UmPsn, VwHstPvd.MonDoc
-UNION 
+UNION ALL
 SELECT '2' TipReg, PerCtb.PerCtb, VwHstClt.MonMov, VwHstClt.UmPsn Um
 , SUM(VwHstClt.CntMov) MntCnt
 , 0 MntPpo
@@ -138,7 +139,7 @@ WHERE VwHstClt.Cia IN ({4})
   AND ItmOpDoc.ClsOpDoc=@ClsOpDoc_Vta
   AND ItmOpDoc.OpDoc=@OpDoc_Vta
 GROUP BY PerCtb.PerCtb, VwHstClt.Cia, VwHstClt.UmPsn, VwHstClt.MonMov
-ORDER BY PerCtb, UmPsn, TipReg
+ORDER BY PerCtb, Um, TipReg
 
 DECLARE @TblFin TABLE (
   PerCtb Varchar(7) COLLATE SQL_Latin1_General_CP1_CI_AS 

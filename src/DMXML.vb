@@ -261,6 +261,7 @@ Public Class DMXML
 
             InTipCcmp = sal.ToString
         End If
+        If InTipCcmp = "" Then InTipCcmp = "NULL"
 
         If EsAtr Then
             Cmd = "FOR XML RAW"
@@ -804,6 +805,8 @@ Public Class DMXML
 
             InCia = sal.ToString
         End If
+        'Sin compañías ninguna fila cumple; una lista IN vacía es un error de SQL
+        If InCia = "" Then InCia = "NULL"
 
         StrSql = _
               String.Format("DECLARE @TblEstd TABLE (" & vbCrLf & _
@@ -816,8 +819,7 @@ Public Class DMXML
                             ", MntDct  Money" & vbCrLf & _
                             ", MntCd   Money" & vbCrLf & _
                             ", Mnt     Money" & vbCrLf & _
-                            ", Cstu    Money" & vbCrLf & _
-                            " PRIMARY KEY (TipReg, PerCtb))" & vbCrLf & _
+                            ", Cstu    Money)" & vbCrLf & _
                             vbCrLf & _
                             "DECLARE @FchDes  datetime" & vbCrLf & _
                             "    SET @FchDes=@FchDesPrm" & vbCrLf & _
@@ -857,7 +859,7 @@ Public Class DMXML
                             "  AND ItmOpDoc.ClsOpDoc=@ClsOpDoc_Cmp" & vbCrLf & _
                             "  AND ItmOpDoc.OpDoc=@OpDoc_Cmp" & vbCrLf & _
                             "GROUP BY PerCtb.PerCtb, VwHstPvd.UmPsn, VwHstPvd.MonDoc" & vbCrLf & _
-                            "UNION " & vbCrLf & _
+                            "UNION ALL" & vbCrLf & _
                             "SELECT '2' TipReg, PerCtb.PerCtb, VwHstClt.MonMov, VwHstClt.UmPsn Um" & vbCrLf & _
                             ", SUM(VwHstClt.CntMov) MntCnt" & vbCrLf & _
                             ", 0 MntPpo" & vbCrLf & _
@@ -880,7 +882,7 @@ Public Class DMXML
                             "  AND ItmOpDoc.ClsOpDoc=@ClsOpDoc_Vta" & vbCrLf & _
                             "  AND ItmOpDoc.OpDoc=@OpDoc_Vta" & vbCrLf & _
                             "GROUP BY PerCtb.PerCtb, VwHstClt.Cia, VwHstClt.UmPsn, VwHstClt.MonMov" & vbCrLf & _
-                            "ORDER BY PerCtb, UmPsn, TipReg" & vbCrLf & _
+                            "ORDER BY PerCtb, Um, TipReg" & vbCrLf & _
                             vbCrLf & _
                             "DECLARE @TblFin TABLE (" & vbCrLf & _
                             "  PerCtb Varchar(7) COLLATE SQL_Latin1_General_CP1_CI_AS " & vbCrLf & _
@@ -1307,6 +1309,7 @@ Public Class DMXML
 
             InLPrc = sal.ToString
         End If
+        If InLPrc = "" Then InLPrc = "NULL"
 
         If EsAtr Then
             Cmd = "FOR XML RAW"
@@ -1487,6 +1490,7 @@ Public Class DMXML
 
         Try
             Tb = DMWeb.DT_PrdFotObt(PrdEqu, _IdEtd, NoUsarEqu, ErrNew)
+            If ErrNew IsNot Nothing Then Throw ErrNew
 
             If Tb.Rows.Count > 0 Then
                 Dim Ms As New System.IO.MemoryStream
@@ -1624,6 +1628,7 @@ Public Class DMXML
 
         Try
             Ds = DMWeb.DS_PrdEXObt(PrdEqu, NoUsarEqu, ErrNew)
+            If ErrNew IsNot Nothing Then Throw ErrNew
 
             Dim ms As New System.IO.MemoryStream
             Dim Xmd As New XmlTextWriter(ms, System.Text.Encoding.GetEncoding(Enc))

@@ -30,7 +30,7 @@ Public Class ApiTests
             "INSERT INTO GE_Cmu VALUES ('CM1', 'A1', 'V1')",
             "INSERT INTO GE_DefDscEtd VALUES ('DT', 'Descripción API')",
             "INSERT INTO GE_DscEtd VALUES ('DT', 'A1', 'ES', 'Texto del artículo')",
-            "INSERT INTO GE_Suc VALUES ('AS', 'Sucursal API', 'MXN', 'AS')",
+            "INSERT INTO GE_Suc VALUES ('AS', 'Sucursal API Peñón', 'MXN', 'AS')",
             "INSERT INTO GE_Alm VALUES ('AS', 'W1', 'Almacén uno', 1), ('AS', 'W2', 'Almacén dos', 0)",
             "INSERT INTO GE_IvnAlm (Suc, Alm, Prd, UmPsn, CntExs, CntAsg, CntRsvg, CntOpnd) VALUES ('AS', 'W1', 'A1', 'UND', 30, 4, 1, 2), ('AS', 'W2', 'A1', 'UND', 10, 0, 0, 0)",
             "INSERT INTO GE_PrdxSuc VALUES ('AS', 'A1', 5, 80, 12)",
@@ -46,7 +46,9 @@ Public Class ApiTests
         Next
         F.Sql("INSERT INTO GE_Ccmp (Cia, Suc, Prd, TipCcmp, FchCcmp, CnsMdf, Ccmp, IdFte, MonSuc, UmBas) VALUES ('AC', 'AS', 'A1', '$API', @p0, 1, 12.5, 900, 'MXN', 'UND')", Mes.AddDays(2))
         F.Sql("INSERT INTO GE_PerCtb SELECT @p0, @p0, @p1 WHERE NOT EXISTS (SELECT * FROM GE_PerCtb WHERE PerCtb = @p0)", Mes, Mes.AddMonths(1).AddSeconds(-1))
-        F.Sql("INSERT INTO GE_HstClt VALUES ('AC', 'AS', 'A1', 2, 'AFA', @p0, 'MXN', 'UND', 3, 30, 0, 0, 'CA1'), ('AC', 'AS', 'A1', 2, 'AFA', @p0, 'MXN', 'UND', 2, 20, 0, 0, 'CA1')", Mes)
+        For Each Cia In {"AC", "AD"}
+            F.Sql("INSERT INTO GE_HstClt VALUES (@p1, 'AS', 'A1', 2, 'AFA', @p0, 'MXN', 'UND', 3, 30, 0, 0, 'CA1'), (@p1, 'AS', 'A1', 2, 'AFA', @p0, 'MXN', 'UND', 2, 20, 0, 0, 'CA1')", Mes, Cia)
+        Next
         F.Sql("INSERT INTO GE_HstPvd VALUES ('AC', 'AS', 'A1', 3, 'AFC', @p0, 'MXN', 'UND', 10, 70, 0, 0, 0, 'PA')", Mes)
     End Sub
 
@@ -141,7 +143,7 @@ Public Class ApiTests
     <Fact>
     Public Sub IvnSucObt_ExistenciaPorSucursal()
         Dim X = Xml("ivnsucobt?Prd=A1")
-        Assert.Contains("<NomSuc>Sucursal API</NomSuc>", X)
+        Assert.Contains("<NomSuc>Sucursal API Peñón</NomSuc>", X)
         Assert.Contains("<CntMin>5.0000</CntMin>", X)
         Assert.Contains("<CntDisg>35.0000</CntDisg>", X)
         Assert.Contains("<CntExs>40.0000</CntExs>", X)
@@ -186,6 +188,11 @@ Public Class ApiTests
         Dim J = Assert.Single(Json(Pmt))
         Assert.Equal(70D, CDec(J("MntCmp")))
         Assert.Equal(50D, CDec(J("MntVta")))
+        'Dos compañías con las mismas cifras: cuentan las dos
+        Assert.Contains("<CntVta>10.0000</CntVta><PrcVta>100.0000</PrcVta><MntVta>100.0000</MntVta>", Xml(Pmt & ", AD"))
+        Assert.Equal(100D, CDec(Assert.Single(Json(Pmt & ", AD"))("MntVta")))
+        'Sin compañías no hay filas
+        Assert.Contains("<Estds></Estds>", Xml(Pmt.Replace("&LCia=AC", "")))
     End Sub
 
     <Fact>
