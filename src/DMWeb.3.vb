@@ -8,7 +8,7 @@ Partial Public Class DMWeb
     ''' MsaCta, the GE_DetPP lines of those documents. No relation links the two tables. On error
     ''' both query texts and the message are logged and Nothing is returned.
     ''' </summary>
-    Public Shared Function DS_MsaCta(Msa As Integer, ByVal Ierr As Exception) As DataSet
+    Public Shared Function DS_MsaCta(Msa As Integer, ByRef Ierr As Exception) As DataSet
         Dim Cult As CultureInfo = CultureInfo.InvariantCulture
         Dim DS As DataSet = New DataSet
         Dim DtCta As DataTable = New DataTable
@@ -219,6 +219,7 @@ SELECT Prc.Lprc, Vig.SucPrc, Vig.MonLprc, Prc.Prd, Prc.UmPrc, Prc.StmVig, PrcEln
 FROM GE_Prc Prc
 INNER JOIN @Vig Vig
   ON Vig.Prd = Prc.Prd
+ AND Vig.SucPrc = Prc.SucPrc
  AND Vig.Lprc = Prc.Lprc
  AND Vig.UmPrc = Prc.UmPrc
  AND Vig.StmVig = Prc.StmVig
@@ -595,7 +596,7 @@ WHERE Prd.Prd = @Prd
                 Sqlcnx.Open()
                 Dim Sdapt As New SqlClient.SqlDataAdapter(QryEqu, Sqlcnx)
                 Sdapt.SelectCommand.Parameters.AddWithValue("@Suc", If(Suc, ""))
-                Sdapt.SelectCommand.Parameters.AddWithValue("@Prd", If(Prd, ""))
+                Sdapt.SelectCommand.Parameters.AddWithValue("@Prd", If(XPrd, ""))
                 If LAlm IsNot Nothing Then
                     For I As Integer = 0 To LAlm.Length - 1
                         If LAlm(I).Trim <> "" Then

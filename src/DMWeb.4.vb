@@ -20,10 +20,10 @@ Partial Public Class DMWeb
 
     ''' <summary>
     ''' Returns a DataSet with table "Prd" (the product plus an EsFot flag) and table "IvnSuc" (one
-    ''' row per branch that has a position unit), linked by FKPrd_IvnSuc. Errors are caught, and the
-    ''' DataSet comes back with whatever was filled before the failure.
+    ''' row per branch that has a position unit), linked by FKPrd_IvnSuc. Errors are caught and
+    ''' handed back in Ierr, and the DataSet comes back with whatever was filled before the failure.
     ''' </summary>
-    Public Shared Function DS_IvnSuc(ByVal Prd As String, ByVal Ierr As Exception) As DataSet
+    Public Shared Function DS_IvnSuc(ByVal Prd As String, ByRef Ierr As Exception) As DataSet
         Dim Da As New SqlDataAdapter
         Dim Da2 As New SqlDataAdapter
         Dim Ds As New DataSet

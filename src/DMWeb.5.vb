@@ -279,7 +279,7 @@ SELECT Prc.SucPrc, MonLprc, NomLprc, Prc.Lprc, Prc.StmVig, Prc.Prd, Prc.UmPrc, d
 
         Return Dt
     End Function
-    Public Shared Function DT_PrcCsl(Lprc As String, Prd As String, SucPrc As String, Ierr As Exception) As DataTable
+    Public Shared Function DT_PrcCsl(Lprc As String, Prd As String, SucPrc As String, ByRef Ierr As Exception) As DataTable
 
         Dim dt As New DataTable
 
@@ -315,7 +315,7 @@ SELECT Prc.SucPrc, MonLprc, NomLprc, Prc.Lprc, Prc.StmVig, Prc.Prd, Prc.UmPrc, d
 
         Return dt
     End Function
-    Public Shared Function DT_Prd(Prd As String, Ierr As Exception) As DataTable
+    Public Shared Function DT_Prd(Prd As String, ByRef Ierr As Exception) As DataTable
         Dim Dt As New DataTable
         Dim Sql As New StringBuilder
 
@@ -349,7 +349,7 @@ SELECT Prc.SucPrc, MonLprc, NomLprc, Prc.Lprc, Prc.StmVig, Prc.Prd, Prc.UmPrc, d
 
         Return Dt
     End Function
-    Public Shared Function DT_PrdFotObt(Prd As String, Vfot As String, NoUsarEqu As Boolean, Ierr As Exception) As DataTable
+    Public Shared Function DT_PrdFotObt(Prd As String, Vfot As String, NoUsarEqu As Boolean, ByRef Ierr As Exception) As DataTable
         Dim Da As New SqlDataAdapter
         Dim Dt As New DataTable
         Dim Msg As Exception = Nothing

@@ -101,6 +101,7 @@ Partial Public Class DMWeb
             ' log.
             Logger.WriteToErrorLog(StrSQLs + vbCrLf + vbCrLf + ex.Message, String.Format("{0}.AnoMes", methodName), ex.StackTrace)
             Ierr = ex
+            Return Nothing
         End Try
         'Termina cargar las fechas
 
@@ -187,7 +188,8 @@ Partial Public Class DMWeb
 
         ' DomCat is the domain whose items give the display names for the values of category Cat.
         DomCat = Vlr_Lookup_Obt("GE_DefCat", "DomCat", New Dictionary(Of String, OpVlrWhr) From {{"Cat", New OpVlrWhr("=", Cat, TipoValorWhere.Cadena)}}, Ierr_0)
-        If Ierr IsNot Nothing Then
+        If Ierr_0 IsNot Nothing Then
+            Ierr = Ierr_0
             Dim methodName As String = MethodBase.GetCurrentMethod().Name
             Logger.WriteToErrorLog(Ierr.Message, String.Format("{0}.DomCat", methodName), Ierr.StackTrace)
             Return Nothing
@@ -220,7 +222,7 @@ Partial Public Class DMWeb
         End If
         'Termina Cargar las sedes para el Cruce
 
-        StrSQL = "SELECT dbo.Pad(Year(HstPrd.FchDoc),'0',4)+ dbo.Pad(Month(HstPrd.FchDoc), '0',2) AnoMes, NomSuc, "
+        StrSQL = "SELECT dbo.Pad(Year(HstPrd.FchDoc),'0',4)+ dbo.Pad(Month(HstPrd.FchDoc), '0',2) AnoMes, IsNull(NomSuc, '('+Suc.Suc+')') NomSuc, "
         StrSQL += "IsNull(Cat.VlrCat, 'N/A') Cat, IsNull(NomItmDom, 'N/A') NomCat,  "
         StrSQL += "HstPrd.Prd, HstPrd.UmPsn, DscPrd , SUM(IsNull(CntVta,0)) CntVta, SUM(IsNull(MntVta + MntDctVta,0)) MntVta  "
         StrSQL += " FROM GE_VwHstPrd HstPrd "
@@ -245,7 +247,7 @@ Partial Public Class DMWeb
         StrSQL += "               WHERE ItmOpDoc.ClsDoc = 2 "
         StrSQL += "               And ItmOpDoc.OpDoc = @OpDoc "
         StrSQL += "               And ItmOpDoc.CodDoc = HstPrd.CodDoc) "
-        StrSQL += "GROUP BY  HstPrd.FchDoc, Suc.NomSuc, VlrCat, NomItmDom , HstPrd.Prd, HstPrd.UmPsn, DscPrd "
+        StrSQL += "GROUP BY  HstPrd.FchDoc, Suc.NomSuc, Suc.Suc, VlrCat, NomItmDom , HstPrd.Prd, HstPrd.UmPsn, DscPrd "
 
         ' Outer grouping collapses days and branches into one row per month, category and product.
         StrSQL = String.Format("Select AnoMes, Cat, NomCat, Prd, DscPrd, {0}  FROM ({1})  " +
@@ -259,7 +261,7 @@ Partial Public Class DMWeb
                 SqlCmd.Parameters.AddWithValue("@FchHas", FchHas)
                 SqlCmd.Parameters.AddWithValue("@OpDoc", OpDoc)
                 SqlCmd.Parameters.AddWithValue("@Cat", Cat)
-                SqlCmd.Parameters.AddWithValue("@DomCat", DomCat)
+                SqlCmd.Parameters.AddWithValue("@DomCat", If(DomCat, ""))
 
                 DAd.SelectCommand = SqlCmd
                 SqlCnx.Open()

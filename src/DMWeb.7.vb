@@ -356,7 +356,7 @@ WHERE (Clt = @Clt)")
 
     End Function
 
-    Public Shared Function DT_Clts_Obt(Ierr As Exception) As DataTable
+    Public Shared Function DT_Clts_Obt(ByRef Ierr As Exception) As DataTable
 
         Dim ldaDat = New SqlDataAdapter()
         Dim ldtb = New DataTable("GE_Clt")

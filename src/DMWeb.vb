@@ -152,7 +152,7 @@ Partial Public Class DMWeb
 
         Qry_SQL = "SELECT Lprc, NomLprc FROM GE_Lprc" & vbCrLf
 
-        If PmtWhr.Count > 0 Then
+        If PmtWhr IsNot Nothing Then
             For Each Pmt As String In PmtWhr.Keys
                 WhrPmt &= StrWhr & Pmt & " " & PmtWhr(Pmt).Operador & " @" & Pmt
                 StrWhr = " AND "

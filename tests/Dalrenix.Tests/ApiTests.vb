@@ -36,8 +36,8 @@ Public Class ApiTests
             "INSERT INTO GE_PrdxSuc VALUES ('AS', 'A1', 5, 80, 12)",
             "INSERT INTO GE_Mon VALUES ('MXN', '$', 0.05)",
             "INSERT INTO GE_Lprc VALUES ('AL', 'Lista API', 'MXN', 3, 1)",
-            "INSERT INTO GE_Prc VALUES ('AL', 'AS', 'A1', 'UND', '', '20250101', 10.456, 0), ('AL', 'AS', 'A1', 'UND', '', '20240101', 9, 0)",
-            "INSERT INTO GE_VigPrc VALUES ('AL', 'AS', '20250101', '20991231'), ('AL', 'AS', '20240101', '20991231')",
+            "INSERT INTO GE_Prc VALUES ('AL', 'AS', 'A1', 'UND', '', '20250101', 10.456, 0), ('AL', 'AS', 'A1', 'UND', '', '20240101', 9, 0), ('AL', 'AT', 'A1', 'UND', '', '20250101', 12, 0)",
+            "INSERT INTO GE_VigPrc VALUES ('AL', 'AS', '20250101', '20991231'), ('AL', 'AS', '20240101', '20991231'), ('AL', 'AT', '20250101', '20991231')",
             "INSERT INTO GE_Fot (Cet, IdEtd, Vfot, Img) VALUES (70, 'A1', '$THN', 0x0A0B0C)",
             "INSERT INTO GE_Clt VALUES ('CA1', 5, 'Nombre', 'Rosa', 'Díaz', 'P1', 3, 20), ('CA2', 1, 'Abarrotes Río', NULL, NULL, 'P2', 2, 10)",
             "INSERT INTO GE_EncPFA VALUES (900, 'PA')",
@@ -148,6 +148,7 @@ Public Class ApiTests
         Assert.Contains("<CntDisg>35.0000</CntDisg>", X)
         Assert.Contains("<CntExs>40.0000</CntExs>", X)
         Assert.Equal(80D, CDec(Json("ivnsucobt?Prd=A1")("IvnSuc")(0)("CntMax")))
+        F.SinBD(Sub() Assert.Contains("Message", Json("ivnsucobt?Prd=A1&NoUsarEqu=true").ToString))
     End Sub
 
     <Fact>
@@ -166,6 +167,8 @@ Public Class ApiTests
         Assert.Contains("<LUmCmp>PAQ,UND</LUmCmp>", X)
         Assert.Contains("<VlrCmu>V1</VlrCmu>", X)
         Assert.Contains("<Prc>10.46</Prc>", X)
+        'El mismo inicio de vigencia en dos sucursales: cada precio con la suya
+        Assert.Matches("SucPrc=""AT"">AL</Lprc>\s*<StmVig>[^<]*</StmVig>\s*<UmPrc>UND</UmPrc>\s*<Prc>12.00</Prc>", X)
         Assert.Equal("Valor uno", Json("prdexobt?Prd=A1")("Cat")(0)("NomVlrCat").ToString)
     End Sub
 
@@ -173,6 +176,7 @@ Public Class ApiTests
     Public Sub PrdFotObt_FotoEnBase64()
         Assert.Contains("<Image>CgsM</Image>", Xml("prdfotobt?Prd=A1&Vfot=$THN"))
         Assert.Equal("CgsM", Json("prdfotobt?Prd=A1&Vfot=$THN")(0)("Img").ToString)
+        F.SinBD(Sub() Assert.Contains("Message", Json("prdfotobt?Prd=A1&Vfot=$THN").ToString))
     End Sub
 
     <Fact>

@@ -56,6 +56,7 @@ Public Class PrcTests
         Assert.StartsWith("text/html", R.Hdr("Content-Type"))
         Assert.Contains("<h2>Kiosco dos<h2>", R.Cpo)
         Assert.Contains("<h1>45.90</h1>", R.Cpo)
+        F.SinBD(Sub() Assert.Contains("alert-danger", F.Pet("prccslobt?Prd=K2&Lprc=K1&SucPrc=K1").Cpo))
     End Sub
 
     <Fact>

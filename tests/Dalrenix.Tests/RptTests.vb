@@ -54,6 +54,10 @@ Public Class RptTests
         F.Sql("INSERT INTO GE_HstClt VALUES ('RC2', 'RS3', 'R1', 2, 'RSV', @p0, 'RMN', 'UND', 1, 1040, 0, 0, 'RCL')", Mes)
         F.Sql("INSERT INTO GE_HstPvd VALUES ('RC2', 'RS3', 'R1', 3, 'RSP', @p0, 'RMN', 'UND', 1, 1030, 0, 0, 0, 'RPV')", Mes)
         F.Sql("INSERT INTO GE_Ccmp (Cia, Suc, Prd, TipCcmp, FchCcmp, CnsMdf, Ccmp, MonSuc) VALUES ('RC1', 'RS1', 'R1', '$RG', @p0, 1, 150, 'RMN')", MesAnt)
+        'Una sucursal sin nombre, con ventas de otra operación que no piden los otros reportes
+        F.Sql("INSERT INTO GE_Suc VALUES ('RS4', NULL, 'RMN', 'RS1')")
+        F.Sql("INSERT INTO GE_ItmOpDoc VALUES ('RW', 20, 2, 'RSW')")
+        F.Sql("INSERT INTO GE_HstClt VALUES ('RC1', 'RS4', 'R1', 2, 'RSW', @p0, 'RMN', 'UND', 4, 640, 0, 0, 'RCL')", Dia2)
     End Sub
 
     Private Function Pag(Rut As String, Optional Cpo As String = Nothing) As String
@@ -153,6 +157,10 @@ Public Class RptTests
         Assert.Contains("<b>Categoría Línea RX</b>", R)
         Dim Mes1 = R.Substring(R.IndexOf($"<b>Período {NomMes_Obt(Mes.Month, True)} {Mes.Year}</b>"))
         Assert.Matches(">Producto R2</p>.*?>2</p>.*?>100.00</p>.*?>5</p>.*?>250.00</p>", Mes1.Replace(vbCrLf, " ").Replace(vbLf, " "))
+        'La sucursal sin nombre sale con su código y con sus ventas
+        Dim S4 = Pag("VtaPerSuc", $"OpDoc=RW&FchDes={Mes:yyyy-MM}&FchHas={Now:yyyy-MM}&SelCntMnt=3&Ord=Prd&Sucs=RS4&Cat=RCAT")
+        Assert.Contains("(RS4)", S4)
+        Assert.Matches(">Producto R1</p>.*?>4</p>.*?>640.00</p>", S4.Replace(vbCrLf, " ").Replace(vbLf, " "))
     End Sub
 
     <Fact>

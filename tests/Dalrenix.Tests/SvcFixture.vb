@@ -105,6 +105,31 @@ Public Class SvcFixture
         End Using
     End Sub
 
+    ''' <summary>Corre Act con la base de datos caída: CFG.xml apunta a un puerto que cierra cada conexión</summary>
+    Public Sub SinBD(Act As Action)
+        Dim Srv = CFG.BD_NomSrv
+        Dim Lsn As New TcpListener(IPAddress.Loopback, 0)
+        Lsn.Start()
+        Dim Hilo As New Threading.Thread(Sub()
+                                             Try
+                                                 Do
+                                                     Lsn.AcceptTcpClient().Close()
+                                                 Loop
+                                             Catch ex As SocketException
+                                             End Try
+                                         End Sub) With {.IsBackground = True}
+        Hilo.Start()
+        CFG.BD_NomSrv = $"127.0.0.1,{CType(Lsn.LocalEndpoint, IPEndPoint).Port}"
+        CFG.Sz()
+        Try
+            Act()
+        Finally
+            Lsn.Stop()
+            CFG.BD_NomSrv = Srv
+            CFG.Sz()
+        End Try
+    End Sub
+
     ''' <summary>Sesión abierta para un usuario (como la deja Login)</summary>
     Public Function Ssn_Abr(Usr As String, Cia As String, Suc As String) As String
         Dim Id = Guid.NewGuid.ToString
