@@ -148,7 +148,7 @@ Partial Public Class Rut
                 Case "JSON"
 
                     undMsr = DMJSON.JSON_DisgObt(Suc, Prd, UmPsn, NoUsarEqu)
-                    CTP = "application/json; " & Enc
+                    CTP = "application/json; charset=" & Enc
 
 
             End Select
@@ -191,7 +191,7 @@ Partial Public Class Rut
                 Case "JSON"
 
                     undMsr = DMJSON.JSON_DscEtdsObt(Prd, NoUsarEquiv)
-                    CTP = "application/json; " & Enc
+                    CTP = "application/json; charset=" & Enc
 
             End Select
         Else
@@ -229,7 +229,7 @@ Partial Public Class Rut
                 Case "JSON"
 
                     undMsr = DMJSON.JSON_EqusObt(Prd)
-                    CTP = "application/json; " & Enc
+                    CTP = "application/json; charset=" & Enc
 
             End Select
         Else
@@ -270,7 +270,7 @@ Partial Public Class Rut
                 Case "JSON"
 
                     undMsr = DMJSON.JSON_AgpsObt(Prd, NoUsarEquiv)
-                    CTP = "application/json; " & Enc
+                    CTP = "application/json; charset=" & Enc
 
             End Select
         Else
@@ -309,7 +309,7 @@ Partial Public Class Rut
                 Case "JSON"
 
                     undMsr = DMJSON.JSON_AltsObt(Prd, NoUsarEquiv)
-                    CTP = "application/json; " & Enc
+                    CTP = "application/json; charset=" & Enc
 
             End Select
         Else
@@ -351,7 +351,7 @@ Partial Public Class Rut
                 Case "JSON"
 
                     undMsr = DMJSON.JSON_CatsObt(Prd, NoUsarEquiv)
-                    CTP = "application/json; " & Enc
+                    CTP = "application/json; charset=" & Enc
 
             End Select
         Else
@@ -397,7 +397,7 @@ Partial Public Class Rut
                 Case "JSON"
 
                     undMsr = DMJSON.JSON_CcmpsObt(Prd, FchDes, FchHas, LTipCcmp, LngSrv, NoUsarEquiv)
-                    CTP = "application/json; " & Enc
+                    CTP = "application/json; charset=" & Enc
 
             End Select
         Else
@@ -437,7 +437,7 @@ Partial Public Class Rut
                 Case "JSON"
 
                     undMsr = DMJSON.JSON_CdusObt(Prd, NoUsarEquiv)
-                    CTP = "application/json; " & Enc
+                    CTP = "application/json; charset=" & Enc
 
             End Select
         Else
@@ -472,7 +472,7 @@ Partial Public Class Rut
                 Case "JSON"
 
                     undMsr = DMJSON.JSON_CltsObt()
-                    CTP = "application/json; " & Enc
+                    CTP = "application/json; charset=" & Enc
 
             End Select
         Else
@@ -509,7 +509,7 @@ Partial Public Class Rut
                 Case "JSON"
 
                     undMsr = DMJSON.JSON_Clt_BscXNom(Flt)
-                    CTP = "application/json; " & Enc
+                    CTP = "application/json; charset=" & Enc
 
             End Select
         Else
@@ -545,7 +545,7 @@ Partial Public Class Rut
                 Case "JSON"
 
                     undMsr = DMJSON.JSON_CltObt(Clt)
-                    CTP = "application/json; " & Enc
+                    CTP = "application/json; charset=" & Enc
 
             End Select
         Else
@@ -583,7 +583,7 @@ Partial Public Class Rut
                 Case "JSON"
 
                     undMsr = DMJSON.JSON_CmusObt(Prd, NoUsarEquiv)
-                    CTP = "application/json; " & Enc
+                    CTP = "application/json; charset=" & Enc
 
             End Select
         Else

@@ -43,7 +43,7 @@ Partial Public Class Rut
                     ContentType = "text/xml; encoding=" & Enc
                 Case "JSON"
                     Cnt_r = CStr(DMJSON.JSON_IvnAlmObt(Suc, Prd, LAlm, NoUsarEqu))
-                    ContentType = "application/json; " & Enc
+                    ContentType = "application/json; charset=" & Enc
                 Case Else
 
             End Select
@@ -61,7 +61,7 @@ Partial Public Class Rut
         Dim Enc As String = ""
         Dim ID As String = ""
         Dim NoUsarEqu As Boolean
-        Dim Prd As String = r.PmtDic("Prd")
+        Dim Prd As String = If(r.PmtDic.ContainsKey("Prd"), r.PmtDic("Prd"), "")
         Dim RspStr As String = ""
         Dim s As String = ""
 
@@ -77,7 +77,7 @@ Partial Public Class Rut
                     Cnt_r = "text/xml; encoding=" & Enc
                 Case "JSON"
                     RspStr = DMJSON.JSON_IvnSucObt(Prd, NoUsarEqu)
-                    Cnt_r = "application/json; " & Enc
+                    Cnt_r = "application/json; charset=" & Enc
                 Case Else
 
             End Select
@@ -120,7 +120,7 @@ Partial Public Class Rut
 
                 Rsp = "<id>" & IDSsn & "</id>"
             Else
-                Rsp = DMXML.XML_Err("Usuario o contraseña incorrectos")
+                Rsp = DMXML.XML_Err(If(e Is Nothing, "Usuario o contraseña incorrectos", e.Message))
 
             End If
 
@@ -151,6 +151,7 @@ Partial Public Class Rut
         Dim RspStr As String = ""
 
         If r.PmtDic.ContainsKey("ID") Then ID = r.PmtDic("ID") Else ID = ""
+        If r.PmtDic.ContainsKey("Enc") Then Enc = Encoding_Obt(r.PmtDic("Enc")) Else Enc = Encoding_Obt("ISO-8859-1")
         If r.PmtDic.ContainsKey("FchEfc") Then FchEfc_s = r.PmtDic("FchEfc") Else FchEfc_s = String.Format("{0:yyyyMMdd}", Now)
         If r.PmtDic.ContainsKey("Fmt") Then Fmt = r.PmtDic("Fmt") Else Fmt = "XML"
         If r.PmtDic.ContainsKey("LLPrc") Then LLPrdc_s = r.PmtDic("LLPrc") Else LLPrdc_s = ""
@@ -169,7 +170,7 @@ Partial Public Class Rut
                     Cnt_r = "text/xml; encoding=" & Enc
                 Case "JSON"
                     RspStr = DMJSON.JSON_PrcsObt(Prd, FchEfc, MonLPrc, SucPrc, LLPrd, NoUsarEqu)
-                    Cnt_r = "application/json; " & Enc
+                    Cnt_r = "application/json; charset=" & Enc
                 Case Else
 
             End Select
@@ -188,7 +189,7 @@ Partial Public Class Rut
         Dim ID As String = ""
         Dim Fmt As String = ""
         Dim NoUsarEqu As Boolean
-        Dim Prd As String = r.PmtDic("Prd")
+        Dim Prd As String = If(r.PmtDic.ContainsKey("Prd"), r.PmtDic("Prd"), "")
         Dim RspStr As String = ""
 
         If r.PmtDic.ContainsKey("ID") Then ID = r.PmtDic("ID") Else ID = ""
@@ -203,7 +204,7 @@ Partial Public Class Rut
                     ContentType = "text/xml; encoding=" & Enc
                 Case "JSON"
                     RspStr = DMJSON.JSON_PrdEXObt(Prd, NoUsarEqu)
-                    ContentType = "application/json; " & Enc
+                    ContentType = "application/json; charset=" & Enc
                 Case Else
 
             End Select
@@ -224,12 +225,17 @@ Partial Public Class Rut
         Dim OrdBy As String
         Dim Rsp As String = ""
 
-        Dim LI As LoginInfo = r.Ssn(r.IDSsn)
+        Dim LI As LoginInfo = Nothing
+
+        If Not frmDalrenixSvcW.EsSsnVld(Ctx, LI, r) Then
+            GenHTML.RspHTTP_Escr2GZip(Ctx, GenHTML.HTML_EncBody("PrdFlt", GenHTML.HTML_NoSsn(Ctx)), "text/html", Net.HttpStatusCode.OK, True)
+            Exit Sub
+        End If
 
         If r.PmtDic.ContainsKey("Flt") Then Flt = r.PmtDic("Flt") Else Flt = ""
         If r.PmtDic.ContainsKey("OrdBy") Then OrdBy = r.PmtDic("OrdBy") Else OrdBy = ""
 
-        Rsp = DMJSON.JSON_PrdFltObt(Flt, LI.CiaLog, e, "DscPrd")
+        Rsp = DMJSON.JSON_PrdFltObt(Flt, LI.CiaLog, e, OrdBy)
 
         Cnt_r = "application/json; " & Enc
 
@@ -243,9 +249,9 @@ Partial Public Class Rut
         Dim Enc As String = ""
         Dim ID As String = ""
         Dim NoUsarEqu As Boolean
-        Dim Prd As String = r.PmtDic("Prd")
+        Dim Prd As String = If(r.PmtDic.ContainsKey("Prd"), r.PmtDic("Prd"), "")
         Dim RspStr As String = ""
-        Dim Vfot As String = r.PmtDic("Vfot")
+        Dim Vfot As String = If(r.PmtDic.ContainsKey("Vfot"), r.PmtDic("Vfot"), "")
         Dim s As String
 
 
@@ -261,7 +267,7 @@ Partial Public Class Rut
                     ContentType = "text/xml; encoding=" & Enc
                 Case "JSON"
                     RspStr = DMJSON.JSON_PrdFotObt(Prd, Vfot, NoUsarEqu)
-                    ContentType = "application/json; " & Enc
+                    ContentType = "application/json; charset=" & Enc
                 Case Else
 
             End Select
@@ -294,7 +300,7 @@ Partial Public Class Rut
                     ContentType = "text/xml; encoding=" & Enc
                 Case "JSON"
                     RspStr = DMJSON.JSON_Prds_Obt()
-                    ContentType = "application/json; " & Enc
+                    ContentType = "application/json; charset=" & Enc
                 Case Else
 
             End Select

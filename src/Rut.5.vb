@@ -57,7 +57,7 @@ Partial Public Class Rut
 
         sb.AppendLine(GenHTML.HTML_Enc("Resumen Gerencial Dalrenix/Pro - Servidor Web", False))
         sb.AppendLine("<body data-spy='scroll' data-target='.navbar' data-offset='60'>")
-        sb.AppendLine(GenHTML.HTML_Nav(Ctx, GenHTML.MnuID.CslVtaCia, r))
+        sb.AppendLine(GenHTML.HTML_Nav(Ctx, GenHTML.MnuID.CslRsmGrcl, r))
         If exBD Is Nothing Then
             sHTML = GenHTML.HTML_CslRsmGrcl(Ctx, dts, r, lgi, Fch)
         Else

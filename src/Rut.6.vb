@@ -271,6 +271,7 @@ Partial Public Class Rut
                     Svp = CllUsr.Usr
                 Else
                     r.Ssn(NewSsn) = CllUsr
+                    Svp = CllUsr.Usr
                 End If
                 r.IDSsn = NewSsn
                 Cookie_Set(Ctx, "IDSsn", NewSsn)
@@ -563,6 +564,7 @@ Partial Public Class Rut
         SB.AppendLine(HTML_Nav(Ctx, GenHTML.MnuID.VtaDiaPrd, r))
 
         SB.AppendLine("<div class='container-fluid'>")
+        If e IsNot Nothing Then SB.AppendLine(HTML_AlertErr(e, "VtaDiaPrdPmt"))
 
         Dim RutCsl As String = Uact & "VtaDiaPrd"
 

@@ -240,7 +240,7 @@ Partial Public Class Rut 'RutApp
                     Sbr.AppendLine("</div>")
 
                 Else
-                    Sbr.AppendLine(GenHTML.HTML_AlertWarn(String.Format("No hay precios para la sucursal '{0}'.", Ssn_Info.SucLog), ""))
+                    Sbr.AppendLine(GenHTML.HTML_AlertWarn(String.Format("No hay precios para la sucursal '{0}'.", SucPrc), ""))
                 End If
             End If
         End If

@@ -78,6 +78,7 @@ Public Class F4Tests
         Dim J = Newtonsoft.Json.Linq.JArray.Parse(F.Pet("prdflt?Flt=TORNILLO", IDSsn:=F.Ssn_Abr("flt", "BC", "BS")).Cpo)
         Assert.Equal({"BQ1", "BQ2"}, J.Select(Function(t) t("Prd").ToString))
         Assert.Equal("Tornillo largo", J(0)("DscPrd").ToString)
+        Assert.Contains("Necesita tener una sesión activa", F.Pet("prdflt?Flt=TORNILLO").Cpo)
     End Sub
 
 End Class
