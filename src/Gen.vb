@@ -196,6 +196,18 @@ Module Gen
     End Sub
 
     ''' <summary>
+    ''' True when the path Pth, once '..' and '\' are resolved, is the folder Dir or lies inside it.
+    ''' </summary>
+    Public Function PthEnDir(ByVal Dir As String, ByVal Pth As String) As Boolean
+        Try
+            Dim Bas As String = IO.Path.GetFullPath(Dir.Replace("\"c, "/"c)).TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
+            Return (IO.Path.GetFullPath(Pth.Replace("\"c, "/"c)) & IO.Path.DirectorySeparatorChar).StartsWith(Bas, StringComparison.OrdinalIgnoreCase)
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
     ''' Uses the last occurrence of c. If c is absent, the result is "" rather than the whole
     ''' string.
     ''' </summary>

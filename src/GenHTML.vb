@@ -32,11 +32,11 @@ Module GenHTML
         Dim Msg As StringBuilder = New StringBuilder
 
         Msg.AppendLine("<div class='alert alert-danger' role='alert'>")
-        Msg.AppendFormat("<strong>{0}:</strong> {1}", Tit, Ierr.Message)
+        Msg.AppendFormat("<strong>{0}:</strong> {1}", Tit, WebUtility.HtmlEncode(Ierr.Message))
         Msg.AppendLine("<br/><br/>")
         Msg.AppendLine("<button data-toggle='collapse' data-target='#Err" & Tit & "'>Más</button>")
         Msg.AppendLine("<div id='Err" & Tit & "' class='collapse'>")
-        Msg.AppendFormat("{0}", Ierr.StackTrace)
+        Msg.AppendFormat("{0}", WebUtility.HtmlEncode(Ierr.StackTrace))
         Msg.AppendLine("</div>")
         Msg.AppendLine("</div>")
 
@@ -155,7 +155,7 @@ Module GenHTML
         'Imprime los resultados 
         With Enc
             .AppendLine("<div class='container text-center'>")
-            .AppendLine("<h1 class='page-header'>Resumen Gerencial DALRENIX/Pro<h1>")
+            .AppendLine("<h1 class='page-header'>Resumen Gerencial DALRENIX/Pro</h1>")
             Dim Mes As Integer = Fch.Month
             .AppendLine(String.Format("<h2>{0} {1}</h2>", Gen.NomMes_Obt(Mes, False), Fch.Year))
 
@@ -389,7 +389,7 @@ Module GenHTML
             .AppendLine("<h1 class='page-header'>Detalle de cuentas por cobrar</h1>")
             .AppendLine("<table class='table table-hover table-striped' id='CslDetCxC'>")
             .AppendLine("<tr>")
-            .AppendLine(String.Format("<th class='text-center'>Proveedor</th><th class='text-right'>Vencido</th><th class='text-right'>x Vencer</th><th class='text-right'>Monto [{0}] Bs</th>", RsmGrcl_SmbPsn))
+            .AppendLine(String.Format("<th class='text-center'>Cliente</th><th class='text-right'>Vencido</th><th class='text-right'>x Vencer</th><th class='text-right'>Monto [{0}] Bs</th>", RsmGrcl_SmbPsn))
             .AppendLine("</tr>")
 
             If DTCxC.Rows.Count > 0 Then
@@ -1307,7 +1307,6 @@ Module GenHTML
                 strHTML.AppendLine(String.Format("{0}", ex.Message))
             End If
             strHTML.AppendLine("</td>")
-            RspHTTP_Escr2GZip(Ctx, strHTML.ToString, "text/html", HttpStatusCode.OK, False)
             i += 1
             If i > 4 Then
                 strHTML.AppendLine("</tr>")
@@ -2352,7 +2351,7 @@ Module GenHTML
                                     EtpCat = Etp & EtpDat & strCat
                                     HTML_Tbl_Det_GrpEnc_Agr(stbHTML, Gen.IsNull(drw("Cat"), ""), "Categoría", "", "text-left", "5", strCat, "bg-blue3  " & EtpDat3 & " " & EtpDat2, "." & EtpCat, 8)
 
-                                    .AppendFormat("<tr class='{0}'>", "collapse out" & EtpCat)
+                                    .AppendFormat("<tr class='{0}'>", "collapse out " & EtpCat)
                                     .AppendLine("<th>Producto</th><th>Descripción</th><th>U/M</th><th class='text-right'>Cantidad</th><th class='text-right'>Venta neta</th>")
                                     .AppendLine("</tr>")
 
@@ -2751,8 +2750,8 @@ Module GenHTML
         Try
             responseString = Txt
             buffer = EncRsp.GetBytes(responseString)
-            context.Response.OutputStream.Write(buffer, 0, buffer.Length)
             context.Response.StatusCode = HttpStatusCode.NotFound
+            context.Response.OutputStream.Write(buffer, 0, buffer.Length)
             ' You must close the output stream.
             context.Response.OutputStream.Close()
         Catch ex As Exception
@@ -2769,8 +2768,8 @@ Module GenHTML
         Try
             responseString = CStr(EsOk)
             buffer = EncRsp.GetBytes(responseString)
-            context.Response.OutputStream.Write(buffer, 0, buffer.Length)
             context.Response.StatusCode = HttpStatusCode.OK
+            context.Response.OutputStream.Write(buffer, 0, buffer.Length)
             ' You must close the output stream.
             context.Response.OutputStream.Close()
         Catch ex As Exception
@@ -2787,8 +2786,8 @@ Module GenHTML
         Try
             responseString = CStr(Rsp)
             buffer = EncRsp.GetBytes(responseString)
-            context.Response.OutputStream.Write(buffer, 0, buffer.Length)
             context.Response.StatusCode = HttpStatusCode.OK
+            context.Response.OutputStream.Write(buffer, 0, buffer.Length)
             ' You must close the output stream.
             context.Response.OutputStream.Close()
         Catch ex As Exception
@@ -2804,8 +2803,8 @@ Module GenHTML
         ' Get a response stream and write the response to it.
         Try
             buffer = EncRsp.GetBytes(Txt)
-            context.Response.OutputStream.Write(buffer, 0, buffer.Length)
             context.Response.StatusCode = HttpStatusCode.OK
+            context.Response.OutputStream.Write(buffer, 0, buffer.Length)
             ' You must close the output stream.
             context.Response.OutputStream.Close()
         Catch ex As Exception
@@ -2823,8 +2822,8 @@ Module GenHTML
         Try
             buffer = EncRsp.GetBytes(Txt)
             context.Response.ContentType = ContentType
-            context.Response.OutputStream.Write(buffer, 0, buffer.Length)
             context.Response.StatusCode = HttpStatusCode.OK
+            context.Response.OutputStream.Write(buffer, 0, buffer.Length)
             ' You must close the output stream.
             context.Response.OutputStream.Close()
         Catch ex As Exception
@@ -2838,8 +2837,8 @@ Module GenHTML
         Try
 
             Dim buffer As Byte() = BytArr
-            context.Response.OutputStream.Write(buffer, 0, buffer.Length)
             context.Response.StatusCode = HttpStatusCode.OK
+            context.Response.OutputStream.Write(buffer, 0, buffer.Length)
             ' You must close the output stream.
             context.Response.OutputStream.Close()
         Catch ex As Exception

@@ -85,7 +85,7 @@ Partial Public Class Rut
     If ex Is Nothing Then
       html = HTML_VtaPerPrd(DTCsl, SelCntMnt)
     Else
-      html = "<div class='text-error'>" & ex.Message & "<br/>" & ex.StackTrace & "</div>"
+      html = HTML_AlertErr(ex, "VtaPerPrd")
     End If
     ''
     sbRsp.AppendLine(html)
@@ -126,6 +126,7 @@ Partial Public Class Rut
       sbRsp.AppendLine(HTML_Nav(Ctx, MnuID.VtaPerPrd, r))
       ''
       sbRsp.AppendLine("<div class='container-fluid'>")
+      If ex IsNot Nothing Then sbRsp.AppendLine(HTML_AlertErr(ex, "OpDoc"))
       Dim wAction As String = QSVtas & "VtaPerPrd"
       ''
       sbRsp.AppendLine("<div class='row'>")

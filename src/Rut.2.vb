@@ -74,6 +74,10 @@ Partial Public Class Rut
                 Wc = "*.*"
             End If
 
+            'Solo la carpeta www del programa y las que tiene dentro
+            Dim DirWww As String = My.Application.Info.DirectoryPath & "\www"
+            If Not PthEnDir(DirWww, Pth) Then Throw New UnauthorizedAccessException("La carpeta no está dentro de www.")
+
             UrlHost = "http://" & Ctx.Request.UserHostName.ToString() & "/"
 
             If String.IsNullOrEmpty(UrlHost) Then
@@ -85,7 +89,7 @@ Partial Public Class Rut
 
 
 
-            Sb.AppendLine(HTML_Enc(Pth, False, False, "", False, False, False, False, False, False))
+            Sb.AppendLine(HTML_Enc(WebUtility.HtmlEncode(Pth), False, False, "", False, False, False, False, False, False))
 
             Sb.AppendLine("<body>")
             Sb.AppendLine("<div class='container'>")
@@ -95,7 +99,7 @@ Partial Public Class Rut
 
             Sb.AppendFormat("<a href='{0}' class='btn btn-info'><span class='glyphicon glyphicon-home'></span></a>", UrlHost2)
 
-            If IO.Directory.GetParent(Pth) IsNot Nothing Then
+            If IO.Directory.GetParent(Pth) IsNot Nothing AndAlso PthEnDir(DirWww, IO.Directory.GetParent(Pth).ToString) Then
 
                 Dim PadPth As String
                 Dim Lnk As String
@@ -103,17 +107,17 @@ Partial Public Class Rut
                 PadPth = IO.Directory.GetParent(Pth).ToString
 
                 Lnk = String.Format("<a href='{0}_Dir?Pth={1}'  class='btn btn-info' title='{2}'><span class='glyphicon glyphicon-chevron-up'></span></a>",
-                                             UrlHost2, PadPth, My.Computer.FileSystem.GetName(PadPth))
+                                             UrlHost2, WebUtility.UrlEncode(PadPth), WebUtility.HtmlEncode(My.Computer.FileSystem.GetName(PadPth)))
                 Sb.AppendLine(Lnk)
             End If
 
 
-            Sb.AppendFormat("Contenido de {0}{1}", Pth, vbCrLf)
+            Sb.AppendFormat("Contenido de {0}{1}", WebUtility.HtmlEncode(Pth), vbCrLf)
 
             Sb.AppendLine("</h4>")
 
 
-            Dim urlAct = String.Format("{0}_Dir?Pth={1}", UrlHost2, Pth)
+            Dim urlAct = String.Format("{0}_Dir?Pth={1}", UrlHost2, WebUtility.UrlEncode(Pth))
 
             Sb.AppendFormat("<form id='form1' method='GET' action='{0}' class='form-inline' role='form'>", urlAct)
             Sb.AppendLine("<button type='submit' name='cmdFlt' class='form-control btn btn-primary'><span class='glyphicon glyphicon-filter'></span></button>")
@@ -130,7 +134,7 @@ Partial Public Class Rut
                 Sb.AppendLine("<tr>")
                 Sb.AppendLine("<td>")
                 Dim Lnk As String
-                Lnk = String.Format("<a href='{0}_Dir?Pth={1}' class='btn btn-primary'>{2}</a>", UrlHost2, DirAct, My.Computer.FileSystem.GetName(DirAct))
+                Lnk = String.Format("<a href='{0}_Dir?Pth={1}' class='btn btn-primary'>{2}</a>", UrlHost2, WebUtility.UrlEncode(DirAct), WebUtility.HtmlEncode(My.Computer.FileSystem.GetName(DirAct)))
                 Sb.AppendLine("<span class='glyphicon glyphicon-folder'></span>" + Lnk)
                 Sb.AppendLine("</td>")
                 Sb.AppendLine("<td>")
@@ -163,7 +167,7 @@ Partial Public Class Rut
 
                 'Nombre
                 Sb.AppendFormat("<td><span class='glyphicon glyphicon-file'></span> <a href='{0}_ArchDL?Arc={1}'>{2}</a></td>{3}",
-                                UrlHost2, IO.Path.Combine(Pth, Nom), Nom, vbCrLf)
+                                UrlHost2, WebUtility.UrlEncode(IO.Path.Combine(Pth, Nom)), WebUtility.HtmlEncode(Nom), vbCrLf)
 
 
                 'Fecha
@@ -175,13 +179,13 @@ Partial Public Class Rut
 
                 'Botón para descargar
                 Sb.AppendFormat("<a href='{0}_ArchDL?Arc={1}' class='btn' role='button'><span class='glyphicon  glyphicon-download'/></a>",
-                                UrlHost2, IO.Path.Combine(Pth, System.Web.HttpUtility.UrlEncode(Nom)))
+                                UrlHost2, WebUtility.UrlEncode(IO.Path.Combine(Pth, Nom)))
 
                 Select Case ArchExt.ToLower
                     Case "bmp", "gif", "jpg", "jpeg", "png", "txt"
                         If Not String.IsNullOrEmpty(UrlHost) Then
                             Sb.AppendFormat("<a href='{0}getimg?Pth={1}&Img={2}' class='btn' role='button'><span class='glyphicon glyphicon-eye-open'/></a>{3}",
-                                            UrlHost2, Pth, System.Web.HttpUtility.UrlEncode(Nom), vbCrLf)
+                                            UrlHost2, WebUtility.UrlEncode(Pth), WebUtility.UrlEncode(Nom), vbCrLf)
                         End If
 
                     Case Else
@@ -565,7 +569,8 @@ Partial Public Class Rut
 
         Arch = System.IO.Path.Combine(r.PmtDic("Pth"), r.PmtDic("Img"))
 
-        If IO.File.Exists(Arch) Then
+        'Solo imágenes de la carpeta www, la que lista _Dir
+        If IO.File.Exists(Arch) AndAlso PthEnDir(My.Application.Info.DirectoryPath & "\www", Arch) Then
 
             Using Fs = IO.File.OpenRead(Arch), bmp As New Bitmap(Fs)
 

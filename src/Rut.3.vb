@@ -81,7 +81,9 @@ Partial Public Class Rut
         sb.AppendLine("<div class='panel-body'>")
         sb.AppendLine("<div class='content'>")
 
-        If dt.Rows.Count > 0 Then
+        If EX IsNot Nothing Then
+            sb.AppendLine(GenHTML.HTML_AlertErr(EX, "LstCslDrct"))
+        ElseIf dt.Rows.Count > 0 Then
 
             sb.AppendLine("<table class='table table-striped table-responsive'>")
             sb.AppendLine("<tr>")
@@ -370,10 +372,10 @@ Partial Public Class Rut
         Dim Fmt As String = ""
         Dim LngSrv As Boolean
 
-        Dim Prd As String = r.PmtDic.Item("Prd")
-        Dim FchDes As String = r.PmtDic.Item("FchDes")
-        Dim FchHas As String = r.PmtDic.Item("FchHas")
-        Dim LTip As String = r.PmtDic.Item("LTipCcmp")
+        Dim Prd As String = If(r.PmtDic.ContainsKey("Prd"), r.PmtDic.Item("Prd"), "")
+        Dim FchDes As String = If(r.PmtDic.ContainsKey("FchDes"), r.PmtDic.Item("FchDes"), "")
+        Dim FchHas As String = If(r.PmtDic.ContainsKey("FchHas"), r.PmtDic.Item("FchHas"), "")
+        Dim LTip As String = If(r.PmtDic.ContainsKey("LTipCcmp"), r.PmtDic.Item("LTipCcmp"), "")
         Dim NoUsarEquiv As Boolean
 
         Dim undMsr As String = ""
@@ -624,22 +626,23 @@ Partial Public Class Rut
                 Exit Sub
             End If
 
-            Dim CPD As String = r.PmtDic.Item("CPD")
+            Dim CPD As String = If(r.PmtDic.ContainsKey("CPD"), r.PmtDic.Item("CPD"), "")
 
             Dim dato As String
             Dim pathFichero As String
 
-            Log = r.PmtDic.Item("Log")
+            Log = If(r.PmtDic.ContainsKey("Log"), r.PmtDic.Item("Log"), "")
             pathFichero = CPD
 
             If Not File.Exists(pathFichero) Then
-                sbrError.AppendLine(GenHTML.HTML_AlertWarn(String.Format("No se encontró el archivo '{0}'.", pathFichero)))
+                sbrError.AppendLine(GenHTML.HTML_AlertWarn(String.Format("No se encontró el archivo '{0}'.", WebUtility.HtmlEncode(pathFichero))))
                 GenHTML.RspHTTP_Escr2GZip(Ctx, sbrError.ToString, "text/html", HttpStatusCode.OK)
                 Exit Sub
             End If
 
             Dim CarNoVld As Char() = New Char() {" "c, """"c, ControlChars.Tab, ControlChars.Cr, ControlChars.Lf}
-            If pathFichero.IndexOfAny(CarNoVld) >= 0 OrElse (Not String.IsNullOrEmpty(Log) AndAlso Log.IndexOfAny(CarNoVld) >= 0) Then
+            'La bitácora va en la carpeta temporal: es lo único que se lee y se devuelve
+            If pathFichero.IndexOfAny(CarNoVld) >= 0 OrElse (Not String.IsNullOrEmpty(Log) AndAlso Log.IndexOfAny(CarNoVld) >= 0) OrElse Not PthEnDir(Path.GetTempPath, Log) Then
                 sbrError.AppendLine(GenHTML.HTML_AlertWarn("Parámetro de archivo no válido."))
                 GenHTML.RspHTTP_Escr2GZip(Ctx, sbrError.ToString, "text/html", HttpStatusCode.OK)
                 Exit Sub
@@ -647,13 +650,14 @@ Partial Public Class Rut
 
             Arguments = String.Format("{0} Usr={1} Psw={2} Cia={3} Suc={4} Tool=GEVT_ProImptXML XML={5} Log={6}", RutLat, Usr, Psw, Cia, Suc, pathFichero, Log)
 
-            Dim oProcess As New System.Diagnostics.Process()
-            oProcess.StartInfo.FileName = RutLat
-            oProcess.StartInfo.WindowStyle = ProcessWindowStyle.Normal
-            oProcess.StartInfo.Arguments = Arguments
+            Using oProcess As New System.Diagnostics.Process()
+                oProcess.StartInfo.FileName = RutLat
+                oProcess.StartInfo.WindowStyle = ProcessWindowStyle.Normal
+                oProcess.StartInfo.Arguments = Arguments
 
-            oProcess.Start()
-            oProcess.WaitForExit(15000)
+                oProcess.Start()
+                If Not oProcess.WaitForExit(15000) Then oProcess.Kill()
+            End Using
 
 
             If File.Exists(Log) Then
@@ -661,6 +665,9 @@ Partial Public Class Rut
                     dato = s.ReadToEnd()
                 End Using
                 GenHTML.RspHTTP_Escr2GZip(Ctx, dato, "text/xml", HttpStatusCode.OK)
+            Else
+                sbrError.AppendLine(GenHTML.HTML_AlertWarn(String.Format("No se encontró la bitácora '{0}'.", WebUtility.HtmlEncode(Log))))
+                GenHTML.RspHTTP_Escr2GZip(Ctx, sbrError.ToString, "text/html", HttpStatusCode.OK)
             End If
 
         End If

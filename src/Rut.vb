@@ -15,7 +15,8 @@ Partial Public Class Rut
     Public Function _ArchDL(ByRef Ctx As HttpListenerContext, ByVal r As RutArg)
         Dim rutaCompleta As String = r.PmtDic("Arc")
         Dim infoArchivo As New System.IO.FileInfo(rutaCompleta)
-        If File.Exists(rutaCompleta) = False Then
+        'Solo los archivos de la carpeta www, la que lista _Dir
+        If File.Exists(rutaCompleta) = False OrElse Not PthEnDir(My.Application.Info.DirectoryPath & "\www", rutaCompleta) Then
             Ctx.Response.StatusCode = HttpStatusCode.NotFound
             Dim msjEstado = String.Format("Archivo '{0}' no encontrado.", rutaCompleta)
             Dim msj As Byte() = System.Text.Encoding.Default.GetBytes(msjEstado)
@@ -54,7 +55,6 @@ Partial Public Class Rut
         Dim miNombre As String = System.Reflection.MethodBase.GetCurrentMethod().Name
         '------------------------------------------------------------------------
         ' 1. Inicializa el entorno para la petición.
-        Dim LloSim = New Simple3Des("CHANGE_ME_ENCRYPTION_KEY")
         Dim h As New Text.StringBuilder
 
         rutaBase = "http://" & Ctx.Request.UserHostName.ToString & "/"
@@ -107,7 +107,7 @@ Partial Public Class Rut
         h.AppendLine("</div>")
         h.AppendLine("<div class='container-fluid'>")
         h.AppendFormat("<form id='form1' method='POST' action='{0}' role='form'>", strAction)
-        h.AppendFormat("<input type='hidden' name='UsrLog' value='{0}'>", UsrLog)
+        h.AppendFormat("<input type='hidden' name='UsrLog' value='{0}'>", WebUtility.HtmlEncode(UsrLog))
         h.AppendLine("<ul class='nav nav-tabs'>")
         h.AppendLine("  <li class='active'><a data-toggle='tab' href='#basededatos'>Base de datos</a></li>")
         h.AppendLine("  <li><a data-toggle='tab' href='#consultadeprecios'>Consulta de Precios</a></li>")
@@ -117,10 +117,8 @@ Partial Public Class Rut
         h.AppendLine("  <li><a data-toggle='tab' href='#CslRsmGrcl'>Resumen gerencial</a></li>")
         h.AppendLine("</ul>")
 
+        'La contraseña guardada no va en la página; en blanco, _CfgGrd la conserva
         Dim PswBD As String = ""
-        If Not String.IsNullOrEmpty(r.CFG.BD_PswBD) Then
-            PswBD = LloSim.DecryptData(r.CFG.BD_PswBD)
-        End If
 
         If Not String.IsNullOrEmpty(html) Then
             h.AppendLine(html)
@@ -253,7 +251,7 @@ Partial Public Class Rut
                 r.CFG.BD_NomSrv = r.PmtDic("txtNomSrv")
                 r.CFG.BD_NomBD = r.PmtDic("txtNomBD")
                 r.CFG.BD_UsrBD = r.PmtDic("txtUsrBD")
-                r.CFG.BD_PswBD = LloSim.EncryptData(r.PmtDic("txtPswBD"))
+                If r.PmtDic("txtPswBD") <> "" Then r.CFG.BD_PswBD = LloSim.EncryptData(r.PmtDic("txtPswBD"))
             Catch ex As Exception
                 RspHTTP_Escr2GZip(Ctx, HTML_EncBody("CfgGrd", HTML_AlertErr(ex, section)), "text/html")
                 Exit Sub
@@ -371,7 +369,7 @@ Partial Public Class Rut
                     Catch ex As Exception
                         value = ""
                     End Try
-                    h.AppendLine(String.Format("<b>{0}</b>: {1}<br/>", propInfo.Name, value))
+                    h.AppendLine(String.Format("<b>{0}</b>: {1}<br/>", propInfo.Name, WebUtility.HtmlEncode(Convert.ToString(value))))
                 End If
             Next
         End If
@@ -383,7 +381,7 @@ Partial Public Class Rut
             For Each propInfo As PropertyInfo In r.CFG.GetType().GetProperties()
                 If propInfo.GetIndexParameters().Length = 0 Then
                     Dim value As Object = propInfo.GetValue(r.CFG, Nothing)
-                    h.AppendLine(String.Format("<b>{0}</b>: {1}<br/>", propInfo.Name, value))
+                    h.AppendLine(String.Format("<b>{0}</b>: {1}<br/>", propInfo.Name, WebUtility.HtmlEncode(Convert.ToString(value))))
                 End If
             Next
             h.AppendLine("<br/><br/>")
@@ -393,9 +391,10 @@ Partial Public Class Rut
             h.AppendLine("<br/>")
             h.AppendLine("<h3>Sesiones</h3>")
             h.AppendLine("<br/>")
+            'Solo los usuarios: el id de una sesión basta para usarla
             For Each IdSesion As String In r.Ssn.Keys
                 Dim LogInf As LoginInfo = r.Ssn(IdSesion)
-                h.AppendLine(String.Format("<b>{1}</b>:<b>{0}</b><br/>", IdSesion, LogInf.Usr))
+                h.AppendLine(String.Format("<b>{0}</b><br/>", WebUtility.HtmlEncode(LogInf.Usr)))
             Next
 
         End If
@@ -424,7 +423,8 @@ Partial Public Class Rut
         Else
             ruta = ""
         End If
-        If File.Exists(ruta) Then
+        'Solo los archivos temporales que deja HTML_PrepDat
+        If File.Exists(ruta) AndAlso PthEnDir(Path.GetTempPath, ruta) Then
             Dim data As Byte() = File.ReadAllBytes(ruta)
             Ctx.Response.AddHeader("Content-disposition", "attachment; filename=" & "Dat.txt")
             RspHTTP_Escr2GZip(Ctx, data, "text/txt")

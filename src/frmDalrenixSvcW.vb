@@ -60,6 +60,7 @@ Public Class frmDalrenixSvcW
 
         Dim ArchMtro As System.IO.FileInfo = New System.IO.FileInfo(NomArch)
 
+        Context.Response.StatusCode = 200 'Antes del cuerpo: después de enviarlo ya no se puede cambiar
         Select Case ArchMtro.Extension
             Case ".bmp"
                 Dim BA As Byte()
@@ -123,7 +124,6 @@ Public Class frmDalrenixSvcW
                 End Using
         End Select
 
-        Context.Response.StatusCode = 200
         Context.Response.OutputStream.Close()
     End Sub
     Private Sub CFG_Crg()
@@ -238,14 +238,8 @@ Public Class frmDalrenixSvcW
 
     End Function
     Private Function EsPthEnBase(NomArch As String) As Boolean
-        Try
-            Dim Bas As String = System.IO.Path.GetFullPath(If(String.IsNullOrEmpty(SvcWPth), ".", SvcWPth))
-            If Not Bas.EndsWith(System.IO.Path.DirectorySeparatorChar.ToString()) Then Bas &= System.IO.Path.DirectorySeparatorChar
-            Dim PthCmp As String = System.IO.Path.GetFullPath(NomArch)
-            Return PthCmp.StartsWith(Bas, StringComparison.OrdinalIgnoreCase)
-        Catch ex As Exception
-            Return False
-        End Try
+        'Solo las carpetas de las páginas (www, Img); CFG.xml y las bitácoras junto al programa no se sirven
+        Return PthEnDir(Path.Combine(SvcWPth, "www"), NomArch) OrElse PthEnDir(Path.Combine(SvcWPth, "Img"), NomArch)
     End Function
     Private Function EsVldID() As Boolean
 
@@ -401,7 +395,7 @@ Public Class frmDalrenixSvcW
         _LstIPs = LocalHostIPs_Obt()
         _LstPfj.Add(_Pfj)
 
-        If IsNothing(_LastisWebSvc) Then _LastisWebSvc = New DalrenixWS(_Pfj)
+        If IsNothing(_LastisWebSvc) OrElse Not _LastisWebSvc.IsRunning Then _LastisWebSvc = New DalrenixWS(_Pfj) 'Con el puerto actual
 
         If Not _LastisWebSvc.IsRunning Then _LastisWebSvc.Start()
 
@@ -542,7 +536,7 @@ Public Class frmDalrenixSvcW
             If Not String.IsNullOrEmpty(Mtd) Then
                 Try
                     Procesado = CallByName(Rut, Mtd, CallType.Method, Ctx, RutArg)
-                Catch ex As Exception
+                Catch ex As MissingMemberException 'Solo una ruta que no existe; el error de una ruta sigue a quien la llamó
                     RspHTTP_Escr2GZip(Ctx, $"No se encuentra la Ruta {Mtd}.", "text/html", HttpStatusCode.NotFound, True)
                 End Try
             End If

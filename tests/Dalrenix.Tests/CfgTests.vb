@@ -35,6 +35,7 @@ Public Class CfgTests
         Assert.Contains("value='CF'>Compañía cfg", R.Cpo)
         Assert.Contains("value='$CFG' >Costo cfg", R.Cpo)
         Assert.DoesNotContain("alert-danger", R.Cpo)
+        Assert.Contains("name='UsrLog' value='O&#39;Brien'", F.Pet("_Cfg?UsrLog=O'Brien").Cpo)
     End Sub
 
     <Fact>
@@ -56,6 +57,11 @@ Public Class CfgTests
             Assert.Equal(1000, G.RsmGrcl_DivPsn)
             Assert.Equal("clave", New Simple3Des("CHANGE_ME_ENCRYPTION_KEY").DecryptData(G.BD_PswBD))
             Assert.Equal(F.CFG.BD_NomSrv, G.BD_NomSrv)
+
+            'La página no lleva la contraseña guardada; en blanco, se conserva
+            Assert.DoesNotContain("clave", F.Pet("_Cfg").Cpo)
+            F.Pet("_CfgGrd", Frm_Cpo().Replace("txtPswBD=clave", "txtPswBD="))
+            Assert.Equal("clave", New Simple3Des("CHANGE_ME_ENCRYPTION_KEY").DecryptData(New Cfg(F.NomArchCFG).Dz.BD_PswBD))
         Finally
             F.CFG.BD_PswBD = ""
             F.CFG.Sz()

@@ -44,6 +44,8 @@ Public Class FrmTests
             Assert.True(Frm.ctxDetSvcW.Enabled)
             Assert.Contains("Servidor Web Dalrenix", Get_(Url))
             Assert.Contains(".TitAzl", Get_(Url & "www/css/Base.css"))
+            'Solo las carpetas de las páginas: la configuración junto al programa no se sirve
+            Assert.Throws(Of WebException)(Function() Get_(Url & "CFG.xml"))
             Assert.Contains("<h1>Debug</h1>", Get_(Url & "_Dbg?f=a.png"))
 
             'Detrás de la licencia la ruta no corre: la sesión sigue abierta
@@ -55,6 +57,14 @@ Public Class FrmTests
             Assert.Equal("Servicio Web Detenido", Frm.lblStMsg.Text)
             Assert.True(Frm.toolIniSvcW.Enabled)
             Assert.Throws(Of WebException)(Function() Get_(Url))
+
+            'Detenido, con otro puerto: al iniciar escucha en el nuevo
+            Dim Prto2 = SvcFixture.PrtoLbr_Obt().ToString
+            Frm.CFG.PrtoSvcW = Prto2
+            Frm.toolIniSvcW.PerformClick()
+            Assert.Contains("Servidor Web Dalrenix", Get_($"http://127.0.0.1:{Prto2}/"))
+            Frm.mnuDetSvcW.PerformClick()
+            Frm.CFG.PrtoSvcW = Prto
 
             Assert.True(My.User.IsInRole(ApplicationServices.BuiltInRole.Administrator), "Guardar parámetros requiere Administrador")
             Frm.chkEsAutoIni.Checked = True

@@ -12,11 +12,15 @@ Public Class GenTests
     <Fact>
     Public Sub Dbg_MuestraPeticionCfgYSesiones()
         F.Ssn("ssn-dbg") = New LoginInfo("dbgusr", "Usuario Dbg", "01", "01", True)
-        Dim R = F.Pet("_Dbg")
+        Dim R = F.Pet("_Dbg?q=1<2")
         F.Ssn.Remove("ssn-dbg")
         Assert.Contains("<h3>REQUEST</h3>", R.Cpo)
         Assert.Contains("<b>BD_NomBD</b>: DALRENIX", R.Cpo)
-        Assert.Contains("<b>dbgusr</b>:<b>ssn-dbg</b>", R.Cpo)
+        Assert.Contains("<b>dbgusr</b><br/>", R.Cpo)
+        'Sin el id de la sesión, y los valores de la petición como texto
+        Assert.DoesNotContain("ssn-dbg", R.Cpo)
+        Assert.Contains("q=1&lt;2", R.Cpo)
+        Assert.DoesNotContain("q=1<2", R.Cpo)
     End Sub
 
     <Fact>

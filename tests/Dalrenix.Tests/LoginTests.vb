@@ -28,11 +28,11 @@ Public Class LoginTests
     Public Sub Login_RechazaContraseñaYCompañiaDesconocida()
         Dim R = F.Pet("login", "txtUsr=ana&txtPsw=otra&txtSuc=L1&txtCia=L1")
         Assert.Equal(Net.HttpStatusCode.OK, R.St)
-        Assert.Contains("Usuario o contraseña incorrectos", R.Cpo)
+        Assert.Contains("Usuario o contrase&#241;a incorrectos", R.Cpo)
         Assert.Contains("name='txtPsw'", R.Cpo)
 
         R = F.Pet("login", "txtUsr=ana&txtPsw=secreta&txtSuc=L1&txtCia=ZZ")
-        Assert.Contains("Compañia 'ZZ' no existe", R.Cpo)
+        Assert.Contains("Compa&#241;ia &#39;ZZ&#39; no existe", R.Cpo)
     End Sub
 
     <Fact>

@@ -54,26 +54,50 @@ Public Class MscTests
         Assert.Contains("<Usr>erp</Usr>", R.Cpo)
         Assert.Contains("<Rsl>Documento recibido (6 bytes)</Rsl>", R.Cpo)
         Assert.Contains("No se encontró el archivo", F.Pet("CPD_Grd_Url", $"CPD={Uri.EscapeDataString(Doc & "x")}&Log={Uri.EscapeDataString(Log)}", Id).Cpo)
+        'La bitácora solo se lee de la carpeta temporal, y sin bitácora hay respuesta
+        R = F.Pet("CPD_Grd_Url", $"CPD={Uri.EscapeDataString(Doc)}&Log={Uri.EscapeDataString(F.NomArchCFG)}", Id)
+        Assert.Contains("Parámetro de archivo no válido", R.Cpo)
+        Assert.DoesNotContain("BD_NomSrv", R.Cpo)
+        Assert.Contains("No se encontró la bitácora", F.Pet("CPD_Grd_Url", $"CPD={Uri.EscapeDataString(Doc)}&Log={Uri.EscapeDataString(Path.Combine(DirTmp, "no-hay", "log.xml"))}", Id).Cpo)
     End Sub
 
     <Fact>
     Public Sub Dir_ListaConDescargaYVistaDeImagen_ArchDLYDat()
-        Using Bmp As New Drawing.Bitmap(3, 2)
-            Bmp.Save(Path.Combine(DirTmp, "foto.png"), Drawing.Imaging.ImageFormat.Png)
-        End Using
-        File.WriteAllText(Path.Combine(DirTmp, "nota.txt"), "hola nota")
+        Dim DirWww = Path.Combine(Path.GetDirectoryName(F.NomArchCFG), "www", Path.GetFileName(DirTmp))
+        For Each DirAct In {DirWww, DirTmp}
+            Directory.CreateDirectory(DirAct)
+            Using Bmp As New Drawing.Bitmap(3, 2)
+                Bmp.Save(Path.Combine(DirAct, "foto.png"), Drawing.Imaging.ImageFormat.Png)
+            End Using
+            File.WriteAllText(Path.Combine(DirAct, "nota.txt"), "hola nota")
+        Next
+        Directory.CreateDirectory(Path.Combine(DirWww, "Ventas & Compras"))
 
-        Dim R = F.Pet("_Dir?Pth=" & Uri.EscapeDataString(DirTmp)).Cpo
+        Dim R = F.Pet("_Dir?Pth=" & Uri.EscapeDataString(DirWww)).Cpo
         Dim Dl = Text.RegularExpressions.Regex.Match(R, "href='" & F.Url & "(_ArchDL\?Arc=[^']*nota\.txt)'").Groups(1).Value
         Assert.Equal("hola nota", F.Pet(Dl).Cpo)
         Dim Img = Text.RegularExpressions.Regex.Match(R, "href='" & F.Url & "(getimg\?Pth=[^']*&Img=foto\.png)'").Groups(1).Value
         Using Bmp As New Drawing.Bitmap(New MemoryStream(New WebClient().DownloadData(F.Url & Img)))
             Assert.Equal(3, Bmp.Width)
         End Using
+        Assert.Contains(">Ventas &amp; Compras</a>", R)
 
         Dim Dat = F.Pet("_Dat?a=" & Uri.EscapeDataString(Path.Combine(DirTmp, "nota.txt")))
         Assert.Equal("hola nota", Dat.Cpo)
         Assert.Contains("filename=Dat.txt", Dat.Hdr("Content-disposition"))
+
+        'Fuera de su carpeta (www; la temporal para _Dat) no se lista ni se entrega nada
+        R = F.Pet("_Dir?Pth=" & Uri.EscapeDataString(DirTmp)).Cpo
+        Assert.Contains("alert-danger", R)
+        Assert.DoesNotContain("nota.txt", R)
+        Assert.Equal(HttpStatusCode.NotFound, F.Pet("_ArchDL?Arc=" & Uri.EscapeDataString(F.NomArchCFG)).St)
+        Assert.Equal(HttpStatusCode.NotFound, F.Pet($"getimg?Pth={Uri.EscapeDataString(DirTmp)}&Img=foto.png").St)
+        Assert.DoesNotContain("BD_NomSrv", F.Pet("_Dat?a=" & Uri.EscapeDataString(F.NomArchCFG)).Cpo)
+
+        'El error de una ruta se muestra; no es una ruta que falte
+        R = F.Pet("getimg").Cpo
+        Assert.Contains("alert-danger", R)
+        Assert.DoesNotContain("No se encuentra la Ruta", R)
     End Sub
 
     <Fact>

@@ -144,6 +144,7 @@ Public Class RptTests
     Public Sub VtaPerPrd_ParametrosYVentasPorPeriodo()
         Assert.Contains($"action='{F.Url}VtaPerPrd'", Pag("VtaPerPrdPmt"))
         Dim R = Pag("VtaPerPrd", $"OpDoc=RV&FchDes={Now:yyyy-MM-dd}&CntLap=2&SelCntMnt=3&Ord=Prd")
+        F.SinBD(Sub() Assert.Contains("<strong>VtaPerPrd:</strong>", Pag("VtaPerPrd", $"OpDoc=RV&FchDes={Now:yyyy-MM-dd}&CntLap=2&SelCntMnt=3&Ord=Prd")))
         Dim Suc1 = R.Substring(R.IndexOf("<b>Sucursal Sucursal R1</b>"), R.IndexOf("<b>Sucursal Sucursal R2</b>") - R.IndexOf("<b>Sucursal Sucursal R1</b>"))
         Assert.Matches(">Producto R1</p>.*?>1</p>.*?>100.00</p>.*?>3</p>.*?>300.00</p>", Suc1.Replace(vbCrLf, " ").Replace(vbLf, " "))
     End Sub

@@ -59,7 +59,11 @@ Public Class SvcFixture
             Pmt = DicPmt_Obt(QryStr_Obt(Req.RawUrl))
         End If
 
-        Frm_Mtd("Request_Pro").Invoke(Frm, {Ctx, Pth_Obt(Req.RawUrl).ToLower, New RutArg(CFG, Pmt, Ssn, IDSsn_Cookie_Obt(Ctx))})
+        Try
+            Frm_Mtd("Request_Pro").Invoke(Frm, {Ctx, Pth_Obt(Req.RawUrl).ToLower, New RutArg(CFG, Pmt, Ssn, IDSsn_Cookie_Obt(Ctx))})
+        Catch ex As Reflection.TargetInvocationException 'Como el Catch de WebSvc_RequestReceived
+            RspHTTP_Escr2GZip(Ctx, HTML_AlertErr(ex.InnerException, "Error"), "text/html", HttpStatusCode.OK, True)
+        End Try
     End Sub
 
     Private Shared Function Frm_Mtd(Nom As String) As Reflection.MethodInfo
