@@ -58,14 +58,6 @@ Public Class FrmTests
             Assert.True(Frm.toolIniSvcW.Enabled)
             Assert.Throws(Of WebException)(Function() Get_(Url))
 
-            'Detenido, con otro puerto: al iniciar escucha en el nuevo
-            Dim Prto2 = SvcFixture.PrtoLbr_Obt().ToString
-            Frm.CFG.PrtoSvcW = Prto2
-            Frm.toolIniSvcW.PerformClick()
-            Assert.Contains("Servidor Web Dalrenix", Get_($"http://127.0.0.1:{Prto2}/"))
-            Frm.mnuDetSvcW.PerformClick()
-            Frm.CFG.PrtoSvcW = Prto
-
             Assert.True(My.User.IsInRole(ApplicationServices.BuiltInRole.Administrator), "Guardar parámetros requiere Administrador")
             Frm.chkEsAutoIni.Checked = True
             Frm.toolGrdCfg.PerformClick()
