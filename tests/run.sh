@@ -6,9 +6,12 @@ cd "$(dirname "$0")/.."
 dotnet build Dalrenix.sln -nologo -v q || exit 1
 runner=$(ls "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 out=$(mktemp)
-MONO_IOMAP=all xvfb-run -a mono "$runner" tests/Dalrenix.Tests/bin/Debug/net48/Dalrenix.Tests.dll -noshadow "$@" 2>&1 | tee "$out"
+# Carpeta temporal propia: el programa solo entrega archivos temporales de ella (_Dat, bitácora de CPD_Grd_Url),
+# y el repositorio puede estar dentro de /tmp
+tmp=$(mktemp -d)
+TMPDIR=$tmp MONO_IOMAP=all xvfb-run -a mono "$runner" tests/Dalrenix.Tests/bin/Debug/net48/Dalrenix.Tests.dll -noshadow "$@" 2>&1 | tee "$out"
 sum=$(grep 'Total:' "$out" | tail -1)
-rm -f "$out"
+rm -rf "$out" "$tmp"
 total=$(echo "$sum" | sed -n 's/.*Total: \([0-9]*\).*/\1/p')
 failed=$(echo "$sum" | sed -n 's/.*Failed: \([0-9]*\).*/\1/p')
 errors=$(echo "$sum" | sed -n 's/.*Errors: \([0-9]*\).*/\1/p')
