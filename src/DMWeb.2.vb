@@ -560,7 +560,7 @@ Partial Public Class DMWeb
         SQLDia = "SELECT FchDoc, "
         SQLDia += SQLSucsSel & vbCrLf
         SQLDia += " FROM( "
-        SQLDia += "SELECT FchDoc, IsNull(NomSuc, '('+Suc.Suc+')') NomSuc, SUM(IsNull(CntVta, 0)) CntVta, SUM(IsNull(MntVta + MntDctVta, 0)) MntVta  "
+        SQLDia += "SELECT FchDoc, IsNull(NomSuc, '('+HstPrd.Suc+')') NomSuc, SUM(IsNull(CntVta, 0)) CntVta, SUM(IsNull(MntVta + MntDctVta, 0)) MntVta  "
         SQLDia += "From GE_VwHstPrd HstPrd "
         SQLDia += "LEFT JOIN GE_Suc Suc    "
         SQLDia += "  ON Suc.Suc = HstPrd.Suc "
@@ -570,7 +570,7 @@ Partial Public Class DMWeb
         SQLDia += "            WHERE ItmOpDoc.ClsDoc = 2 "
         SQLDia += "              And ItmOpDoc.OpDoc = @OpDoc "
         SQLDia += "              And ItmOpDoc.CodDoc = HstPrd.CodDoc) "
-        SQLDia += "GROUP BY  HstPrd.FchDoc, NomSuc, Suc.Suc)  Pvt " & vbCrLf
+        SQLDia += "GROUP BY  HstPrd.FchDoc, NomSuc, HstPrd.Suc)  Pvt " & vbCrLf
         SQLDia += "GROUP BY  FchDoc "
         SQLDia += "ORDER BY  FchDoc DESC "
 
@@ -580,7 +580,7 @@ Partial Public Class DMWeb
         SQLMes += SQLSucsSel & vbCrLf
         SQLMes += " FROM( "
         SQLMes += "SELECT dbo.Pad(Year(HstPrd.FchDoc),'0',4)+ dbo.Pad(Month(HstPrd.FchDoc), '0',2) AnoMes "
-        SQLMes += ", IsNull(NomSuc, '('+Suc.Suc+')') NomSuc, SUM(IsNull(CntVta, 0)) CntVta, SUM(IsNull(MntVta + MntDctVta, 0)) MntVta  "
+        SQLMes += ", IsNull(NomSuc, '('+HstPrd.Suc+')') NomSuc, SUM(IsNull(CntVta, 0)) CntVta, SUM(IsNull(MntVta + MntDctVta, 0)) MntVta  "
         SQLMes += "From GE_VwHstPrd HstPrd "
         SQLMes += "LEFT JOIN GE_Suc Suc "
         SQLMes += "  ON Suc.Suc = HstPrd.Suc "
@@ -590,7 +590,7 @@ Partial Public Class DMWeb
         SQLMes += "            WHERE ItmOpDoc.ClsDoc = 2 "
         SQLMes += "              And ItmOpDoc.OpDoc = @OpDoc "
         SQLMes += "              And ItmOpDoc.CodDoc = HstPrd.CodDoc) "
-        SQLMes += "GROUP BY  HstPrd.FchDoc, NomSuc, Suc.Suc)  Pvt " & vbCrLf
+        SQLMes += "GROUP BY  HstPrd.FchDoc, NomSuc, HstPrd.Suc)  Pvt " & vbCrLf
         SQLMes += "GROUP BY  AnoMes "
         SQLMes += "ORDER BY  AnoMes DESC "
 

@@ -222,7 +222,7 @@ Partial Public Class DMWeb
         End If
         'Termina Cargar las sedes para el Cruce
 
-        StrSQL = "SELECT dbo.Pad(Year(HstPrd.FchDoc),'0',4)+ dbo.Pad(Month(HstPrd.FchDoc), '0',2) AnoMes, IsNull(NomSuc, '('+Suc.Suc+')') NomSuc, "
+        StrSQL = "SELECT dbo.Pad(Year(HstPrd.FchDoc),'0',4)+ dbo.Pad(Month(HstPrd.FchDoc), '0',2) AnoMes, IsNull(NomSuc, '('+HstPrd.Suc+')') NomSuc, "
         StrSQL += "IsNull(Cat.VlrCat, 'N/A') Cat, IsNull(NomItmDom, 'N/A') NomCat,  "
         StrSQL += "HstPrd.Prd, HstPrd.UmPsn, DscPrd , SUM(IsNull(CntVta,0)) CntVta, SUM(IsNull(MntVta + MntDctVta,0)) MntVta  "
         StrSQL += " FROM GE_VwHstPrd HstPrd "
@@ -247,7 +247,7 @@ Partial Public Class DMWeb
         StrSQL += "               WHERE ItmOpDoc.ClsDoc = 2 "
         StrSQL += "               And ItmOpDoc.OpDoc = @OpDoc "
         StrSQL += "               And ItmOpDoc.CodDoc = HstPrd.CodDoc) "
-        StrSQL += "GROUP BY  HstPrd.FchDoc, Suc.NomSuc, Suc.Suc, VlrCat, NomItmDom , HstPrd.Prd, HstPrd.UmPsn, DscPrd "
+        StrSQL += "GROUP BY  HstPrd.FchDoc, Suc.NomSuc, HstPrd.Suc, VlrCat, NomItmDom , HstPrd.Prd, HstPrd.UmPsn, DscPrd "
 
         ' Outer grouping collapses days and branches into one row per month, category and product.
         StrSQL = String.Format("Select AnoMes, Cat, NomCat, Prd, DscPrd, {0}  FROM ({1})  " +
@@ -380,7 +380,7 @@ Partial Public Class DMWeb
                                      ByVal LstSuc As String, ByRef Ierr As Exception) As DataTable
         Dim DAd As New SqlDataAdapter
         Dim DT As New DataTable
-        Dim StrSQL As String = "SELECT IsNull(NomSuc, '('+Suc.Suc+')') NomSuc " & vbCrLf
+        Dim StrSQL As String = "SELECT IsNull(NomSuc, '('+HstPrd.Suc+')') NomSuc " & vbCrLf
         StrSQL += "  FROM GE_VwHstPrd HstPrd " & vbCrLf
         StrSQL += "  LEFT JOIN GE_Suc Suc " & vbCrLf
         StrSQL += "    ON Suc.Suc = HstPrd.Suc " & vbCrLf
@@ -396,7 +396,7 @@ Partial Public Class DMWeb
         ' Pivot columns in DT_VtaPerSucCrossTab come from these names. This filter must stay the
         ' same as the report query's, or columns are created for branches with no data, or data is
         ' left without a column.
-        StrSQL += "        GROUP BY NomSuc, Suc.Suc "
+        StrSQL += "        GROUP BY NomSuc, HstPrd.Suc "
 
         Try
             Using SqlCnx As New SqlConnection(GenSQL.CnxStr_Obt())
