@@ -8,7 +8,6 @@ Imports System.Web.UI.Page
 Imports System.Data.SqlClient
 Imports System.Xml.Linq
 Imports System.Web.HttpContext
-Imports Dalrenix.DalrenixBDTableAdapters
 Imports System.Data.Common
 Imports Newtonsoft.Json
 

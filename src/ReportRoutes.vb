@@ -1,6 +1,5 @@
 Imports System.Globalization
 Imports System.Net
-Imports SD = System.Data
 
 Partial Public Class Rut
   Public Sub VtaPerPrd(Ctx As HttpListenerContext, r As RutArg)
@@ -17,7 +16,7 @@ Partial Public Class Rut
     Dim SelCntMnt As String
     Dim InvCtx = CultureInfo.InvariantCulture
 
-    Dim DTCsl As SD.DataTable
+    Dim DTCsl As DataTable
 
     Dim ex As Exception = Nothing
     Dim UrlHost As String
@@ -114,7 +113,7 @@ Partial Public Class Rut
     End If
     ''
     Try
-      Dim DTOpDoc As SD.DataTable = DMWeb.Tbl_Lookup_Obt("GE_OpDoc",
+      Dim DTOpDoc As DataTable = DMWeb.Tbl_Lookup_Obt("GE_OpDoc",
                                     New String() {"Opdoc", "NomOpDoc"},
                                     New Dictionary(Of String, DMWeb.OpVlrWhr) From {
                                       {"ClsOpDoc", New DMWeb.OpVlrWhr("=", 20, DMWeb.TipoValorWhere.Numero)}
@@ -301,7 +300,7 @@ Partial Public Class Rut
     sbRsp.AppendLine("<body data-spy='scroll' data-target='.navbar' data-offset='60'>")
     sbRsp.AppendLine(HTML_Nav(Ctx, MnuID.VtaPerSuc, r))
     ''
-    Dim DTOpDoc As SD.DataTable = DMWeb.Tbl_Lookup_Obt("GE_OpDoc",
+    Dim DTOpDoc As DataTable = DMWeb.Tbl_Lookup_Obt("GE_OpDoc",
                               New String() {"Opdoc", "NomOpDoc"},
                               New Dictionary(Of String, DMWeb.OpVlrWhr) From {
                                 {"ClsOpDoc", New DMWeb.OpVlrWhr("=", 20, DMWeb.TipoValorWhere.Numero)}
@@ -310,7 +309,7 @@ Partial Public Class Rut
       sbRsp.AppendLine(HTML_AlertErr(ex, "CslPerSucPmt - DTOpDoc"))
     End If
     '
-    Dim DTCat As SD.DataTable = DMWeb.Tbl_Lookup_Obt("GE_DefCat",
+    Dim DTCat As DataTable = DMWeb.Tbl_Lookup_Obt("GE_DefCat",
                                  New String() {"Cat", "NomCat"},
                                  New Dictionary(Of String, DMWeb.OpVlrWhr) From {
                                    {"Cet", New DMWeb.OpVlrWhr("=", wenCet_Enum.Product, DMWeb.TipoValorWhere.Numero)}
@@ -318,7 +317,7 @@ Partial Public Class Rut
     If ex IsNot Nothing Then
       sbRsp.AppendLine(HTML_AlertErr(ex, "CslPerSucPmt - DTCat"))
     End If
-    Dim DTSuc As SD.DataTable = DMWeb.DT_Suc(Inf.Usr, ex)
+    Dim DTSuc As DataTable = DMWeb.DT_Suc(Inf.Usr, ex)
 
     If ex IsNot Nothing Then
       sbRsp.AppendLine(HTML_AlertErr(ex, "CslPerSucPmt - DTSucs"))

@@ -3,7 +3,6 @@ Imports System.Web
 Imports System.Xml
 Imports Dalrenix.GenHTML
 Imports Dalrenix.Gen
-Imports Dalrenix.CDPs
 Imports System.Data.SqlClient
 Imports System
 Imports System.Data

@@ -2,14 +2,11 @@ Imports System.ComponentModel
 Imports System.Net
 Imports System.Text
 Imports System.Web
-Imports Dalrenix.AdmUsrs
-Imports Dalrenix.DM
 Imports Dalrenix.DMWeb
 Imports Newtonsoft
 Imports Dalrenix.Gen
 Imports Dalrenix.GenHTML
 Imports Dalrenix.Logger
-Imports Dalrenix.MisConv
 
 Partial Public Class Rut
     Public Sub CtgPrdPmt(Ctx As HttpListenerContext, ByVal r As RutArg)

@@ -1,4 +1,3 @@
-Imports Dalrenix.GenFW
 Imports System.Globalization
 Imports System.Web
 
