@@ -14,7 +14,6 @@ Partial Public Class Rut
     Dim QSVtas As String = ""
     Dim OpDoc As String
     Dim SelCntMnt As String
-    Dim InvCtx = CultureInfo.InvariantCulture
 
     Dim DTCsl As DataTable
 
@@ -30,40 +29,32 @@ Partial Public Class Rut
       Exit Sub
     End If
     ''
-    If r.ParamDictionary.ContainsKey("CntLap") Then
-      wCntLap = r.ParamDictionary.Item("CntLap")
+    If r.PmtDic.ContainsKey("CntLap") Then
+      wCntLap = r.PmtDic.Item("CntLap")
     Else
       wCntLap = 4
     End If
     ''
-    If r.ParamDictionary.ContainsKey("FchDes") Then
-      wFchDes = r.ParamDictionary.Item("FchDes")
+    If r.PmtDic.ContainsKey("FchDes") Then
+      wFchDes = r.PmtDic.Item("FchDes")
     Else
       wFchDes = Format(Now, "yyyy-MM-dd")
     End If
     ''
-    If r.ParamDictionary.ContainsKey("OpDoc") Then
-      OpDoc = CStr(r.ParamDictionary.Item("OpDoc"))
+    If r.PmtDic.ContainsKey("OpDoc") Then
+      OpDoc = r.PmtDic.Item("OpDoc")
     Else
       OpDoc = ""
     End If
     ''
-    If r.ParamDictionary.ContainsKey("SelCntMnt") Then
-      SelCntMnt = CStr(r.ParamDictionary.Item("SelCntMnt"))
+    If r.PmtDic.ContainsKey("SelCntMnt") Then
+      SelCntMnt = r.PmtDic.Item("SelCntMnt")
     Else
       SelCntMnt = 3
     End If
     ''
-    If r.ParamDictionary.ContainsKey("Suc") Then
-      Dim wSuc As Object
-      wSuc = r.ParamDictionary.Item("Suc")
-    Else
-      Dim wSuc As Object
-      wSuc = r.CFG.CslPrc_SucPrc
-    End If
-    ''
-    If r.ParamDictionary.ContainsKey("Ord") Then
-      wOrd = CStr(r.ParamDictionary.Item("Ord"))
+    If r.PmtDic.ContainsKey("Ord") Then
+      wOrd = r.PmtDic.Item("Ord")
     Else
       wOrd = "Prd"
     End If
@@ -188,7 +179,6 @@ Partial Public Class Rut
     Dim sbRsp As New Text.StringBuilder
     Dim OpDoc As String
     Dim SelCntMnt As String
-    Dim InvCtx = CultureInfo.InvariantCulture
 
     Dim ex As Exception = Nothing
     Dim wUrlHost As String
@@ -210,50 +200,50 @@ Partial Public Class Rut
       Exit Sub
     End If
     ''
-    If r.ParamDictionary.ContainsKey("Cat") Then
-      wCat = CStr(r.ParamDictionary.Item("Cat"))
+    If r.PmtDic.ContainsKey("Cat") Then
+      wCat = r.PmtDic.Item("Cat")
     Else
       wCat = ""
     End If
     ''
-    If r.ParamDictionary.ContainsKey("FchDes") Then
-      wFchDes = r.ParamDictionary.Item("FchDes")
+    If r.PmtDic.ContainsKey("FchDes") Then
+      wFchDes = r.PmtDic.Item("FchDes")
     Else
       wFchDes = Format(Now, "yyyy-MM")
     End If
     '
-    If r.ParamDictionary.ContainsKey("FchHas") Then
-      wFchHas = r.ParamDictionary.Item("FchHas")
+    If r.PmtDic.ContainsKey("FchHas") Then
+      wFchHas = r.PmtDic.Item("FchHas")
     Else
       wFchHas = Format(Now, "yyyy-MM")
     End If
     ''
-    If r.ParamDictionary.ContainsKey("OpDoc") Then
-      OpDoc = CStr(r.ParamDictionary.Item("OpDoc"))
+    If r.PmtDic.ContainsKey("OpDoc") Then
+      OpDoc = r.PmtDic.Item("OpDoc")
     Else
       OpDoc = ""
     End If
     ''
-    If r.ParamDictionary.ContainsKey("SelCntMnt") Then
-      SelCntMnt = CStr(r.ParamDictionary.Item("SelCntMnt"))
+    If r.PmtDic.ContainsKey("SelCntMnt") Then
+      SelCntMnt = r.PmtDic.Item("SelCntMnt")
     Else
       SelCntMnt = 3
     End If
     ''
-    If r.ParamDictionary.ContainsKey("Suc") Then
-      wSuc = r.ParamDictionary.Item("Suc")
+    If r.PmtDic.ContainsKey("Suc") Then
+      wSuc = r.PmtDic.Item("Suc")
     Else
       wSuc = r.CFG.CslPrc_SucPrc
     End If
     ''
-    If r.ParamDictionary.ContainsKey("Ord") Then
-      wOrd = CStr(r.ParamDictionary.Item("Ord"))
+    If r.PmtDic.ContainsKey("Ord") Then
+      wOrd = r.PmtDic.Item("Ord")
     Else
       wOrd = "Prd"
     End If
     ''
-    If r.ParamDictionary.ContainsKey("Sucs") Then
-      wSucs = CStr(r.ParamDictionary.Item("Sucs"))
+    If r.PmtDic.ContainsKey("Sucs") Then
+      wSucs = r.PmtDic.Item("Sucs")
     Else
       wSucs = ""
     End If

@@ -1,17 +1,9 @@
 Public Class RutArg
   Public Property CFG As Cfg
   Public Property FchExp As Date
-  Public Property ParamDictionary As Dictionary(Of String, String)
+  Public Property PmtDic As Dictionary(Of String, String)
   Public Property Ssn As Dictionary(Of String, Object)
   Public Property IDSsn As String
-  Public Property PmtDic As Dictionary(Of String, String)
-    Get
-      Return ParamDictionary
-    End Get
-    Set(value As Dictionary(Of String, String))
-      ParamDictionary = value
-    End Set
-  End Property
 
   Public Sub New()
 
@@ -23,7 +15,7 @@ Public Class RutArg
                  pIDSsn As String)
 
     CFG = pCFG
-    ParamDictionary = pPmtDic
+    PmtDic = pPmtDic
     Ssn = pSsn
     IDSsn = pIDSsn
   End Sub
@@ -36,7 +28,7 @@ Public Class RutArg
 
     CFG = pCFG
     FchExp = pFchExp
-    ParamDictionary = pPmtDic
+    PmtDic = pPmtDic
     Ssn = pSsn
     IDSsn = pIDSsn
   End Sub
