@@ -752,7 +752,7 @@ Partial Public Class Rut
 
         UrlHost = "http://" & Ctx.Request.UserHostName.ToString() & "/"
 
-        If Not My.Forms.frmDalrenixSvcW.EsSsnVld(Ctx, Vnd, r) Then
+        If Not frmDalrenixSvcW.EsSsnVld(Ctx, Vnd, r) Then
             Sb.AppendLine(HTML_EncBody("VD_CslMsa", HTML_NoSsn(Ctx)))
 
             RspHTTP_Escr2GZip(Ctx, Sb.ToString(), "text/html", HttpStatusCode.OK, True)

@@ -10,7 +10,7 @@ Public Class frmDalrenixSvcW
 #Region "Declaraciones"
     '' Main form variables and settings
 
-    Private WithEvents _LastisWebSvc As DalrenixWS
+    Private WithEvents _WebSvc As DalrenixWS
     Private WithEvents _Tray As New NotifyIcon
     Private _LstIPs As List(Of Net.IPAddress)
     Private _LstPfj As New List(Of String)
@@ -35,11 +35,6 @@ Public Class frmDalrenixSvcW
     ''' <returns>El valor que indica si existe sesión</returns>
     Public Shared Function EsSsnVld(Context As HttpListenerContext, ByRef LoginIfo As LoginInfo, r As RutArg) As Boolean
 
-        Dim Mtd_Nom As String
-        Dim Rsp As System.Net.HttpStatusCode
-
-        Mtd_Nom = Reflection.MethodBase.GetCurrentMethod.Name
-
         If r.Ssn.ContainsKey(r.IDSsn) Then
             LoginIfo = r.Ssn(r.IDSsn)
             EsSsnVld = True
@@ -60,7 +55,7 @@ Public Class frmDalrenixSvcW
 
         Dim ArchMtro As System.IO.FileInfo = New System.IO.FileInfo(NomArch)
 
-        Context.Response.StatusCode = 200 'Antes del cuerpo: después de enviarlo ya no se puede cambiar
+        Context.Response.StatusCode = HttpStatusCode.OK 'Antes del cuerpo: después de enviarlo ya no se puede cambiar
         Select Case ArchMtro.Extension
             Case ".bmp"
                 Dim BA As Byte()
@@ -344,8 +339,8 @@ Public Class frmDalrenixSvcW
     End Function
     Private Sub Sal()
 
-        If Not IsNothing(_LastisWebSvc) Then
-            If _LastisWebSvc.IsRunning Then _LastisWebSvc.Stop()
+        If Not IsNothing(_WebSvc) Then
+            If _WebSvc.IsRunning Then _WebSvc.Stop()
         End If
 
         _Tray.Visible = False
@@ -354,16 +349,16 @@ Public Class frmDalrenixSvcW
     End Sub
     Private Sub Scr_Mdo()
 
-        toolIniSvcW.Enabled = Not String.IsNullOrEmpty(txtPrto.Text) AndAlso (IsNothing(_LastisWebSvc) OrElse Not _LastisWebSvc.IsRunning)
+        toolIniSvcW.Enabled = Not String.IsNullOrEmpty(txtPrto.Text) AndAlso (IsNothing(_WebSvc) OrElse Not _WebSvc.IsRunning)
         mnuIniSvcW.Enabled = toolIniSvcW.Enabled
         ctxIniSvcW.Enabled = toolIniSvcW.Enabled
 
-        toolDetSvcW.Enabled = Not IsNothing(_LastisWebSvc) AndAlso _LastisWebSvc.IsRunning
+        toolDetSvcW.Enabled = Not IsNothing(_WebSvc) AndAlso _WebSvc.IsRunning
         mnuDetSvcW.Enabled = toolDetSvcW.Enabled
         ctxDetSvcW.Enabled = toolDetSvcW.Enabled
 
-        If Not IsNothing(_LastisWebSvc) Then
-            If _LastisWebSvc.IsRunning Then
+        If Not IsNothing(_WebSvc) Then
+            If _WebSvc.IsRunning Then
                 _Tray.Icon = My.Resources.DalrenixPlay1
                 Me.Icon = My.Resources.DalrenixPlay1
             Else
@@ -381,7 +376,7 @@ Public Class frmDalrenixSvcW
     End Sub
     Private Sub SvcW_Det()
 
-        _LastisWebSvc.Stop()
+        _WebSvc.Stop()
         StMsg_Set("Servicio Web Detenido")
         Scr_Mdo()
 
@@ -395,9 +390,9 @@ Public Class frmDalrenixSvcW
         _LstIPs = LocalHostIPs_Obt()
         _LstPfj.Add(_Pfj)
 
-        If IsNothing(_LastisWebSvc) OrElse Not _LastisWebSvc.IsRunning Then _LastisWebSvc = New DalrenixWS(_Pfj) 'Con el puerto actual
+        If IsNothing(_WebSvc) OrElse Not _WebSvc.IsRunning Then _WebSvc = New DalrenixWS(_Pfj) 'Con el puerto actual
 
-        If Not _LastisWebSvc.IsRunning Then _LastisWebSvc.Start()
+        If Not _WebSvc.IsRunning Then _WebSvc.Start()
 
         StMsg_Set("Servicio Web Iniciado")
         Scr_Mdo()
@@ -413,7 +408,7 @@ Public Class frmDalrenixSvcW
         Scr_Mdo()
 
     End Sub
-    Private Sub WebSvc_RequestReceived(sender As Object, context As System.Net.HttpListenerContext) Handles _LastisWebSvc.RequestReceived
+    Private Sub WebSvc_RequestReceived(sender As Object, context As System.Net.HttpListenerContext) Handles _WebSvc.RequestReceived
 
         Dim Req As Net.HttpListenerRequest
         Dim RspWeb As Net.HttpStatusCode
@@ -567,10 +562,7 @@ Public Class frmDalrenixSvcW
 
         xmlDoc.XmlResolver = Nothing
         xmlDoc.LoadXml(TxtXML)
-        Dim nsmgr As New Xml.XmlNamespaceManager(xmlDoc.NameTable)
-        nsmgr.AddNamespace("s", "http://schemas.xmlsoap.org/soap/envelope/")
-        nsmgr.AddNamespace("q1", "uri:http://tempuri.org/")
-        Dim Data As Xml.XmlNodeList = CType(CType(xmlDoc.DocumentElement.ChildNodes(0), Xml.XmlElement).ChildNodes(0), Xml.XmlElement).ChildNodes
+        Dim Data As Xml.XmlNodeList = xmlDoc.DocumentElement.ChildNodes(0).ChildNodes(0).ChildNodes
         For Each Elm As Xml.XmlElement In Data
             dicXMLSOAP.Add(Elm.Name, Elm.InnerText)
         Next
@@ -592,13 +584,13 @@ Public Class frmDalrenixSvcW
     Private Sub CtxRstr_Click(sender As Object, e As EventArgs) Handles ctxRstr.Click
         WinRst()
     End Sub
-    Private Sub FrmRptEvnSvcW_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub FrmDalrenixSvcW_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         If e.CloseReason = CloseReason.UserClosing Then
             e.Cancel = True
             WinMin()
         End If
     End Sub
-    Private Sub FrmRptEvnSvcW_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub FrmDalrenixSvcW_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
         If RecreatingHandle Then Exit Sub 'Mono vuelve a lanzar Load al recrear la ventana (ShowInTaskbar)
         Try
@@ -623,8 +615,8 @@ Public Class frmDalrenixSvcW
 
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical)
-            If Not IsNothing(_LastisWebSvc) Then
-                If _LastisWebSvc.IsRunning Then SvcW_Det()
+            If Not IsNothing(_WebSvc) Then
+                If _WebSvc.IsRunning Then SvcW_Det()
             End If
         End Try
 
