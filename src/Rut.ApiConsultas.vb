@@ -14,7 +14,7 @@ Partial Public Class Rut
 
         Dim culture As CultureInfo = CultureInfo.InvariantCulture
         Dim dt As New DataSet
-        Dim undMsr As String = ""
+        Dim RspStr As String = ""
         Dim msa As Integer
         Dim suc As String
         Dim URL As String
@@ -43,7 +43,7 @@ Partial Public Class Rut
             suc = r.CFG.CslPrc_SucPrc
         End If
 
-        undMsr = URL + "VDMsaCta"
+        RspStr = URL + "VDMsaCta"
         dt = DMWeb.DS_MsaCta(msa, Ex)
 
         sb.AppendLine(GenHTML.HTML_Enc("Cuenta Mesa - Servidor Web"))
@@ -51,11 +51,11 @@ Partial Public Class Rut
         sb.AppendLine(GenHTML.HTML_Nav(Ctx, GenHTML.MnuID.Ninguno, r))
 
         If Ex Is Nothing Then
-            undMsr = GenHTML.HTML_VD_MsaCta(Ctx, r.PmtDic, dt)
+            RspStr = GenHTML.HTML_VD_MsaCta(Ctx, r.PmtDic, dt)
         Else
-            undMsr = GenHTML.HTML_AlertErr(Ex, NomMtod)
+            RspStr = GenHTML.HTML_AlertErr(Ex, NomMtod)
         End If
-        sb.AppendLine(undMsr)
+        sb.AppendLine(RspStr)
         GenHTML.RspHTTP_Escr2GZip(Ctx, sb.ToString, "text/html", HttpStatusCode.OK)
 
 
@@ -117,22 +117,21 @@ Partial Public Class Rut
         Dim ID As String = ""
         Dim Enc As String = ""
         Dim Fmt As String = ""
-        Dim LngSrv As Boolean
+        Dim EsAtr As Boolean
 
 
 
         Dim NoUsarEqu As Boolean
         Dim Prd As String
         Dim Suc As String
-        Dim Usr As String
         Dim UmPsn As String
 
-        Dim undMsr As String = ""
+        Dim RspStr As String = ""
 
         If r.PmtDic.ContainsKey("ID") Then ID = r.PmtDic.Item("ID") Else ID = ""
         If r.PmtDic.ContainsKey("Fmt") Then Fmt = r.PmtDic.Item("Fmt") Else Fmt = "XML"
         If r.PmtDic.ContainsKey("Enc") Then Enc = Gen.Encoding_Obt(r.PmtDic.Item("Enc")) Else Enc = Gen.Encoding_Obt("ISO-8859-1")
-        If r.PmtDic.ContainsKey("EsAtr") Then LngSrv = r.PmtDic.Item("EsAtr")
+        If r.PmtDic.ContainsKey("EsAtr") Then EsAtr = r.PmtDic.Item("EsAtr")
         If r.PmtDic.ContainsKey("NoUsarEqu") Then NoUsarEqu = r.PmtDic.Item("NoUsarEqu") Else NoUsarEqu = False
 
         If r.PmtDic.ContainsKey("Prd") Then Prd = r.PmtDic.Item("Prd") Else Prd = ""
@@ -143,24 +142,24 @@ Partial Public Class Rut
             Select Case Fmt.ToUpper()
                 Case "XML" '-------Quiere retornar en formato XML
 
-                    undMsr = DMXML.XML_DisgObt(Suc, Prd, UmPsn, NoUsarEqu)
+                    RspStr = DMXML.XML_DisgObt(Suc, Prd, UmPsn, NoUsarEqu)
                     CTP = "text/xml; encoding=" & Enc
 
 
                 Case "JSON"
 
-                    undMsr = DMJSON.JSON_DisgObt(Suc, Prd, UmPsn, NoUsarEqu)
+                    RspStr = DMJSON.JSON_DisgObt(Suc, Prd, UmPsn, NoUsarEqu)
                     CTP = "application/json; charset=" & Enc
 
 
             End Select
 
         Else
-            undMsr = DMXML.XML_Err("Sesión invalida.")
+            RspStr = DMXML.XML_Err("Sesión invalida.")
         End If
 
 
-        GenHTML.RspHTTP_Escr2GZip(Ctx, undMsr, CTP, HttpStatusCode.OK)
+        GenHTML.RspHTTP_Escr2GZip(Ctx, RspStr, CTP, HttpStatusCode.OK)
 
     End Sub
 
@@ -169,39 +168,39 @@ Partial Public Class Rut
         Dim ID As String = ""
         Dim Enc As String = ""
 
-        Dim LngSrv As Boolean
+        Dim EsAtr As Boolean
 
         Dim Prd As String = r.PmtDic.Item("Prd")
         Dim Fmt As String = ""
         Dim NoUsarEquiv As Boolean
-        Dim undMsr As String = ""
+        Dim RspStr As String = ""
 
         If r.PmtDic.ContainsKey("ID") Then ID = r.PmtDic.Item("ID") Else ID = ""
         If r.PmtDic.ContainsKey("Fmt") Then Fmt = r.PmtDic.Item("Fmt") Else Fmt = "XML"
         If r.PmtDic.ContainsKey("Enc") Then Enc = Gen.Encoding_Obt(r.PmtDic.Item("Enc")) Else Enc = Gen.Encoding_Obt("ISO-8859-1")
-        If r.PmtDic.ContainsKey("EsAtr") Then LngSrv = r.PmtDic.Item("EsAtr") Else LngSrv = False
+        If r.PmtDic.ContainsKey("EsAtr") Then EsAtr = r.PmtDic.Item("EsAtr") Else EsAtr = False
         If r.PmtDic.ContainsKey("NoUsarEqu") Then NoUsarEquiv = r.PmtDic.Item("NoUsarEqu") Else NoUsarEquiv = False
 
         If r.Ssn.ContainsKey(ID) Then
             Select Case Fmt.ToUpper()
                 Case "XML" '-------Quiere retornar en formato XML
 
-                    undMsr = DMXML.XML_DscEtdsObt(Prd, LngSrv, NoUsarEquiv)
+                    RspStr = DMXML.XML_DscEtdsObt(Prd, EsAtr, NoUsarEquiv)
                     CTP = "text/xml; encoding=" & Enc
 
 
                 Case "JSON"
 
-                    undMsr = DMJSON.JSON_DscEtdsObt(Prd, NoUsarEquiv)
+                    RspStr = DMJSON.JSON_DscEtdsObt(Prd, NoUsarEquiv)
                     CTP = "application/json; charset=" & Enc
 
             End Select
         Else
-            undMsr = DMXML.XML_Err("Sesión invalida.")
+            RspStr = DMXML.XML_Err("Sesión invalida.")
         End If
 
 
-        GenHTML.RspHTTP_Escr2GZip(Ctx, undMsr, CTP, HttpStatusCode.OK)
+        GenHTML.RspHTTP_Escr2GZip(Ctx, RspStr, CTP, HttpStatusCode.OK)
 
     End Sub
 
@@ -211,34 +210,34 @@ Partial Public Class Rut
         Dim Enc As String = ""
         Dim Prd As String = r.PmtDic.Item("Prd")
         Dim Fmt As String = ""
-        Dim LngSrv As Boolean
-        Dim undMsr As String = ""
+        Dim EsAtr As Boolean
+        Dim RspStr As String = ""
 
         If r.PmtDic.ContainsKey("ID") Then ID = r.PmtDic.Item("ID") Else ID = ""
         If r.PmtDic.ContainsKey("Enc") Then Enc = Gen.Encoding_Obt(r.PmtDic.Item("Enc")) Else Enc = Gen.Encoding_Obt("ISO-8859-1")
         If r.PmtDic.ContainsKey("Fmt") Then Fmt = r.PmtDic.Item("Fmt") Else Fmt = "XML"
-        If r.PmtDic.ContainsKey("EsAtr") Then LngSrv = r.PmtDic.Item("EsAtr") Else LngSrv = False
+        If r.PmtDic.ContainsKey("EsAtr") Then EsAtr = r.PmtDic.Item("EsAtr") Else EsAtr = False
 
 
         If r.Ssn.ContainsKey(ID) Then
             Select Case Fmt.ToUpper()
                 Case "XML" '-------Quiere retornar en formato XML
 
-                    undMsr = DMXML.XML_EqusObt(Prd, LngSrv)
+                    RspStr = DMXML.XML_EqusObt(Prd, EsAtr)
                     CTP = "text/xml; encoding=" & Enc
 
 
                 Case "JSON"
 
-                    undMsr = DMJSON.JSON_EqusObt(Prd)
+                    RspStr = DMJSON.JSON_EqusObt(Prd)
                     CTP = "application/json; charset=" & Enc
 
             End Select
         Else
-            undMsr = DMXML.XML_Err("Sesión invalida.")
+            RspStr = DMXML.XML_Err("Sesión invalida.")
         End If
 
-        GenHTML.RspHTTP_Escr2GZip(Ctx, undMsr, CTP, HttpStatusCode.OK)
+        GenHTML.RspHTTP_Escr2GZip(Ctx, RspStr, CTP, HttpStatusCode.OK)
 
     End Sub
 
@@ -247,8 +246,8 @@ Partial Public Class Rut
         Dim ID As String = ""
         Dim Enc As String = ""
         Dim Fmt As String = ""
-        Dim LngSrv As Boolean
-        Dim undMsr As String = ""
+        Dim EsAtr As Boolean
+        Dim RspStr As String = ""
         Dim Prd As String = r.PmtDic.Item("Prd")
         Dim NomMtod As String = System.Reflection.MethodBase.GetCurrentMethod().Name
         Dim NoUsarEquiv As Boolean
@@ -256,7 +255,7 @@ Partial Public Class Rut
         If r.PmtDic.ContainsKey("ID") Then ID = r.PmtDic.Item("ID") Else ID = ""
         If r.PmtDic.ContainsKey("Enc") Then Enc = Gen.Encoding_Obt(r.PmtDic.Item("Enc")) Else Enc = Gen.Encoding_Obt("ISO-8859-1")
         If r.PmtDic.ContainsKey("Fmt") Then Fmt = r.PmtDic.Item("Fmt") Else Fmt = "XML"
-        If r.PmtDic.ContainsKey("EsAtr") Then LngSrv = r.PmtDic.Item("EsAtr") Else LngSrv = False
+        If r.PmtDic.ContainsKey("EsAtr") Then EsAtr = r.PmtDic.Item("EsAtr") Else EsAtr = False
         If r.PmtDic.ContainsKey("NoUsarEqu") Then NoUsarEquiv = r.PmtDic.Item("NoUsarEqu") Else NoUsarEquiv = False
 
 
@@ -265,21 +264,21 @@ Partial Public Class Rut
             Select Case Fmt.ToUpper()
                 Case "XML" '-------Quiere retornar en formato XML
 
-                    undMsr = DMXML.XML_AgpsObt(Prd, LngSrv, NoUsarEquiv)
+                    RspStr = DMXML.XML_AgpsObt(Prd, EsAtr, NoUsarEquiv)
                     CTP = "text/xml; encoding=" & Enc
 
 
                 Case "JSON"
 
-                    undMsr = DMJSON.JSON_AgpsObt(Prd, NoUsarEquiv)
+                    RspStr = DMJSON.JSON_AgpsObt(Prd, NoUsarEquiv)
                     CTP = "application/json; charset=" & Enc
 
             End Select
         Else
-            undMsr = DMXML.XML_Err("Sesión invalida.")
+            RspStr = DMXML.XML_Err("Sesión invalida.")
         End If
 
-        GenHTML.RspHTTP_Escr2GZip(Ctx, undMsr, CTP, HttpStatusCode.OK)
+        GenHTML.RspHTTP_Escr2GZip(Ctx, RspStr, CTP, HttpStatusCode.OK)
 
     End Sub
 
@@ -288,8 +287,8 @@ Partial Public Class Rut
         Dim ID As String = ""
         Dim Enc As String = ""
         Dim Fmt As String = ""
-        Dim LngSrv As Boolean
-        Dim undMsr As String = ""
+        Dim EsAtr As Boolean
+        Dim RspStr As String = ""
         Dim Prd As String = r.PmtDic.Item("Prd")
         Dim NoUsarEquiv As Boolean
 
@@ -297,28 +296,28 @@ Partial Public Class Rut
         If r.PmtDic.ContainsKey("ID") Then ID = r.PmtDic.Item("ID") Else ID = ""
         If r.PmtDic.ContainsKey("Fmt") Then Fmt = r.PmtDic.Item("Fmt") Else Fmt = "XML"
         If r.PmtDic.ContainsKey("Enc") Then Enc = Gen.Encoding_Obt(r.PmtDic.Item("Enc")) Else Enc = Gen.Encoding_Obt("ISO-8859-1")
-        If r.PmtDic.ContainsKey("EsAtr") Then LngSrv = r.PmtDic.Item("EsAtr") Else LngSrv = False
+        If r.PmtDic.ContainsKey("EsAtr") Then EsAtr = r.PmtDic.Item("EsAtr") Else EsAtr = False
         If r.PmtDic.ContainsKey("NoUsarEqu") Then NoUsarEquiv = r.PmtDic.Item("NoUsarEqu") Else NoUsarEquiv = False
 
         If r.Ssn.ContainsKey(ID) Then
             Select Case Fmt.ToUpper()
                 Case "XML" '-------Quiere retornar en formato XML
 
-                    undMsr = DMXML.XML_AltsObt(Prd, LngSrv, NoUsarEquiv)
+                    RspStr = DMXML.XML_AltsObt(Prd, EsAtr, NoUsarEquiv)
                     CTP = "text/xml; encoding=" & Enc
 
 
                 Case "JSON"
 
-                    undMsr = DMJSON.JSON_AltsObt(Prd, NoUsarEquiv)
+                    RspStr = DMJSON.JSON_AltsObt(Prd, NoUsarEquiv)
                     CTP = "application/json; charset=" & Enc
 
             End Select
         Else
-            undMsr = DMXML.XML_Err("Sesión invalida.")
+            RspStr = DMXML.XML_Err("Sesión invalida.")
         End If
 
-        GenHTML.RspHTTP_Escr2GZip(Ctx, undMsr, CTP, HttpStatusCode.OK)
+        GenHTML.RspHTTP_Escr2GZip(Ctx, RspStr, CTP, HttpStatusCode.OK)
 
     End Sub
 
@@ -328,8 +327,8 @@ Partial Public Class Rut
         Dim ID As String = ""
         Dim Enc As String = ""
         Dim Fmt As String = ""
-        Dim LngSrv As Boolean
-        Dim undMsr As String = ""
+        Dim EsAtr As Boolean
+        Dim RspStr As String = ""
         Dim Prd As String = r.PmtDic.Item("Prd")
 
 
@@ -338,7 +337,7 @@ Partial Public Class Rut
         If r.PmtDic.ContainsKey("ID") Then ID = r.PmtDic.Item("ID") Else ID = ""
         If r.PmtDic.ContainsKey("Fmt") Then Fmt = r.PmtDic.Item("Fmt") Else Fmt = "XML"
         If r.PmtDic.ContainsKey("Enc") Then Enc = Gen.Encoding_Obt(r.PmtDic.Item("Enc")) Else Enc = Gen.Encoding_Obt("ISO-8859-1")
-        If r.PmtDic.ContainsKey("EsAtr") Then LngSrv = r.PmtDic.Item("EsAtr") Else LngSrv = False
+        If r.PmtDic.ContainsKey("EsAtr") Then EsAtr = r.PmtDic.Item("EsAtr") Else EsAtr = False
         If r.PmtDic.ContainsKey("NoUsarEqu") Then NoUsarEquiv = r.PmtDic.Item("NoUsarEqu") Else NoUsarEquiv = False
 
 
@@ -346,22 +345,22 @@ Partial Public Class Rut
             Select Case Fmt.ToUpper()
                 Case "XML" '-------Quiere retornar en formato XML
 
-                    undMsr = DMXML.XML_CatsObt(Prd, LngSrv, NoUsarEquiv)
+                    RspStr = DMXML.XML_CatsObt(Prd, EsAtr, NoUsarEquiv)
                     CTP = "text/xml; encoding=" & Enc
 
 
                 Case "JSON"
 
-                    undMsr = DMJSON.JSON_CatsObt(Prd, NoUsarEquiv)
+                    RspStr = DMJSON.JSON_CatsObt(Prd, NoUsarEquiv)
                     CTP = "application/json; charset=" & Enc
 
             End Select
         Else
-            undMsr = DMXML.XML_Err("Sesión invalida.")
+            RspStr = DMXML.XML_Err("Sesión invalida.")
         End If
 
 
-        GenHTML.RspHTTP_Escr2GZip(Ctx, undMsr, CTP, HttpStatusCode.OK)
+        GenHTML.RspHTTP_Escr2GZip(Ctx, RspStr, CTP, HttpStatusCode.OK)
 
     End Sub
 
@@ -370,7 +369,7 @@ Partial Public Class Rut
         Dim ID As String = ""
         Dim Enc As String = ""
         Dim Fmt As String = ""
-        Dim LngSrv As Boolean
+        Dim EsAtr As Boolean
 
         Dim Prd As String = If(r.PmtDic.ContainsKey("Prd"), r.PmtDic.Item("Prd"), "")
         Dim FchDes As String = If(r.PmtDic.ContainsKey("FchDes"), r.PmtDic.Item("FchDes"), "")
@@ -378,12 +377,12 @@ Partial Public Class Rut
         Dim LTip As String = If(r.PmtDic.ContainsKey("LTipCcmp"), r.PmtDic.Item("LTipCcmp"), "")
         Dim NoUsarEquiv As Boolean
 
-        Dim undMsr As String = ""
+        Dim RspStr As String = ""
 
         If r.PmtDic.ContainsKey("ID") Then ID = r.PmtDic.Item("ID") Else ID = ""
         If r.PmtDic.ContainsKey("Fmt") Then Fmt = r.PmtDic.Item("Fmt") Else Fmt = "XML"
         If r.PmtDic.ContainsKey("Enc") Then Enc = Gen.Encoding_Obt(r.PmtDic.Item("Enc")) Else Enc = Gen.Encoding_Obt("ISO-8859-1")
-        If r.PmtDic.ContainsKey("EsAtr") Then LngSrv = r.PmtDic.Item("EsAtr") Else LngSrv = False
+        If r.PmtDic.ContainsKey("EsAtr") Then EsAtr = r.PmtDic.Item("EsAtr") Else EsAtr = False
         If r.PmtDic.ContainsKey("NoUsarEqu") Then NoUsarEquiv = r.PmtDic.Item("NoUsarEqu") Else NoUsarEquiv = False
 
         Dim LTipCcmp As String() = LTip.Split(","c)
@@ -392,22 +391,22 @@ Partial Public Class Rut
             Select Case Fmt.ToUpper()
                 Case "XML" '-------Quiere retornar en formato XML
 
-                    undMsr = DMXML.XML_CcmpsObt(Prd, FchDes, FchHas, LTipCcmp, LngSrv, NoUsarEquiv)
+                    RspStr = DMXML.XML_CcmpsObt(Prd, FchDes, FchHas, LTipCcmp, EsAtr, NoUsarEquiv)
                     CTP = "text/xml; encoding=" & Enc
 
 
                 Case "JSON"
 
-                    undMsr = DMJSON.JSON_CcmpsObt(Prd, FchDes, FchHas, LTipCcmp, LngSrv, NoUsarEquiv)
+                    RspStr = DMJSON.JSON_CcmpsObt(Prd, FchDes, FchHas, LTipCcmp, EsAtr, NoUsarEquiv)
                     CTP = "application/json; charset=" & Enc
 
             End Select
         Else
-            undMsr = DMXML.XML_Err("Sesión invalida.")
+            RspStr = DMXML.XML_Err("Sesión invalida.")
         End If
 
 
-        GenHTML.RspHTTP_Escr2GZip(Ctx, undMsr, CTP, HttpStatusCode.OK)
+        GenHTML.RspHTTP_Escr2GZip(Ctx, RspStr, CTP, HttpStatusCode.OK)
 
     End Sub
 
@@ -417,37 +416,37 @@ Partial Public Class Rut
         Dim ID As String = ""
         Dim Enc As String = ""
         Dim Fmt As String = ""
-        Dim LngSrv As Boolean
-        Dim undMsr As String = ""
+        Dim EsAtr As Boolean
+        Dim RspStr As String = ""
         Dim Prd As String = r.PmtDic.Item("Prd")
         Dim NoUsarEquiv As Boolean
 
         If r.PmtDic.ContainsKey("ID") Then ID = r.PmtDic.Item("ID") Else ID = ""
         If r.PmtDic.ContainsKey("Fmt") Then Fmt = r.PmtDic.Item("Fmt") Else Fmt = "XML"
         If r.PmtDic.ContainsKey("Enc") Then Enc = Gen.Encoding_Obt(r.PmtDic.Item("Enc")) Else Enc = Gen.Encoding_Obt("ISO-8859-1")
-        If r.PmtDic.ContainsKey("EsAtr") Then LngSrv = r.PmtDic.Item("EsAtr") Else LngSrv = False
+        If r.PmtDic.ContainsKey("EsAtr") Then EsAtr = r.PmtDic.Item("EsAtr") Else EsAtr = False
         If r.PmtDic.ContainsKey("NoUsarEqu") Then NoUsarEquiv = r.PmtDic.Item("NoUsarEqu") Else NoUsarEquiv = False
 
         If r.Ssn.ContainsKey(ID) Then
             Select Case Fmt.ToUpper()
                 Case "XML" '-------Quiere retornar en formato XML
 
-                    undMsr = DMXML.XML_CdusObt(Prd, LngSrv, NoUsarEquiv)
+                    RspStr = DMXML.XML_CdusObt(Prd, EsAtr, NoUsarEquiv)
                     CTP = "text/xml; encoding=" & Enc
 
 
                 Case "JSON"
 
-                    undMsr = DMJSON.JSON_CdusObt(Prd, NoUsarEquiv)
+                    RspStr = DMJSON.JSON_CdusObt(Prd, NoUsarEquiv)
                     CTP = "application/json; charset=" & Enc
 
             End Select
         Else
-            undMsr = DMXML.XML_Err("Sesión invalida.")
+            RspStr = DMXML.XML_Err("Sesión invalida.")
         End If
 
 
-        GenHTML.RspHTTP_Escr2GZip(Ctx, undMsr, CTP, HttpStatusCode.OK)
+        GenHTML.RspHTTP_Escr2GZip(Ctx, RspStr, CTP, HttpStatusCode.OK)
 
     End Sub
 
@@ -456,7 +455,7 @@ Partial Public Class Rut
         Dim ID As String = ""
         Dim Enc As String = ""
         Dim Fmt As String = ""
-        Dim undMsr As String = ""
+        Dim RspStr As String = ""
 
         If r.PmtDic.ContainsKey("ID") Then ID = r.PmtDic.Item("ID") Else ID = ""
         If r.PmtDic.ContainsKey("Enc") Then Enc = Gen.Encoding_Obt(r.PmtDic.Item("Enc")) Else Enc = Gen.Encoding_Obt("ISO-8859-1")
@@ -467,21 +466,21 @@ Partial Public Class Rut
             Select Case Fmt.ToUpper()
                 Case "XML" '-------Quiere retornar en formato XML
 
-                    undMsr = DMXML.XML_Clts_Obt()
+                    RspStr = DMXML.XML_Clts_Obt()
                     CTP = "text/xml; encoding=" & Enc
 
 
                 Case "JSON"
 
-                    undMsr = DMJSON.JSON_CltsObt()
+                    RspStr = DMJSON.JSON_CltsObt()
                     CTP = "application/json; charset=" & Enc
 
             End Select
         Else
-            undMsr = DMXML.XML_Err("Sesión invalida.")
+            RspStr = DMXML.XML_Err("Sesión invalida.")
         End If
 
-        GenHTML.RspHTTP_Escr2GZip(Ctx, undMsr, CTP, HttpStatusCode.OK)
+        GenHTML.RspHTTP_Escr2GZip(Ctx, RspStr, CTP, HttpStatusCode.OK)
 
     End Sub
 
@@ -491,7 +490,7 @@ Partial Public Class Rut
         Dim Enc As String = ""
         Dim Flt As String
         Dim Fmt As String = ""
-        Dim undMsr As String = ""
+        Dim RspStr As String = ""
 
 
         If r.PmtDic.ContainsKey("Flt") Then Flt = r.PmtDic.Item("Flt") Else Flt = ""
@@ -504,22 +503,22 @@ Partial Public Class Rut
             Select Case Fmt.ToUpper()
                 Case "XML" '-------Quiere retornar en formato XML
 
-                    undMsr = DMXML.XML_Clt_BscXNom(Flt)
+                    RspStr = DMXML.XML_Clt_BscXNom(Flt)
                     CTP = "text/xml; encoding=" & Enc
 
 
                 Case "JSON"
 
-                    undMsr = DMJSON.JSON_Clt_BscXNom(Flt)
+                    RspStr = DMJSON.JSON_Clt_BscXNom(Flt)
                     CTP = "application/json; charset=" & Enc
 
             End Select
         Else
-            undMsr = DMXML.XML_Err("Sesión invalida.")
+            RspStr = DMXML.XML_Err("Sesión invalida.")
         End If
 
 
-        GenHTML.RspHTTP_Escr2GZip(Ctx, undMsr, CTP, HttpStatusCode.OK)
+        GenHTML.RspHTTP_Escr2GZip(Ctx, RspStr, CTP, HttpStatusCode.OK)
 
     End Sub
 
@@ -529,7 +528,7 @@ Partial Public Class Rut
         Dim ID As String = ""
         Dim Fmt As String = ""
         Dim Enc As String = ""
-        Dim undMsr As String = ""
+        Dim RspStr As String = ""
 
         If r.PmtDic.ContainsKey("Clt") Then Clt = r.PmtDic.Item("Clt") Else Clt = ""
         If r.PmtDic.ContainsKey("ID") Then ID = r.PmtDic.Item("ID") Else ID = ""
@@ -541,20 +540,20 @@ Partial Public Class Rut
             Select Case Fmt.ToUpper()
                 Case "XML" '-------Quiere retornar en formato XML
 
-                    undMsr = DMXML.XML_CltObt(Clt)
+                    RspStr = DMXML.XML_CltObt(Clt)
                     CTP = "text/xml; encoding=" & Enc
 
                 Case "JSON"
 
-                    undMsr = DMJSON.JSON_CltObt(Clt)
+                    RspStr = DMJSON.JSON_CltObt(Clt)
                     CTP = "application/json; charset=" & Enc
 
             End Select
         Else
-            undMsr = DMXML.XML_Err("Sesión invalida.")
+            RspStr = DMXML.XML_Err("Sesión invalida.")
         End If
 
-        GenHTML.RspHTTP_Escr2GZip(Ctx, undMsr, CTP, HttpStatusCode.OK)
+        GenHTML.RspHTTP_Escr2GZip(Ctx, RspStr, CTP, HttpStatusCode.OK)
 
     End Sub
 
@@ -563,14 +562,14 @@ Partial Public Class Rut
         Dim ID As String = ""
         Dim Enc As String = ""
         Dim Fmt As String = ""
-        Dim LngSrv As Boolean
-        Dim undMsr As String = ""
+        Dim EsAtr As Boolean
+        Dim RspStr As String = ""
         Dim Prd As String = r.PmtDic.Item("Prd")
         Dim NoUsarEquiv As Boolean
 
         If r.PmtDic.ContainsKey("ID") Then ID = r.PmtDic.Item("ID") Else ID = ""
         If r.PmtDic.ContainsKey("Fmt") Then Fmt = r.PmtDic.Item("Fmt") Else Fmt = "XML"
-        If r.PmtDic.ContainsKey("EsAtr") Then LngSrv = r.PmtDic.Item("EsAtr") Else LngSrv = False
+        If r.PmtDic.ContainsKey("EsAtr") Then EsAtr = r.PmtDic.Item("EsAtr") Else EsAtr = False
         If r.PmtDic.ContainsKey("Enc") Then Enc = Gen.Encoding_Obt(r.PmtDic.Item("Enc")) Else Enc = Gen.Encoding_Obt("ISO-8859-1")
         If r.PmtDic.ContainsKey("NoUsarEqu") Then NoUsarEquiv = r.PmtDic.Item("NoUsarEqu") Else NoUsarEquiv = False
 
@@ -578,32 +577,31 @@ Partial Public Class Rut
             Select Case Fmt.ToUpper()
                 Case "XML" '-------Quiere retornar en formato XML
 
-                    undMsr = DMXML.XML_CmusObt(Prd, LngSrv, NoUsarEquiv)
+                    RspStr = DMXML.XML_CmusObt(Prd, EsAtr, NoUsarEquiv)
                     CTP = "text/xml; encoding=" & Enc
 
 
                 Case "JSON"
 
-                    undMsr = DMJSON.JSON_CmusObt(Prd, NoUsarEquiv)
+                    RspStr = DMJSON.JSON_CmusObt(Prd, NoUsarEquiv)
                     CTP = "application/json; charset=" & Enc
 
             End Select
         Else
-            undMsr = DMXML.XML_Err("Sesión invalida.")
+            RspStr = DMXML.XML_Err("Sesión invalida.")
         End If
 
 
-        GenHTML.RspHTTP_Escr2GZip(Ctx, undMsr, CTP, HttpStatusCode.OK)
+        GenHTML.RspHTTP_Escr2GZip(Ctx, RspStr, CTP, HttpStatusCode.OK)
 
     End Sub
 
     Public Sub CPD_Grd_Url(ByRef Ctx As HttpListenerContext, ByVal r As RutArg)
-        Dim Arguments As String : Dim CtpPrc As String : Dim Cia As String : Dim Suc As String : Dim Usr As String : Dim Psw As String
+        Dim Arguments As String : Dim Cia As String : Dim Suc As String : Dim Usr As String : Dim Psw As String
         Dim lf As LoginInfo = Nothing
         Dim Log As String
         Dim RutLat = r.CFG.RutLat
 
-        Dim undMsr As String
         Dim sbrError As New StringBuilder
 
         If r.PmtDic.ContainsKey("UsrLog") Then Usr = r.PmtDic.Item("UsrLog") Else Usr = ""

@@ -12,7 +12,7 @@ Partial Public Class Rut
 
     Sub IvnAlmObt(Ctx As Net.HttpListenerContext, r As RutArg)
 
-        Dim Cnt_r As String = ""
+        Dim RspStr As String = ""
         Dim ContentType As String = ""
         Dim Enc As String = ""
         Dim ID As String = ""
@@ -38,45 +38,11 @@ Partial Public Class Rut
         If r.Ssn.ContainsKey(ID) Then
             Select Case Fmt.ToUpper()
                 Case "XML"
-                    Cnt_r = DMXML.XML_IvnAlmObt(Suc, Prd, LAlm, EsAtr, NoUsarEqu, "iso-8859-1")
+                    RspStr = DMXML.XML_IvnAlmObt(Suc, Prd, LAlm, EsAtr, NoUsarEqu, "iso-8859-1")
                     ContentType = "text/xml; encoding=" & Enc
                 Case "JSON"
-                    Cnt_r = CStr(DMJSON.JSON_IvnAlmObt(Suc, Prd, LAlm, NoUsarEqu))
+                    RspStr = CStr(DMJSON.JSON_IvnAlmObt(Suc, Prd, LAlm, NoUsarEqu))
                     ContentType = "application/json; charset=" & Enc
-                Case Else
-
-            End Select
-        Else
-            Cnt_r = DMXML.XML_Err("Sesión invalida.")
-        End If
-
-        GenHTML.RspHTTP_Escr2GZip(Ctx, Cnt_r, ContentType, Net.HttpStatusCode.OK, True)
-
-    End Sub
-
-    Sub IvnSucObt(Ctx As Net.HttpListenerContext, r As RutArg)
-
-        Dim Cnt_r As String = ""
-        Dim Enc As String = ""
-        Dim ID As String = ""
-        Dim NoUsarEqu As Boolean
-        Dim Prd As String = If(r.PmtDic.ContainsKey("Prd"), r.PmtDic("Prd"), "")
-        Dim RspStr As String = ""
-        Dim s As String = ""
-
-        If r.PmtDic.ContainsKey("Enc") Then Enc = Encoding_Obt(r.PmtDic("Enc")) Else Enc = Encoding_Obt("ISO-8859-1")
-        If r.PmtDic.ContainsKey("ID") Then ID = r.PmtDic("ID") Else ID = ""
-        If r.PmtDic.ContainsKey("Fmt") Then s = r.PmtDic("Fmt") Else s = "XML"
-        If r.PmtDic.ContainsKey("NoUsarEqu") Then NoUsarEqu = CBool(r.PmtDic("NoUsarEqu")) Else NoUsarEqu = False
-
-        If r.Ssn.ContainsKey(ID) Then
-            Select Case s.ToUpper()
-                Case "XML"
-                    RspStr = DMXML.XML_IvnSucObt(Prd, NoUsarEqu, "iso-8859-1")
-                    Cnt_r = "text/xml; encoding=" & Enc
-                Case "JSON"
-                    RspStr = DMJSON.JSON_IvnSucObt(Prd, NoUsarEqu)
-                    Cnt_r = "application/json; charset=" & Enc
                 Case Else
 
             End Select
@@ -84,7 +50,41 @@ Partial Public Class Rut
             RspStr = DMXML.XML_Err("Sesión invalida.")
         End If
 
-        GenHTML.RspHTTP_Escr2GZip(Ctx, RspStr, Cnt_r, Net.HttpStatusCode.OK, True)
+        GenHTML.RspHTTP_Escr2GZip(Ctx, RspStr, ContentType, Net.HttpStatusCode.OK, True)
+
+    End Sub
+
+    Sub IvnSucObt(Ctx As Net.HttpListenerContext, r As RutArg)
+
+        Dim ContentType As String = ""
+        Dim Enc As String = ""
+        Dim ID As String = ""
+        Dim NoUsarEqu As Boolean
+        Dim Prd As String = If(r.PmtDic.ContainsKey("Prd"), r.PmtDic("Prd"), "")
+        Dim RspStr As String = ""
+        Dim Fmt As String = ""
+
+        If r.PmtDic.ContainsKey("Enc") Then Enc = Encoding_Obt(r.PmtDic("Enc")) Else Enc = Encoding_Obt("ISO-8859-1")
+        If r.PmtDic.ContainsKey("ID") Then ID = r.PmtDic("ID") Else ID = ""
+        If r.PmtDic.ContainsKey("Fmt") Then Fmt = r.PmtDic("Fmt") Else Fmt = "XML"
+        If r.PmtDic.ContainsKey("NoUsarEqu") Then NoUsarEqu = CBool(r.PmtDic("NoUsarEqu")) Else NoUsarEqu = False
+
+        If r.Ssn.ContainsKey(ID) Then
+            Select Case Fmt.ToUpper()
+                Case "XML"
+                    RspStr = DMXML.XML_IvnSucObt(Prd, NoUsarEqu, "iso-8859-1")
+                    ContentType = "text/xml; encoding=" & Enc
+                Case "JSON"
+                    RspStr = DMJSON.JSON_IvnSucObt(Prd, NoUsarEqu)
+                    ContentType = "application/json; charset=" & Enc
+                Case Else
+
+            End Select
+        Else
+            RspStr = DMXML.XML_Err("Sesión invalida.")
+        End If
+
+        GenHTML.RspHTTP_Escr2GZip(Ctx, RspStr, ContentType, Net.HttpStatusCode.OK, True)
 
     End Sub
 
@@ -134,7 +134,7 @@ Partial Public Class Rut
 
     Sub PrcsObt(Ctx As Net.HttpListenerContext, r As RutArg)
 
-        Dim Cnt_r As String = ""
+        Dim ContentType As String = ""
         Dim CultEsp As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
         Dim Enc As String = ""
         Dim ID As String = ""
@@ -166,10 +166,10 @@ Partial Public Class Rut
             Select Case Fmt.ToUpper()
                 Case "XML"
                     RspStr = DMXML.XML_PrcsObt(Prd, FchEfc, MonLPrc, SucPrc, LLPrd, False, NoUsarEqu, "iso-8859-1")
-                    Cnt_r = "text/xml; encoding=" & Enc
+                    ContentType = "text/xml; encoding=" & Enc
                 Case "JSON"
                     RspStr = DMJSON.JSON_PrcsObt(Prd, FchEfc, MonLPrc, SucPrc, LLPrd, NoUsarEqu)
-                    Cnt_r = "application/json; charset=" & Enc
+                    ContentType = "application/json; charset=" & Enc
                 Case Else
 
             End Select
@@ -177,7 +177,7 @@ Partial Public Class Rut
             RspStr = DMXML.XML_Err("Sesión invalida.")
         End If
 
-        GenHTML.RspHTTP_Escr2GZip(Ctx, RspStr, Cnt_r, Net.HttpStatusCode.OK, True)
+        GenHTML.RspHTTP_Escr2GZip(Ctx, RspStr, ContentType, Net.HttpStatusCode.OK, True)
 
     End Sub
 
@@ -217,7 +217,7 @@ Partial Public Class Rut
 
     Sub PrdFlt(Ctx As Net.HttpListenerContext, r As RutArg)
 
-        Dim Cnt_r As String = ""
+        Dim ContentType As String = ""
         Dim e As Exception = Nothing
         Dim Enc As String = ""
         Dim Flt As String = ""
@@ -236,9 +236,9 @@ Partial Public Class Rut
 
         Rsp = DMJSON.JSON_PrdFltObt(Flt, LI.CiaLog, e, OrdBy)
 
-        Cnt_r = "application/json; " & Enc
+        ContentType = "application/json; " & Enc
 
-        GenHTML.RspHTTP_Escr2GZip(Ctx, Rsp, Cnt_r, Net.HttpStatusCode.OK, True)
+        GenHTML.RspHTTP_Escr2GZip(Ctx, Rsp, ContentType, Net.HttpStatusCode.OK, True)
 
     End Sub
 
@@ -251,16 +251,16 @@ Partial Public Class Rut
         Dim Prd As String = If(r.PmtDic.ContainsKey("Prd"), r.PmtDic("Prd"), "")
         Dim RspStr As String = ""
         Dim Vfot As String = If(r.PmtDic.ContainsKey("Vfot"), r.PmtDic("Vfot"), "")
-        Dim s As String
+        Dim Fmt As String
 
 
         If r.PmtDic.ContainsKey("ID") Then ID = r.PmtDic("ID") Else ID = ""
         If r.PmtDic.ContainsKey("Enc") Then Enc = Encoding_Obt(r.PmtDic("Enc")) Else Enc = Encoding_Obt("ISO-8859-1")
-        If r.PmtDic.ContainsKey("Fmt") Then s = r.PmtDic("Fmt") Else s = "XML"
+        If r.PmtDic.ContainsKey("Fmt") Then Fmt = r.PmtDic("Fmt") Else Fmt = "XML"
         If r.PmtDic.ContainsKey("NoUsarEqu") Then NoUsarEqu = CBool(r.PmtDic("NoUsarEqu")) Else NoUsarEqu = False
 
         If r.Ssn.ContainsKey(ID) Then
-            Select Case s.ToUpper()
+            Select Case Fmt.ToUpper()
                 Case "XML"
                     RspStr = DMXML.XML_PrdFotObt(Prd, Vfot, NoUsarEqu, "iso-8859-1")
                     ContentType = "text/xml; encoding=" & Enc

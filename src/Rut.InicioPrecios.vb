@@ -367,7 +367,7 @@ Partial Public Class Rut
         Dim StlCSS As String
         Dim PthAppLts As String
         Dim Prc, Dct As Decimal
-        Dim FmtPrc, FmtCtd, FmtDct, Lcs As String
+        Dim FmtPrc, FmtDct As String
         Dim DscPrd As String
         Dim DtPrd As DataTable
 
@@ -457,7 +457,7 @@ Partial Public Class Rut
     Public Sub EstdObt(ByVal Ctx As HttpListenerContext, r As RutArg)
 
         Dim ID As String = ""
-        Dim Lcs As String = ""
+        Dim RspStr As String = ""
 
         Dim Prd As String = r.PmtDic("Prd")
         If r.PmtDic.ContainsKey("ID") Then
@@ -550,17 +550,17 @@ Partial Public Class Rut
 
         If r.Ssn.ContainsKey(ID) Then
             If Fmt.ToUpper = "JSON" Then
-                Lcs = JSON_EstdObt(Prd, FchDes, FchHas, Suc, Mon, OpDocCmp, OpDocVta, LCia, EsAtr, NoUsarEqu)
+                RspStr = JSON_EstdObt(Prd, FchDes, FchHas, Suc, Mon, OpDocCmp, OpDocVta, LCia, EsAtr, NoUsarEqu)
                 CTP = "application/json"
             Else
-                Lcs = XML_EstdObt(Prd, FchDes, FchHas, Suc, Mon, OpDocCmp, OpDocVta, LCia, EsAtr, NoUsarEqu, "iso-8859-1")
+                RspStr = XML_EstdObt(Prd, FchDes, FchHas, Suc, Mon, OpDocCmp, OpDocVta, LCia, EsAtr, NoUsarEqu, "iso-8859-1")
             End If
         Else
-            Lcs = XML_Err("Sesión invalida.")
+            RspStr = XML_Err("Sesión invalida.")
         End If
 
 
-        RspHTTP_Escr2GZip(Ctx, Lcs, CTP, HttpStatusCode.OK, True)
+        RspHTTP_Escr2GZip(Ctx, RspStr, CTP, HttpStatusCode.OK, True)
     End Sub
 
     Public Sub GetImg(ByRef context As HttpListenerContext, ByVal r As RutArg)
@@ -577,12 +577,12 @@ Partial Public Class Rut
                 Using MR As New IO.MemoryStream()
                     bmp.Save(MR, System.Drawing.Imaging.ImageFormat.Png)
                     MR.WriteTo(context.Response.OutputStream)
-                    context.Response.StatusCode = CInt(HttpStatusCode.OK)
+                    context.Response.StatusCode = HttpStatusCode.OK
                     context.Response.OutputStream.Close()
                 End Using
             End Using
         Else
-            context.Response.StatusCode = CInt(HttpStatusCode.NotFound)
+            context.Response.StatusCode = HttpStatusCode.NotFound
             context.Response.OutputStream.Close()
         End If
     End Sub
@@ -606,7 +606,6 @@ Partial Public Class Rut
         Dim ContTyp As String = "text/html"
         Dim DtPrc As DataTable
         Dim Culture As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
-        Dim Tmp As String
         Dim Exc As Exception = Nothing
         Dim Lprc, Prd As String
         Dim Sb As New StringBuilder

@@ -12,11 +12,11 @@ Partial Public Class Rut
     Public Sub CtgPrdPmt(Ctx As HttpListenerContext, ByVal r As RutArg)
         Dim ErrMsg As String = ""
         Dim e As Exception = Nothing
-        Dim UsrLog As String
+        Dim UrlHost As String
         Dim CllUsr As LoginInfo = Nothing
         Dim SB As New StringBuilder
 
-        UsrLog = "http://" & Ctx.Request.UserHostName.ToString & "/"
+        UrlHost = "http://" & Ctx.Request.UserHostName.ToString & "/"
 
         If Not frmDalrenixSvcW.EsSsnVld(Ctx, CllUsr, r) Then
             SB.AppendLine(HTML_EncBody("CtgPrdPmt", HTML_NoSsn(Ctx)))
@@ -55,7 +55,7 @@ Partial Public Class Rut
 
         SB.AppendLine("<div class='container-fluid'>")
 
-        Dim Uact As String = UsrLog & "CtgPrd"
+        Dim Uact As String = UrlHost & "CtgPrd"
         SB.AppendLine("<div class='row'>")
         SB.AppendLine("<div class='col-sm-8 col-sm-offset-2'>")
         SB.AppendLine("<div class='page-header text-center'>")
@@ -204,16 +204,16 @@ Partial Public Class Rut
         Dim ValidLogIn As Boolean = False
         Dim ex As Exception = Nothing
         Dim CllUsr As LoginInfo = Nothing
-        Dim UsrLog As String
+        Dim UrlHost As String
         Dim SB As New StringBuilder
-        UsrLog = "http://" & Ctx.Request.UserHostName.ToString & "/"
+        UrlHost = "http://" & Ctx.Request.UserHostName.ToString & "/"
         Dim Psw As String
         Dim Suc As String
         Dim Usr As String
         Dim NewSsn As String
-        Dim Svp As String
+        Dim UsrLog As String
 
-        Dim Uact = UsrLog & "login"
+        Dim Uact = UrlHost & "login"
 
         If r.PmtDic.ContainsKey("txtCia") Then
             Cia = r.PmtDic("txtCia")
@@ -240,9 +240,9 @@ Partial Public Class Rut
         End If
 
         If r.PmtDic.ContainsKey("UsrLog") Then
-            Svp = r.PmtDic("UsrLog")
+            UsrLog = r.PmtDic("UsrLog")
         Else
-            Svp = ""
+            UsrLog = ""
         End If
 
         SB.AppendLine(HTML_Enc("Login - Lattice Servidor Web", False, False, "", False, False, False, False, False, False))
@@ -265,21 +265,21 @@ Partial Public Class Rut
 
                 If Not r.Ssn.ContainsKey(NewSsn) Then
                     r.Ssn.Add(NewSsn, CllUsr)
-                    Svp = CllUsr.Usr
+                    UsrLog = CllUsr.Usr
                 Else
                     r.Ssn(NewSsn) = CllUsr
-                    Svp = CllUsr.Usr
+                    UsrLog = CllUsr.Usr
                 End If
                 r.IDSsn = NewSsn
                 Cookie_Set(Ctx, "IDSsn", NewSsn)
-                Cookie_Set(Ctx, "Usr", Svp)
+                Cookie_Set(Ctx, "Usr", UsrLog)
                 WriteToUsrLog("Usr: {0} conectado", CllUsr.Usr)
                 Cookie_Set(Ctx, "SucLog", Suc)
                 Cookie_Set(Ctx, "CiaLog", Cia)
 
                 Ctx.Response.OutputStream.Flush()
 
-                Dim Rdr As String = String.Format("{0}?UsrLog={1}", UsrLog, Svp)
+                Dim Rdr As String = String.Format("{0}?UsrLog={1}", UrlHost, UsrLog)
                 Ctx.Response.RedirectLocation = Rdr
                 Ctx.Response.StatusCode = HttpStatusCode.Redirect
                 Ctx.Response.OutputStream.Close()
@@ -302,7 +302,7 @@ Partial Public Class Rut
             End If
 
             SB.AppendFormat("<form id='form1' class='form-horizontal' method='POST' action='{0}' role='form'>", Uact)
-            SB.AppendFormat("<input type='hidden' name='UsrLog' value='{0}'>", WebUtility.HtmlEncode(Svp))
+            SB.AppendFormat("<input type='hidden' name='UsrLog' value='{0}'>", WebUtility.HtmlEncode(UsrLog))
 
             SB.AppendLine("<div class='panel panel-primary'>")
 
@@ -312,7 +312,7 @@ Partial Public Class Rut
 
             SB.AppendLine("<div class='panel-body'>")
 
-            SB.AppendLine(HTML_Input_Text("txtUsr", "Usuario", Svp, 20, "Usuario", False, 3, 9))
+            SB.AppendLine(HTML_Input_Text("txtUsr", "Usuario", UsrLog, 20, "Usuario", False, 3, 9))
             SB.AppendLine(HTML_Input_Text("txtPsw", "Contraseña", "", 20, "Contraseña", True, 3, 9))
             SB.AppendLine(HTML_Input_Text("txtSuc", "Sucursal", Suc, 20, "Sucursal", False, 3, 9))
             SB.AppendLine(HTML_Input_Text("txtCia", "Compañia", Cia, 20, "Compañia", False, 3, 9))
@@ -337,17 +337,13 @@ Partial Public Class Rut
     Public Sub LogOut(ByRef Ctx As HttpListenerContext, ByVal r As RutArg)
         Dim NomUsr As String
         Dim Uact As String
-        Dim UsrLog As String
+        Dim UrlHost As String
         Dim SB As New StringBuilder
 
         NomUsr = "Usuario"
-        UsrLog = "http://" & Ctx.Request.UserHostName.ToString & "/"
+        UrlHost = "http://" & Ctx.Request.UserHostName.ToString & "/"
 
-        If r.PmtDic.ContainsKey("UsrLog") Then
-            Dim Svp = r.PmtDic("UsrLog")
-        End If
-
-        Uact = UsrLog & "login"
+        Uact = UrlHost & "login"
 
         Dim IDSsn = Gen.IDSsn_Cookie_Obt(Ctx)
 
@@ -375,14 +371,14 @@ Partial Public Class Rut
     Public Sub LogOutDlg(ByRef context As HttpListenerContext, r As RutArg)
         Dim SB As New StringBuilder
         Dim Uact As String
-        Dim UsrLog As String = "http://" & context.Request.UserHostName.ToString & "/"
-        Dim Svp As String
+        Dim UrlHost As String = "http://" & context.Request.UserHostName.ToString & "/"
+        Dim UsrLog As String
         If r.PmtDic.ContainsKey("UsrLog") Then
-            Svp = r.PmtDic("UsrLog")
+            UsrLog = r.PmtDic("UsrLog")
         Else
-            Svp = ""
+            UsrLog = ""
         End If
-        Uact = UsrLog & "logout"
+        Uact = UrlHost & "logout"
 
         SB.AppendLine(HTML_Enc("Login - Lattice Servidor Web", False, False, "", False, False, False, False, False, False))
         SB.AppendLine("<body data-spy='scroll' data-target='.navbar' data-offset='60'>")
@@ -394,7 +390,7 @@ Partial Public Class Rut
 
         SB.AppendLine("<h1>Logout</h1></div>")
         SB.AppendFormat("<form id='form1' class='form' method='POST' action='{0}' role='form'>", Uact)
-        SB.AppendFormat("<input type='hidden' name='UsrLog' value='{0}'>", WebUtility.HtmlEncode(Svp))
+        SB.AppendFormat("<input type='hidden' name='UsrLog' value='{0}'>", WebUtility.HtmlEncode(UsrLog))
         SB.AppendLine("<div class='panel panel-primary'>")
 
         SB.AppendLine("<div class='panel-body'>")

@@ -253,7 +253,7 @@ Partial Public Class Rut
         If r.PmtDic.ContainsKey("SelCntMnt") Then
             SelCntMnt = r.PmtDic("SelCntMnt")
         Else
-            SelCntMnt = CStr(3)
+            SelCntMnt = "3"
         End If
 
         ' An unchecked HTML checkbox is not posted at all. So a missing key is the normal way the
@@ -325,7 +325,7 @@ Partial Public Class Rut
 
         ' Only document operations whose ClsOpDoc equals 20 are offered. The value is compared as
         ' a number, not as text.
-        CldWhr.Add("ClsOpDoc", New DMWeb.OpVlrWhr("=", CStr(20), DMWeb.TipoValorWhere.Numero))
+        CldWhr.Add("ClsOpDoc", New DMWeb.OpVlrWhr("=", "20", DMWeb.TipoValorWhere.Numero))
         dt = DMWeb.Tbl_Lookup_Obt("GE_OpDoc", {"Opdoc", "NomOpDoc"}, CldWhr, exBD)
         ' A failed lookup adds an alert, but the rest of the form is still built.
         If Not exBD Is Nothing Then
@@ -450,7 +450,7 @@ Partial Public Class Rut
         If r.PmtDic.ContainsKey("SelCntMnt") Then
             SelCntMnt = r.PmtDic("SelCntMnt")
         Else
-            SelCntMnt = CStr(3)
+            SelCntMnt = "3"
         End If
 
         If r.PmtDic.ContainsKey("ExpMntMil") Then
@@ -524,7 +524,7 @@ Partial Public Class Rut
 
         ' Same ClsOpDoc = 20 numeric filter as the company form, so both reports offer the same
         ' operations.
-        CldWhr.Add("ClsOpDoc", New DMWeb.OpVlrWhr("=", CStr(20), DMWeb.TipoValorWhere.Numero))
+        CldWhr.Add("ClsOpDoc", New DMWeb.OpVlrWhr("=", "20", DMWeb.TipoValorWhere.Numero))
         dt = DMWeb.Tbl_Lookup_Obt("GE_OpDoc", {"Opdoc", "NomOpDoc"}, CldWhr, exBD)
         If Not exBD Is Nothing Then
             sb.AppendLine(GenHTML.HTML_AlertErr(exBD, "DTOpDoc"))
@@ -608,7 +608,6 @@ Partial Public Class Rut
         Dim ssHTTPRoot As String
         Dim lgi As LoginInfo = Nothing
 
-        Dim HTML As String
         Dim sb As New System.Text.StringBuilder
         Dim Lprc As String
         Dim Vfot As String

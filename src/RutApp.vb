@@ -23,7 +23,7 @@ Partial Public Class Rut 'RutApp
         Dim TabCmp As DataTable
         Dim HtmlTitu As String = ""
         Dim UrlBase, NomPrd As String
-        Dim Ssn As String
+        Dim SucLog As String
         Dim Ssn_Info As LoginInfo = Nothing
         Dim Sbr As New StringBuilder
         Dim Cia, UsrLog, HtmlAux As String
@@ -42,12 +42,11 @@ Partial Public Class Rut 'RutApp
         If frmDalrenixSvcW.EsSsnVld(Ctx, Ssn_Info, r) Then
             Ssn_Info = r.Ssn(r.IDSsn)
             With Ssn_Info
-                Ssn = .SucLog
+                SucLog = .SucLog
                 Cia = .CiaLog
                 ' An absent txtPrd leaves Prd empty, and every data load and tab body below is
                 ' skipped on that basis.
                 If r.PmtDic.ContainsKey("txtPrd") Then Prd = r.PmtDic("txtPrd") Else Prd = ""
-                If r.PmtDic.ContainsKey("Cias") Then Dim Daler = r.PmtDic("Cias")
             End With
         Else
             ' An invalid session gets a page of its own with status 200, not an HTTP error code,
@@ -59,10 +58,10 @@ Partial Public Class Rut 'RutApp
 
         'CARGA DE DATOS
         'MON LOCAL
-        MonSuc = DMWeb.Vlr_Lookup_Obt("GE_Suc", "MonSuc", New Dictionary(Of String, DMWeb.OpVlrWhr) From {{"Suc", New DMWeb.OpVlrWhr("=", Ssn, DMWeb.TipoValorWhere.Cadena)}}, ExcSys) : If ExcSys IsNot Nothing Then HtmlTitu = HtmlTitu & GenHTML.HTML_AlertErr(ExcSys, "MonSuc")
+        MonSuc = DMWeb.Vlr_Lookup_Obt("GE_Suc", "MonSuc", New Dictionary(Of String, DMWeb.OpVlrWhr) From {{"Suc", New DMWeb.OpVlrWhr("=", SucLog, DMWeb.TipoValorWhere.Cadena)}}, ExcSys) : If ExcSys IsNot Nothing Then HtmlTitu = HtmlTitu & GenHTML.HTML_AlertErr(ExcSys, "MonSuc")
 
         'SUCURSAL DEL PROCESO
-        SucPrc = DMWeb.Vlr_Lookup_Obt("GE_Suc", "SucPrc", New Dictionary(Of String, DMWeb.OpVlrWhr) From {{"Suc", New DMWeb.OpVlrWhr("=", Ssn, DMWeb.TipoValorWhere.Cadena)}}, ExcSys) : If ExcSys IsNot Nothing Then HtmlTitu = HtmlTitu & GenHTML.HTML_AlertErr(ExcSys, "SucPrc")
+        SucPrc = DMWeb.Vlr_Lookup_Obt("GE_Suc", "SucPrc", New Dictionary(Of String, DMWeb.OpVlrWhr) From {{"Suc", New DMWeb.OpVlrWhr("=", SucLog, DMWeb.TipoValorWhere.Cadena)}}, ExcSys) : If ExcSys IsNot Nothing Then HtmlTitu = HtmlTitu & GenHTML.HTML_AlertErr(ExcSys, "SucPrc")
 
         'txtPrd
         If Not String.IsNullOrEmpty(Prd) Then
@@ -74,7 +73,7 @@ Partial Public Class Rut 'RutApp
             If String.IsNullOrEmpty(Prd) Then Prd = PrdTcl
 
             'PRODUCTO
-            DsF4 = DMWeb.DS_F4(Prd, Ssn, Cia, ExcSys) : If ExcSys IsNot Nothing Then HtmlTitu = HtmlTitu & GenHTML.HTML_AlertErr(ExcSys, "F4_DS")
+            DsF4 = DMWeb.DS_F4(Prd, SucLog, Cia, ExcSys) : If ExcSys IsNot Nothing Then HtmlTitu = HtmlTitu & GenHTML.HTML_AlertErr(ExcSys, "F4_DS")
         End If
 
         ' Any error from the branch currency, processing branch, equivalence or dataset loads
@@ -102,8 +101,6 @@ Partial Public Class Rut 'RutApp
         'IMPRESION DE HTML
         UsrLog = ""
 
-        ' The login-branch code sits in Ssn, the variable used as the key for the GE_Suc lookups
-        ' above.
         HtmlAux = UrlBase & "F4"
         'GUI
         Sbr.AppendLine(GenHTML.HTML_Enc("Consulta de Producto Lattice/Pro - Servidor Web", False, False, "", False, False, False, False, False, False))
@@ -259,7 +256,7 @@ Partial Public Class Rut 'RutApp
 
             ' Cost basis type comes from configuration rather than from the user, so every user
             ' sees stock values on the same basis.
-            TabSuc = DMWeb.DT_F4_Suc(Prd, Ssn, MonSuc, TipCstBas, "BCCT", ExcSys)
+            TabSuc = DMWeb.DT_F4_Suc(Prd, SucLog, MonSuc, TipCstBas, "BCCT", ExcSys)
 
             If ExcSys IsNot Nothing Then
                 Sbr.AppendLine(GenHTML.HTML_AlertErr(ExcSys, "F4_Prc"))
@@ -536,9 +533,6 @@ Partial Public Class Rut 'RutApp
 
         If Not String.IsNullOrEmpty(Prd) Then
 
-
-            TabOpDoc_Cmp = ""
-            TabOpDoc_Vta = ""
 
             TabOpDoc_Cmp = r.CFG.F4_OpDoc_Cmp
             TabOpDoc_Vta = r.CFG.F4_OpDoc_Vta
