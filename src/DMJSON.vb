@@ -521,7 +521,6 @@ Public Class DMJSON
     ''' are trimmed, so Nothing in either throws to the caller.
     ''' </summary>
     Public Shared Function JSON_PrdFotObt(ByVal Prd As String, ByVal Vfot As String, Optional ByVal NoUsarEqu As Boolean = False) As String
-        Dim SQLCnt As SqlConnection
         Dim SQLAdpt As New SqlDataAdapter
         Dim DT As New DataTable
         Dim Ierr As Exception = Nothing

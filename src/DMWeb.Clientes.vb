@@ -33,7 +33,7 @@ Partial Public Class DMWeb
         Dim Cia As String = ""
         Dim ClsOpDoc_Cmp As Int32 = 30
         Dim ClsOpDoc_Vta As Int32 = 20
-        Dim llxIerr As Exception = Nothing
+        Dim Err As Exception = Nothing
         Dim Prd_Bsc As String
         Dim LCiaVlr As New System.Collections.Generic.List(Of String)
 
@@ -41,11 +41,11 @@ Partial Public Class DMWeb
             Prd_Bsc = Prd.Trim
         Else
             Prd_Bsc = ""
-            PrdxEqu_Bsc(Prd.Trim, Prd_Bsc, llxIerr)
+            PrdxEqu_Bsc(Prd.Trim, Prd_Bsc, Err)
         End If
 
-        If llxIerr IsNot Nothing Then
-            Ierr = llxIerr
+        If Err IsNot Nothing Then
+            Ierr = Err
             Return Nothing
         End If
 
@@ -207,17 +207,17 @@ SELECT * FROM @TblFin Estd  " _
                                     </SQL>
 
         Dim scmFto As String = LscCmdFto
-        Dim CnxCrgVhc As New SqlConnection(CnxStr_Obt)
+        Dim Cnx As New SqlConnection(CnxStr_Obt)
         Dim adpImg As SqlDataAdapter
 
-        Using CnxCrgVhc
-            Dim cmdImg As New SqlCommand(scmFto, CnxCrgVhc)
+        Using Cnx
+            Dim cmdImg As New SqlCommand(scmFto, Cnx)
             cmdImg.Parameters.AddWithValue("@Prd", Prd)
             cmdImg.Parameters.AddWithValue("@Vfot", VFot)
             adpImg = New SqlDataAdapter(cmdImg)
             adpImg.Fill(Dtb)
 
-            Try : CnxCrgVhc.Open()
+            Try : Cnx.Open()
 
                 adpImg.Fill(Dtb)
 
@@ -242,7 +242,7 @@ SELECT * FROM @TblFin Estd  " _
 
     Public Shared Sub PrdxEqu_Bsc(ByVal Equ As String, ByRef Prd As String, ByRef lxIerr As Exception)
 
-        Dim lbl, ltn As Boolean
+        Dim EsEqu, EsPrd As Boolean
 
         Dim scmCmd2, scmCmd1 As String
         Dim lPrdBscCsl, lPrdEquExs As String
@@ -261,26 +261,26 @@ SELECT * FROM @TblFin Estd  " _
                 lPrdEquExs = CStr(lcmd2.ExecuteScalar())
                 lPrdBscCsl = CStr(lcmd1.ExecuteScalar())
 
-                lbl = Not String.IsNullOrEmpty(lPrdEquExs)
-                ltn = Not String.IsNullOrEmpty(lPrdBscCsl)
+                EsEqu = Not String.IsNullOrEmpty(lPrdEquExs)
+                EsPrd = Not String.IsNullOrEmpty(lPrdBscCsl)
 
-                If lbl And ltn Then
+                If EsEqu And EsPrd Then
 
                     lxIerr = New Exception("Prd:Amb")
 
                 End If
 
-                If lbl And Not ltn Then
+                If EsEqu And Not EsPrd Then
 
                     Prd = lPrdEquExs
 
                 End If
-                If Not lbl And ltn Then
+                If Not EsEqu And EsPrd Then
 
                     Prd = lPrdBscCsl
 
                 End If
-                If Not lbl And Not ltn Then
+                If Not EsEqu And Not EsPrd Then
 
                     Prd = ""
 

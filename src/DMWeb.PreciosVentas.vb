@@ -176,7 +176,7 @@ Partial Public Class DMWeb
                                ByRef Ierr As Exception, Optional EsAtr As Boolean = False, Optional NoUsarEqu As Boolean = False) As DataTable
 
         Dim Dt As New DataTable
-        Dim Msg As Exception = Nothing
+        Dim Err As Exception = Nothing
         Dim Sql As String
         Dim Prdx As String
         Dim LLPrcStr As String = ""
@@ -185,30 +185,30 @@ Partial Public Class DMWeb
         Dim Cu = Globalization.CultureInfo.InvariantCulture
 
         ' With NoUsarEqu the code is used as given, only trimmed. Otherwise Prdx starts empty and
-        ' goes through PrdxEqu_Bsc. A Msg set there ends the call with Nothing.
+        ' goes through PrdxEqu_Bsc. An Err set there ends the call with Nothing.
         If NoUsarEqu Then
             Prdx = Prd.Trim
         Else
             Prdx = ""
-            PrdxEqu_Bsc(Prd, Prdx, Msg)
+            PrdxEqu_Bsc(Prd, Prdx, Err)
         End If
 
-        If Msg IsNot Nothing Then
-            Ierr = Msg
+        If Err IsNot Nothing Then
+            Ierr = Err
             Return Nothing
         End If
 
         If LLPrc IsNot Nothing Then
             Dim Sb As New StringBuilder
-            Dim LLx As String = ""
+            Dim Sep As String = ""
             For I = 0 To LLPrc.Length - 1
                 If LLPrc(I).Trim <> "" Then
                     ' Names come from LLPrcVal.Count before the Add, so blank entries leave no
                     ' gaps. For example, {"A", " ", "B"} yields @Lprc0 and @Lprc1, bound to A and
                     ' B.
-                    Sb.AppendFormat("{0} @Lprc{1}", LLx, LLPrcVal.Count)
+                    Sb.AppendFormat("{0} @Lprc{1}", Sep, LLPrcVal.Count)
                     LLPrcVal.Add(LLPrc(I).Trim)
-                    LLx = ", "
+                    Sep = ", "
                 End If
             Next
             LLPrcStr = Sb.ToString
@@ -218,7 +218,7 @@ Partial Public Class DMWeb
         Try
             ' Reads the rounding unit for the currency from GE_Mon.RdnVta. Any exception,
             ' including a failed conversion to Decimal, falls back to 0.01.
-            Prc = CDec(Vlr_Lookup_Obt("GE_Mon", "RdnVta", New Dictionary(Of String, OpVlrWhr) From {{"Mon", New OpVlrWhr("=", MonLprc, TipoValorWhere.Cadena)}}, Msg))
+            Prc = CDec(Vlr_Lookup_Obt("GE_Mon", "RdnVta", New Dictionary(Of String, OpVlrWhr) From {{"Mon", New OpVlrWhr("=", MonLprc, TipoValorWhere.Cadena)}}, Err))
         Catch ex As Exception
             Prc = 0.01D
         End Try
@@ -352,7 +352,7 @@ SELECT Prc.SucPrc, MonLprc, NomLprc, Prc.Lprc, Prc.StmVig, Prc.Prd, Prc.UmPrc, d
     Public Shared Function DT_PrdFotObt(Prd As String, Vfot As String, NoUsarEqu As Boolean, ByRef Ierr As Exception) As DataTable
         Dim Da As New SqlDataAdapter
         Dim Dt As New DataTable
-        Dim Msg As Exception = Nothing
+        Dim Err As Exception = Nothing
         Dim Sql As String
         Dim Prdx As String
         ' Vfot and Prd must not be Nothing, because Trim runs before any error handling.
@@ -362,11 +362,11 @@ SELECT Prc.SucPrc, MonLprc, NomLprc, Prc.Lprc, Prc.StmVig, Prc.Prd, Prc.UmPrc, d
             Prdx = Prd.Trim
         Else
             Prdx = ""
-            PrdxEqu_Bsc(Prd.Trim, Prdx, Msg)
+            PrdxEqu_Bsc(Prd.Trim, Prdx, Err)
         End If
 
-        If Msg IsNot Nothing Then
-            Ierr = Msg
+        If Err IsNot Nothing Then
+            Ierr = Err
             Return Nothing
         End If
 

@@ -82,7 +82,7 @@ Partial Public Class DMWeb
         Dim MyPrc As SqlDataAdapter
         Dim QryPcn, QryCat, QryCdu, QryCmu, QryEquv, QryCft, QryPrd, QryPrc As String
         Dim XPrd As String
-        Dim Ierr2 As Exception = Nothing
+        Dim Err As Exception = Nothing
 
         ' With NoUsarEqu the trimmed input is used as is; otherwise PrdxEqu_Bsc fills XPrd from
         ' the trimmed input. Every query below binds XPrd. Prd must not be Nothing, since Trim
@@ -91,12 +91,12 @@ Partial Public Class DMWeb
             XPrd = Prd.Trim
         Else
             XPrd = ""
-            PrdxEqu_Bsc(Prd.Trim, XPrd, Ierr2)
+            PrdxEqu_Bsc(Prd.Trim, XPrd, Err)
         End If
 
-        ' Only the PrdxEqu_Bsc branch can set Ierr2. On error no query runs.
-        If Ierr2 IsNot Nothing Then
-            Ierr = Ierr2
+        ' Only the PrdxEqu_Bsc branch can set Err. On error no query runs.
+        If Err IsNot Nothing Then
+            Ierr = Err
             Return Nothing
         End If
 
@@ -424,15 +424,15 @@ WHERE Prd = @Prd "
             ' Nvl joins six NomSgm columns with '+'. Under SQL Server's default null
             ' concatenation, a single NULL makes the whole Nvl NULL: 'A' + ' ' + NULL gives NULL.
             cmdQryNvl.Parameters.AddWithValue("@Prd", Prd)
-            cmdQryNvl.Parameters.AddWithValue("@Cet", 70)
+            cmdQryNvl.Parameters.AddWithValue("@Cet", GE_Enum.wenCet_Enum.wenCet_Prd)
             Dim cmdQryAlt As SqlCommand = New SqlCommand(QryAlt, Cnx)
             cmdQryAlt.Parameters.AddWithValue("@Prd", Prd)
             Dim cmdQryCat As SqlCommand = New SqlCommand(QryCat, Cnx)
             cmdQryCat.Parameters.AddWithValue("@Prd", Prd)
-            cmdQryCat.Parameters.AddWithValue("@Cet", 70)
+            cmdQryCat.Parameters.AddWithValue("@Cet", GE_Enum.wenCet_Enum.wenCet_Prd)
             Dim cmdQryCdu As SqlCommand = New SqlCommand(QryCdu, Cnx)
             cmdQryCdu.Parameters.AddWithValue("@Prd", Prd)
-            cmdQryCdu.Parameters.AddWithValue("@Cet", 70)
+            cmdQryCdu.Parameters.AddWithValue("@Cet", GE_Enum.wenCet_Enum.wenCet_Prd)
             ' Ccmp rows are limited to branch Suc and ordered newest FchCcmp first, with ties
             ' broken by CnsMdf descending, so the first row is the latest.
             Dim cmdQryCcmp As SqlCommand = New SqlCommand(QryCcmp, Cnx)
@@ -440,7 +440,7 @@ WHERE Prd = @Prd "
             cmdQryCcmp.Parameters.AddWithValue("@Suc", Suc)
             Dim cmdQryCmu As SqlCommand = New SqlCommand(QryCmu, Cnx)
             cmdQryCmu.Parameters.AddWithValue("@Prd", Prd)
-            cmdQryCmu.Parameters.AddWithValue("@Cet", 70)
+            cmdQryCmu.Parameters.AddWithValue("@Cet", GE_Enum.wenCet_Enum.wenCet_Prd)
             Dim cmdQryDsc As SqlCommand = New SqlCommand(QryDsc, Cnx)
             cmdQryDsc.Parameters.AddWithValue("@Prd", Prd)
             ' A TipOri outside 1 to 5 comes back as NULL.
@@ -529,19 +529,19 @@ WHERE Prd = @Prd "
         Dim Daptr As New SqlClient.SqlDataAdapter
         Dim Dset As New DataSet
         '
-        Dim Ierr_NoUsado As Exception = Nothing
+        Dim Err As Exception = Nothing
         Dim XPrd As String
         '
         If NoUsarEqu Then               ' Si se ha especificado que no debe calcular la equivalencia ...
             XPrd = Prd.Trim             ' entonces usar el producto de entrada sin más averiguaciones
         Else
             XPrd = ""
-            PrdxEqu_Bsc(Prd.Trim, XPrd, Ierr_NoUsado)            ' Llamado el procedimiento que determina la equivalencia
+            PrdxEqu_Bsc(Prd.Trim, XPrd, Err)            ' Llamado el procedimiento que determina la equivalencia
         End If
         '
-        If Ierr_NoUsado IsNot Nothing Then
+        If Err IsNot Nothing Then
             ' An error from PrdxEqu_Bsc returns Nothing before the query runs.
-            Ierr = Ierr_NoUsado
+            Ierr = Err
             Return Nothing
         End If
         '

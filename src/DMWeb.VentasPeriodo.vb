@@ -170,7 +170,7 @@ Partial Public Class DMWeb
         Dim DtMstr As New DataTable             'Donde se guarda el cruce maestro de SUcES
         Dim DtSuc As New DataTable
         Dim DAd As New SqlDataAdapter
-        Dim Ierr_0 As Exception = Nothing
+        Dim Err As Exception = Nothing
         Dim StrSQL As String
         Dim ItmDom As String = ""
         Dim CPyItmDom As String = ""
@@ -187,9 +187,9 @@ Partial Public Class DMWeb
         End If
 
         ' DomCat is the domain whose items give the display names for the values of category Cat.
-        DomCat = Vlr_Lookup_Obt("GE_DefCat", "DomCat", New Dictionary(Of String, OpVlrWhr) From {{"Cat", New OpVlrWhr("=", Cat, TipoValorWhere.Cadena)}}, Ierr_0)
-        If Ierr_0 IsNot Nothing Then
-            Ierr = Ierr_0
+        DomCat = Vlr_Lookup_Obt("GE_DefCat", "DomCat", New Dictionary(Of String, OpVlrWhr) From {{"Cat", New OpVlrWhr("=", Cat, TipoValorWhere.Cadena)}}, Err)
+        If Err IsNot Nothing Then
+            Ierr = Err
             Dim methodName As String = MethodBase.GetCurrentMethod().Name
             Logger.WriteToErrorLog(Ierr.Message, String.Format("{0}.DomCat", methodName), Ierr.StackTrace)
             Return Nothing

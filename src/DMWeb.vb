@@ -331,7 +331,7 @@ Partial Public Class DMWeb
                     With TblConDat.Rows(0)
                         LoginIfo = New LoginInfo(.Item("Usr"), .Item("NomUsr"), NomCiaLog, NomSucLog, True)
                         Stp.Stop()
-                        Console.WriteLine("EsUsrVld: " + Stp.Elapsed.ToString)
+                        Console.WriteLine("EsUsrVld2: " + Stp.Elapsed.ToString)
                         Return True
                     End With
                 Else
@@ -426,7 +426,7 @@ Partial Public Class DMWeb
                         }
 
                         Stp.Stop()
-                        Console.WriteLine("EsUsrVld2: " + Stp.Elapsed.ToString)
+                        Console.WriteLine("EsUsrVld: " + Stp.Elapsed.ToString)
                         Return True
                     End With
                 Else
@@ -521,13 +521,13 @@ Partial Public Class DMWeb
 #Region "Resumen Gerencial"
 
     Public Shared Function DS_CslRsmGrcl(Fch As Date, r As RutArg, LoginIfo As LoginInfo, ByRef Ierr As Exception) As DataSet
-        Dim CndEstXDefault As CultureInfo = CultureInfo.InvariantCulture
+        Dim Cult As CultureInfo = CultureInfo.InvariantCulture
         Dim daConDat As New SqlDataAdapter
         Dim dtsResult As New DataSet
         Dim StrQryMnt As String
-        Dim strFchDes, strFchHas As Date
-        strFchDes = Gen.FchPrmDiaMes_Obt(Fch)
-        strFchHas = Gen.FchUltDiaMes_Obt(Fch)
+        Dim FchDes, FchHas As Date
+        FchDes = Gen.FchPrmDiaMes_Obt(Fch)
+        FchHas = Gen.FchUltDiaMes_Obt(Fch)
 
         StrQryMnt = "SELECT dbo.Pad(Year(HstPrd.FchDoc),'0',4)+ dbo.Pad(Month(HstPrd.FchDoc), '0',2) AnoMes, MonDoc, SmbMon, SUM(MntVta + MntDctVta) Vtas 
                       FROM GE_VwHstPrd HstPrd 
@@ -572,7 +572,7 @@ Partial Public Class DMWeb
         Dim strFchStr As String
         Dim StrQryCst As String
 
-        strFchStr = Fch.ToString("yyyyMMdd", CndEstXDefault)
+        strFchStr = Fch.ToString("yyyyMMdd", Cult)
 
         StrQryCst = $"SELECT SUM(CntExs * Cstu) Cst 
                FROM( 
@@ -587,16 +587,16 @@ Partial Public Class DMWeb
                 Cnx.Open()
 
                 Using Cmm As New SqlClient.SqlCommand(StrQryMnt, Cnx)
-                    Cmm.Parameters.AddWithValue("@FchDes", strFchDes)
-                    Cmm.Parameters.AddWithValue("@FchHas", strFchHas)
+                    Cmm.Parameters.AddWithValue("@FchDes", FchDes)
+                    Cmm.Parameters.AddWithValue("@FchHas", FchHas)
                     Cmm.Parameters.AddWithValue("@OpDocVta", r.CFG.RsmGrcl_OpDoc_Vta)
                     daConDat.SelectCommand = Cmm
                     daConDat.Fill(dtsResult, "Vtas")
                 End Using
 
                 Using Cmm As New SqlClient.SqlCommand(StrQryCmp, Cnx)
-                    Cmm.Parameters.AddWithValue("@FchDes", strFchDes)
-                    Cmm.Parameters.AddWithValue("@FchHas", strFchHas)
+                    Cmm.Parameters.AddWithValue("@FchDes", FchDes)
+                    Cmm.Parameters.AddWithValue("@FchHas", FchHas)
                     Cmm.Parameters.AddWithValue("@OpDocCmp", r.CFG.RsmGrcl_OpDoc_Cmp)
                     daConDat.SelectCommand = Cmm
                     daConDat.Fill(dtsResult, "Cmps")

@@ -13,7 +13,6 @@ Public Module GE_Enum
     wenCet_NumDoc = 62
     wenCet_NumLtc = 62
     wenCet_NumMbc = 64
-    Product = 70
     wenCet_Prd = 70
     Supplier = 80
     Branch = 90

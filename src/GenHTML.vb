@@ -950,8 +950,8 @@ Module GenHTML
 
             Dim j As Integer = 0
             For Each Col As DataColumn In DTMnt.Columns
-                Dim DOCCENAPN As String = Col.ColumnName
-                Select Case DOCCENAPN
+                Dim ColNom As String = Col.ColumnName
+                Select Case ColNom
                     Case "AnoMes"
                         htmTblCol.Add(Col.ColumnName)
                         htmTblFmt.Add("")
@@ -994,8 +994,8 @@ Module GenHTML
             Next
 
             For Each Col As DataColumn In DTDat.Columns
-                Dim DOCCENAPN As String = Col.ColumnName
-                Select Case DOCCENAPN
+                Dim ColNom As String = Col.ColumnName
+                Select Case ColNom
                     Case "FchDoc"
                         htmTblColDia.Add(Col.ColumnName)
                         htmTblFmtDia.Add("dd/MM/yyyy")
@@ -1045,8 +1045,8 @@ Module GenHTML
             Enc.AppendLine("</div>")
 
             Dim NomArchDat As String = ""
-            Dim rutArd As String, Dat As String
-            rutArd = "http://" & Context.Request.UserHostName.ToString & "/"
+            Dim UrlHost As String, Dat As String
+            UrlHost = "http://" & Context.Request.UserHostName.ToString & "/"
 
             Dat = ""
             Dat &= htmHdrMes & vbCrLf
@@ -1065,7 +1065,7 @@ Module GenHTML
                 Dat &= vbCrLf
             Next
             HTML_PrepDat(Context, Dat, NomArchDat)
-            Enc.AppendFormat("<a class='btn btn-default' href={0}>Exportar datos mesuales</a>", rutArd & "_Dat?a=" & NomArchDat)
+            Enc.AppendFormat("<a class='btn btn-default' href={0}>Exportar datos mesuales</a>", UrlHost & "_Dat?a=" & NomArchDat)
             Enc.AppendLine(HTML_CslVtaSuc_Grf_Obt(DTDat, DTMnt, arrLbls, CStr(SelCntMnt), htmPrcFmt, ExpMntMil, CntDec))
 
         Else
@@ -1139,11 +1139,11 @@ Module GenHTML
             Dim hc As Integer = 0
             For i = 1 To p
                 Dim NomCmp As String = DTMes.Columns(i).ColumnName
-                Dim DSCCATEGORIA As String = NomCmp.Substring(4)
+                Dim NomCamAux As String = NomCmp.Substring(4)
 
                 If NomCmp.StartsWith("Cnt_") Then
                     strBdr.AppendFormat("{0}{1}{2}", strSprDat, vbCrLf, "{")
-                    strBdr.AppendFormat("          label: '{0}', {1}", DSCCATEGORIA, vbCrLf)
+                    strBdr.AppendFormat("          label: '{0}', {1}", NomCamAux, vbCrLf)
                     strBdr.Append("           data: [")
 
                     Dim sep As String = ""
@@ -1197,11 +1197,11 @@ Module GenHTML
             Dim hc As Integer = 0
             For i = 1 To p
                 Dim NomCmp As String = DTMes.Columns(i).ColumnName
-                Dim DSCCATEGORIA As String = NomCmp.Substring(4)
+                Dim NomCamAux As String = NomCmp.Substring(4)
 
                 If NomCmp.StartsWith("Mnt_") Then
                     strBdr.AppendFormat("{0}{1}{2}", strSprDat, vbCrLf, "{")
-                    strBdr.AppendFormat("          label: '{0}', {1}", DSCCATEGORIA, vbCrLf)
+                    strBdr.AppendFormat("          label: '{0}', {1}", NomCamAux, vbCrLf)
                     strBdr.Append("           data: [")
 
                     Dim sep As String = ""

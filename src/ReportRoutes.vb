@@ -302,7 +302,7 @@ Partial Public Class Rut
     Dim DTCat As DataTable = DMWeb.Tbl_Lookup_Obt("GE_DefCat",
                                  New String() {"Cat", "NomCat"},
                                  New Dictionary(Of String, DMWeb.OpVlrWhr) From {
-                                   {"Cet", New DMWeb.OpVlrWhr("=", wenCet_Enum.Product, DMWeb.TipoValorWhere.Numero)}
+                                   {"Cet", New DMWeb.OpVlrWhr("=", wenCet_Enum.wenCet_Prd, DMWeb.TipoValorWhere.Numero)}
                                }, ex)
     If ex IsNot Nothing Then
       sbRsp.AppendLine(HTML_AlertErr(ex, "CslPerSucPmt - DTCat"))

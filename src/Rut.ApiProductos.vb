@@ -135,7 +135,7 @@ Partial Public Class Rut
     Sub PrcsObt(Ctx As Net.HttpListenerContext, r As RutArg)
 
         Dim ContentType As String = ""
-        Dim CultEsp As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
+        Dim Cult As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
         Dim Enc As String = ""
         Dim ID As String = ""
         Dim FchEfc_s As String
@@ -159,7 +159,7 @@ Partial Public Class Rut
         If r.PmtDic.ContainsKey("Prd") Then Prd = r.PmtDic("Prd") Else Prd = ""
         If r.PmtDic.ContainsKey("SucPrc") Then SucPrc = r.PmtDic("SucPrc") Else SucPrc = ""
 
-        FchEfc = DateTime.ParseExact(FchEfc_s, "yyyyMMdd", CultEsp)
+        FchEfc = DateTime.ParseExact(FchEfc_s, "yyyyMMdd", Cult)
         LLPrd = LLPrdc_s.Split(","c)
 
         If r.Ssn.ContainsKey(ID) Then

@@ -550,7 +550,7 @@ Partial Public Class Rut
         DT = DMWeb.Tbl_Lookup_Obt("GE_OpDoc", {"Opdoc", "NomOpDoc"}, New Dictionary(Of String, OpVlrWhr) From {{"ClsOpDoc", New OpVlrWhr("=", 20, TipoValorWhere.Numero)}}, e)
 
         Dim DTDefCat As DataTable
-        DTDefCat = Tbl_Lookup_Obt("GE_DefCat", {"Cat", "NomCat"}, New Dictionary(Of String, OpVlrWhr) From {{"Cet", New OpVlrWhr("=", 70, TipoValorWhere.Numero)}}, e)
+        DTDefCat = Tbl_Lookup_Obt("GE_DefCat", {"Cat", "NomCat"}, New Dictionary(Of String, OpVlrWhr) From {{"Cet", New OpVlrWhr("=", wenCet_Enum.wenCet_Prd, TipoValorWhere.Numero)}}, e)
 
         SB.AppendLine(HTML_Enc("Ventas Diarias por Producto - Lattice Servidor Web", False, False, "", False, False, False, False, False, False))
         SB.AppendLine("<body data-spy='scroll' data-target='.navbar' data-offset='60'>")

@@ -81,7 +81,7 @@ Partial Public Class Rut
             html = html & HTML_AlertErr(err, "OpDocCmp")
         End If
 
-        lLprc = Tbl_Lookup_Obt("GE_Lprc", {"Lprc", "NomLprc"}, New Dictionary(Of String, DMWeb.OpVlrWhr) From {{"StLprc", New DMWeb.OpVlrWhr("=", 3, DMWeb.TipoValorWhere.Numero)}}, err)
+        lLprc = Tbl_Lookup_Obt("GE_Lprc", {"Lprc", "NomLprc"}, New Dictionary(Of String, DMWeb.OpVlrWhr) From {{"StLprc", New DMWeb.OpVlrWhr("=", wenStLprc_Enum.wenStLprc_Actv, DMWeb.TipoValorWhere.Numero)}}, err)
         If err IsNot Nothing Then
             html = html & HTML_AlertErr(err, "Lprc")
         End If
