@@ -47,8 +47,7 @@ Module Gen
         Dim Prg = My.Application.Info.DirectoryPath
         Using sr As New IO.StreamReader(IO.Path.Combine(Prg, NomArch))
 
-            Dim Str As String = sr.ReadToEnd()
-            Return Str
+            Return sr.ReadToEnd()
 
         End Using
 
@@ -369,8 +368,7 @@ Module Gen
 
     Public Function IDSsn_Obt(ByVal Context As System.Net.HttpListenerContext) As String
         ' A new random GUID on every call, 36 characters with hyphens.
-        Dim Guid = System.Guid.NewGuid
-        Return Guid.ToString()
+        Return System.Guid.NewGuid.ToString()
     End Function
 
     Public Function IsDBNullEx(ByVal Val As Object, ByVal Oms As Object) As Object
@@ -764,12 +762,11 @@ Module Gen
 
         ' GetResponse throws WebException on error statuses. On success the whole response body is
         ' held in memory.
-        Using responsel = request.GetResponse()
-            Using responseStream = responsel.GetResponseStream()
+        Using response = request.GetResponse()
+            Using responseStream = response.GetResponseStream()
                 Using stream2 As New IO.MemoryStream()
                     responseStream.CopyTo(stream2)
-                    Dim Response As Byte() = stream2.ToArray()
-                    Return Response
+                    Return stream2.ToArray()
                 End Using
             End Using
         End Using
