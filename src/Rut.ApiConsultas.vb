@@ -249,7 +249,6 @@ Partial Public Class Rut
         Dim EsAtr As Boolean
         Dim RspStr As String = ""
         Dim Prd As String = r.PmtDic.Item("Prd")
-        Dim NomMtod As String = System.Reflection.MethodBase.GetCurrentMethod().Name
         Dim NoUsarEquiv As Boolean
 
         If r.PmtDic.ContainsKey("ID") Then ID = r.PmtDic.Item("ID") Else ID = ""

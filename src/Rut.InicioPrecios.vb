@@ -217,7 +217,6 @@ Partial Public Class Rut
     Public Sub _Home(ByRef Ctx As HttpListenerContext, ByRef r As RutArg)
 
         Dim Usr As String
-        Dim NomMth As String = System.Reflection.MethodBase.GetCurrentMethod().Name
         Dim UrlHost As String
         Dim Sb As New StringBuilder
 

@@ -52,9 +52,7 @@ Partial Public Class Rut
         Dim rutaBase As String
         Dim err As Exception = Nothing
 
-        Dim miNombre As String = System.Reflection.MethodBase.GetCurrentMethod().Name
-        '------------------------------------------------------------------------
-        ' 1. Inicializa el entorno para la petición.
+        ' Inicializa el entorno para la petición.
         Dim h As New Text.StringBuilder
 
         rutaBase = "http://" & Ctx.Request.UserHostName.ToString & "/"
@@ -226,9 +224,7 @@ Partial Public Class Rut
         Dim rutaBase As String
         Dim section As String = ""
 
-        Dim miNombre As String = System.Reflection.MethodBase.GetCurrentMethod().Name
-        '------------------------------------------------------------------------
-        ' 1. Inicializa el entorno para la petición.
+        ' Inicializa el entorno para la petición.
         Dim LloSim = New Simple3Des("CHANGE_ME_ENCRYPTION_KEY")
         Dim h As New Text.StringBuilder
         rutaBase = "http://" & Ctx.Request.UserHostName.ToString & "/"
@@ -344,9 +340,7 @@ Partial Public Class Rut
     End Sub
 
     Public Sub _Dbg(ByRef Ctx As HttpListenerContext, ByVal r As RutArg)
-        Dim miNombre As String = System.Reflection.MethodBase.GetCurrentMethod().Name
-        '------------------------------------------------------------------------
-        ' 1. Inicializa el entorno para la petición.
+        ' Inicializa el entorno para la petición.
         Dim h As New Text.StringBuilder
         Dim rutaBase As String = "http://" & Ctx.Request.UserHostName.ToString & "/"
 
@@ -411,9 +405,7 @@ Partial Public Class Rut
 
     Public Sub _Dat(ByRef Ctx As HttpListenerContext, ByVal r As RutArg)
 
-        Dim miNombre As String = System.Reflection.MethodBase.GetCurrentMethod().Name
-        '------------------------------------------------------------------------
-        ' 1. Inicializa el entorno para la petición.
+        ' Inicializa el entorno para la petición.
         Dim h As New Text.StringBuilder
         'Verifica si hay parámetros, tipicamente siempre hay
 
